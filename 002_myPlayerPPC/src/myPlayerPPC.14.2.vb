@@ -12,9 +12,27 @@ Imports System.IO
 Partial Public Class myPlayerPPC
     Inherits System.Windows.Forms.Form
 
-    Private _menuStreamWifi, _menuStream3G, _menuLiveTV, _menuLiveHDTV, _
-        _menuLiveTVIndex, _menuLiveRadio, _menuSpotify, _menuFontSmallest, _menuFontSmall, _
-        _menuFontNormal, _menuFontLarge As MenuItem
+    Private _menuStreamWifi As New MenuItem
+    Private _menuStream3G As New MenuItem
+    Private _menuBBCCatchUp As New MenuItem
+    Private _menuBBCRadio As New MenuItem
+    Private _menuITVCatchUp As New MenuItem
+    Private _menuPremLeague As New MenuItem
+    Private _menuEuropeanFootball As New MenuItem
+    Private _menuHighlights As New MenuItem
+    Private _menuFourOnDemand As New MenuItem
+    Private _menuFiveOnDemand As New MenuItem
+    Private _menuMSNVideo As New MenuItem
+    Private _menuSBS As New MenuItem
+    Private _menuLiveTV As New MenuItem
+    Private _menuLiveHDTV As New MenuItem
+    Private _menuLiveTVIndex As New MenuItem
+    Private _menuLiveRadio As New MenuItem
+    Private _menuSpotify As New MenuItem
+    Private _menuFontSmallest As New MenuItem
+    Private _menuFontSmall As New MenuItem
+    Private _menuFontNormal As New MenuItem
+    Private _menuFontLarge As New MenuItem
 
     Private Sub showSearchHistory(ByVal sender As Object, ByVal e As System.EventArgs)
 

@@ -5,8 +5,6 @@ Partial Public Class myPlayerPPC
     Inherits System.Windows.Forms.Form
 
 
-    Public Declare Sub keybd_event Lib "coredll.dll" (ByVal bVk As Byte, ByVal bScan As Byte, _
-    ByVal dwFlags As Integer, ByVal dwExtraInfo As Integer)
 
 #Region " download library settings "
 

@@ -1,9 +1,6 @@
 Partial Public Class myPlayerPPC
     Inherits Form
 
-    Dim _menuStreamWifi, _menuStream3G, _
-        _menuLiveTV, _menuLiveHDTV, _menuLiveTVIndex, _menuLiveRadio, _
-        _menuFontSmallest, _menuFontSmall, _menuFontNormal, _menuFontLarge As MenuItem
 
     'Resolution
 

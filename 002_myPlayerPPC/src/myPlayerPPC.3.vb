@@ -5,7 +5,6 @@ Partial Public Class myPlayerPPC
     Inherits System.Windows.Forms.Form
 
 
-    Friend Delegate Sub processInfoEventDelegate(ByVal title As String, ByVal synopsis As String, ByVal duration As String, ByVal availability As String, ByVal description As String, ByVal episode As String, ByVal episodesize As String)
     ''' <summary>
     ''' Worker threads raise this event. Invoke runs processInfo on the UI thread and blocks the
     ''' worker until it returns, and the call is made directly when already on the UI thread.
@@ -53,7 +52,6 @@ Partial Public Class myPlayerPPC
         End Try
     End Sub
 
-    Friend Delegate Sub processStreamEventDelegate(ByVal streamlink As String)
     ''' <summary>
     ''' Same marshalling as processInfoEvent: the stream link reaches processStream on the UI
     ''' thread.
@@ -147,7 +145,6 @@ Partial Public Class myPlayerPPC
         End Try
     End Sub
 
-    Friend Delegate Sub loadCompleteEventDelegate(ByVal myhtml As String, ByVal proginfo As ArrayList, ByVal imagelist As ArrayList, ByVal episodelist As ArrayList)
     ''' <summary>
     ''' Marshals a finished page load onto the UI thread, where loadComplete does the work.
     ''' </summary>
@@ -388,7 +385,6 @@ Partial Public Class myPlayerPPC
         End Try
     End Sub
 
-    Friend Delegate Sub errorMessageEventDelegate(ByVal msg As String)
     ''' <summary>
     ''' Marshals a worker's error text onto the UI thread for errorMessage.
     ''' </summary>
@@ -414,7 +410,6 @@ Partial Public Class myPlayerPPC
         showError(msg)
     End Sub
 
-    Friend Delegate Sub infoMessageEventDelegate(ByVal msg As String, ByVal title As String)
     ''' <summary>
     ''' Marshals a worker's notice and title onto the UI thread, where it is shown by showInfo.
     ''' </summary>
@@ -430,7 +425,6 @@ Partial Public Class myPlayerPPC
         showInfo(msg, title)
     End Sub
 
-    Friend Delegate Sub updateDownloadEventDelegate(ByVal episode As String, ByVal bytescomplete As Long, ByVal totalbytes As Long)
     ''' <summary>
     ''' Marshals download progress (episode, bytes done, total bytes) onto the UI thread for
     ''' updateDownload.
@@ -444,7 +438,6 @@ Partial Public Class myPlayerPPC
         End If
     End Sub
 
-    Friend Delegate Sub episodeThreadExitedEventDelegate(ByVal mythread As EpisodeThread)
     ''' <summary>
     ''' Marshals the exit of an episode thread onto the UI thread.
     ''' </summary>
@@ -466,7 +459,6 @@ Partial Public Class myPlayerPPC
         End If
     End Sub
 
-    Friend Delegate Sub downloadThreadExitedEventDelegate(ByVal mythread As DownloadThread)
     ''' <summary>
     ''' Marshals the exit of a download thread onto the UI thread.
     ''' </summary>

@@ -5,7 +5,6 @@ Partial Public Class myPlayerPPC
     ''' Holds designer-created components. InitializeComponent never assigns it, so it stays Nothing
     ''' and Dispose goes straight to the base class.
     ''' </summary>
-    Private components As System.ComponentModel.IContainer
 
     ''' <summary>
     ''' Entry point. Application.Run runs the form's message loop and returns only when that form
@@ -35,12 +34,6 @@ Partial Public Class myPlayerPPC
         MyBase.Dispose(disposing)
     End Sub
 
-    Private mainMenu1 As System.Windows.Forms.MainMenu
-    Friend WithEvents TextBox1 As System.Windows.Forms.TextBox
-    Friend WithEvents Button1 As System.Windows.Forms.Button
-    Friend WithEvents MenuRoot As System.Windows.Forms.MenuItem
-    Friend WithEvents MenuExit As System.Windows.Forms.MenuItem
-    Friend WithEvents Timer1 As System.Windows.Forms.Timer
 
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
@@ -107,222 +100,24 @@ Partial Public Class myPlayerPPC
         Me.ResumeLayout(False)
     End Sub
 
-    Private WithEvents mypanel As New Panel
-    Private WithEvents klist As Scroller.KList = Nothing
-
-    ''' <summary>
-    ''' A bitmap the size of the whole physical screen, not just the client area. It is made once,
-    ''' when the form is created.
-    ''' </summary>
-    Private bufferBitmap As New Bitmap(Screen.PrimaryScreen.Bounds.Width, Screen.PrimaryScreen.Bounds.Height)
-    Private bufferGraphics As Graphics = Nothing
-
-    Private timerCount As Integer = 0
-    Private contentLoaded As Boolean = False
-
-    Private lThread As LoadingThread = Nothing
-    Private eThread As EpisodeThread = Nothing
-    Private aThread As ActiveThread = Nothing
-    Private bThread As BufferThread = Nothing
-
-    Private _updateError As Boolean = False
-
-    Private _deviceId As Integer = 0
-    Private _deviceGuid As String = ""
-    Private _deviceInfo As String = ""
-    Private _deviceEmail As String = ""
-
-    Private _options As New optionSettings
-
-    Private _assemblyName As String = "myPlayerPPC"
-    Private _applicationName As String = "myPlayer"
     ''' <summary>
     ''' Several channel URLs below append this value as a query parameter. Changing it changes what
     ''' the server receives on each of those requests.
     ''' </summary>
     Private _version As String = "1.700"
     Private _key As String = "YOUR_APP_KEY"
-
-    Private _latestVersion As String = ""
-    Private _autoUpdate As Boolean = False
-    Private _updateMandatory As Boolean = False
-    Private _regKeyStatus As String = ""
-    Private _notificationURL As String = ""
-    ''' <summary>
-    ''' Collections start empty rather than Nothing, so code can add to them without checking first.
-    ''' </summary>
-    Private _notesRead As New ArrayList
-    Private _privateMessage As String = ""
-    Private _applicationType As String = "Lite"
-    Private _restrictionInfo As String = ""
-    Private _IPCountry As String = ""
-
-
-    Private _splashScreen As PictureBox = Nothing
-    Private _splashLogo As PictureBox = Nothing
-    Private _splashVersion As Label = Nothing
-
-    Private _headerLogo As PictureBox = Nothing
-    Private _footerLabel As Label = Nothing
-
-    Private _searchBox As TextBox = Nothing
-
-    Private _baseURL As String = ""
-
-    Private _searchValue As String = ""
-    Private _prevPage As String = ""
-    Private _pageHistory As New ArrayList
-
-    Private _loadingPanel As New Panel
-    Private _optionsPanel As New Panel
-
-    Private _prevPanel As Panel = Nothing
-    Private _infoPanel As Panel = Nothing
-    Private _accountPanel As Panel = Nothing
-    Private _streamPanel As Panel = Nothing
-
-    Private _gifAnimator As New GIFAnimator
-
-    Private _searchHistory As New ArrayList
-
-    Private _hasNext As Boolean = False
-    Private _hasPrev As Boolean = False
-
-    Private _dialogVisible As Boolean = False
-
-    Private _tvGuideDetails As String = ""
-
-    Private _additionalLiveTVChannels As New ArrayList
-    Private _customLiveTVChannels As New ArrayList
-
-    Private _defaultLiveRadioStations As New ArrayList
-    Private _additionalLiveRadioStations As New ArrayList
-    Private _customLiveRadioStations As New ArrayList
-
-    Private _selectionFrame As PictureBox = Nothing
-    Private _selectionFrameSmall As PictureBox = Nothing
-    Private _selectionIndex As Integer = 0
-    Private _highlight As Control = Nothing
-    Private _programmeThumbs As New ArrayList
-    Private _programmeCategories As New ArrayList
-
-    Private _moreFrame As PictureBox = Nothing
-    ''' <summary>
-    ''' Starts at -1, which is outside any list index, so no entry is selected at first.
-    ''' </summary>
-    Private _moreIndex As Integer = -1
-    Private _moreLinks As New ArrayList
-
-    ''' <summary>
-    ''' Starts at -1, meaning no split position has been recorded.
-    ''' </summary>
-    Private _sectionSplit As Integer = -1
-
-    Private _scrollOffset As Integer = 0
-    Private _slidingY As Integer = 0
-    Private _startY As Integer = 0
-
-    Private _menuList As New ArrayList
-    Private _processingMenu As Boolean = False
-    Private _nonNavigationMenuProcessing As Boolean = False
-
-    Private _menuStreamWifi As New MenuItem
-    Private _menuStream3G As New MenuItem
-    Private _menuBBCCatchUp As New MenuItem
-    Private _menuBBCRadio As New MenuItem
-    Private _menuITVCatchUp As New MenuItem
-    Private _menuPremLeague As New MenuItem
-    Private _menuEuropeanFootball As New MenuItem
-    Private _menuHighlights As New MenuItem
-    Private _menuFourOnDemand As New MenuItem
-    Private _menuFiveOnDemand As New MenuItem
-    Private _menuMSNVideo As New MenuItem
-    Private _menuSBS As New MenuItem
-    Private _menuLiveTV As New MenuItem
-    Private _menuLiveHDTV As New MenuItem
-    Private _menuLiveTVIndex As New MenuItem
-    Private _menuLiveRadio As New MenuItem
-    Private _menuSpotify As New MenuItem
-    Private _menuFontSmallest As New MenuItem
-    Private _menuFontSmall As New MenuItem
-    Private _menuFontNormal As New MenuItem
-    Private _menuFontLarge As New MenuItem
-    Private _menuInterfaceKinetic As New MenuItem
-    Private _menuInterfaceStandard As New MenuItem
-    Private _refreshPending As Boolean = False
-    Private _refreshRetryCount As Integer = 0
-
-    Private _currentHTML As String = ""
-    Private _dynamicMenu As New ArrayList
-
 #End Region
-
-#Region "Global Properties"
-    ''' <summary>
-    ''' Sent as the UserAgent header when fetching the public mobile episode page in getBBCStreamId.
-    ''' </summary>
-    Friend useragentBrowse As String = "Mozilla/5.0 (iPhone; U; CPU like Mac OS X; en) AppleWebKit/420.1 (KHTML, like Gecko) Version/3.0 Mobile/3B48b Safari/419.3"
-    Friend useragentLiveTV As String = "sgh-i900"
-    Friend useragentDownload As String = "Apple iPhone v1.1.4 CoreMedia v1.0.0.4A102"
-
-    Friend urlBBCiPlayer As String = "http://203.0.113.10/content.aspx?channel=iplayer&category=default"
-    Friend urlITV As String = "http://203.0.113.10/content.aspx?channel=itv"
     ''' <summary>
     ''' VB runs field initializers in declaration order, and _version is declared above, so the
     ''' version is already set when this URL is built.
     ''' </summary>
     Friend urlPremLeague As String = "http://203.0.113.10/content.aspx?channel=premleague&ver=" & _version
-    Friend urlHighlights As String = "http://203.0.113.10/content.aspx?channel=highlights"
     Friend urlFourOnDemand As String = "http://203.0.113.10/content.aspx?channel=four&ver=" & _version
     Friend urlFiveOnDemand As String = "http://203.0.113.10/content.aspx?channel=five&ver=" & _version
     Friend urlMSNVideo As String = "http://203.0.113.10/content.aspx?channel=msn&ver=" & _version
     Friend urlHulu As String = "http://203.0.113.10/content.aspx?channel=hulu&ver=" & _version
-    Friend urlSpotify As String = "http://203.0.113.10/content.aspx?channel=spotify"
-    Friend urlSBS As String = "http://203.0.113.10/content.aspx?channel=sbs"
-
     Friend urlLiveHDTV As String = "http://203.0.113.10/content.aspx?channel=hdtv"
-    Friend urlLiveTV As String = "http://203.0.113.10/content.aspx?channel=hdtv&category=LiveTV"
     Friend urlLiveRadio As String = "http://203.0.113.10/content.aspx?channel=radio&category=winmo"
-
-    Friend programPath As String = ""
-    ''' <summary>
-    ''' A whole-number multiplier for getScaledWidth. At 1, widths pass through unchanged before any
-    ''' landscape or widescreen adjustment.
-    ''' </summary>
-    Friend scaleX As Integer = 1
-    Friend scaleY As Integer = 1
-    Friend screenWidth As Integer = 240
-    Friend _prevWidth As Integer = -1
-    Friend screenHeight As Integer = 320
-    Friend _prevHeight As Integer = -1
-    ''' <summary>
-    ''' Matches the designer ClientSize height of 268, which is the screen height minus the space
-    ''' taken by the menu and title bars.
-    ''' </summary>
-    Friend visibleHeight As Integer = 268
-    Friend fontSize As Integer = 8
-    Friend landscape As Boolean = False
-    Friend widescreen As Boolean = False
-
-    ''' <summary>
-    ''' Three parallel lists that share an index, with no type checking, so adding to or removing
-    ''' from one needs the same change in the others.
-    ''' </summary>
-    Friend imageCache As New ArrayList
-    Friend imageURLs As New ArrayList
-    Friend imageResized As New ArrayList
-
-    Friend mytelnet As Telnet = Nothing
-    Private _customNow As New ArrayList
-    Private _customNext As New ArrayList
-    Private _itvPlayerEpisodeCount As Integer = 0
-
-
-#End Region
-
-
-    Private _processingOptionClick As Boolean = False
-    Private _invisibleTextBox As TextBox = Nothing
     ''' <summary>
     ''' Key-up flag and virtual-key codes for Control, C and V, in the form keybd_event expects.
     ''' </summary>

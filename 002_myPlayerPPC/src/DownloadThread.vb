@@ -1,0 +1,2 @@
+Friend Class DownloadThread
+End Class

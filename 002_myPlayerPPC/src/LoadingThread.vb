@@ -1,0 +1,3 @@
+Friend Class LoadingThread
+    Friend terminate As Boolean = False
+End Class
