@@ -2,9 +2,6 @@ Partial Public Class myPlayerPPC
     Friend Sub loadPage(ByVal refresh As Boolean)
     End Sub
 
-    Friend Sub logExecution()
-    End Sub
-
     Private Sub processStream(ByVal streamlink As String)
     End Sub
 
