@@ -606,7 +606,8 @@ Partial Public Class myPlayerPPC
                                 If Directory.Exists(_options.downloadPath) Then
                                     ' Only files directly in the old folder are considered, not
                                     ' subfolders.
-                                    Dim arr As String() = Directory.GetFiles(_options.downloadPath)
+                                    ' Paths with "\" as the code below expects them (Mono lists them with "/").
+                                    Dim arr As String() = Array.ConvertAll(Directory.GetFiles(_options.downloadPath), Function(f As String) f.Replace("/", "\"))
                                     Dim noFiles As Integer = 0
 
                                     For idx As Integer = 0 To arr.Length - 1
