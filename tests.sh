@@ -1,15 +1,20 @@
 #!/usr/bin/env bash
-# Builds both parts, the stand-ins and the tests, then runs the tests under Mono (Xvfb where
-# there is no display). Prints "N passed, N failed" last.
+# Builds both parts, the stand-ins and the tests, starts the stand-in server (stubs/server, on a
+# free port; http_proxy points at it), then runs the tests under Mono (Xvfb where there is no
+# display) in the scratch working folder run/tests-work. Prints "N passed, N failed" last.
 set -euo pipefail
 cd "$(dirname "$0")"
 dotnet build -nologo -v q 002_myPlayerPPC/tests/myPlayerPPC.Tests.vbproj
+dotnet build -nologo -v q stubs/server/StubServer.vbproj
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
+tests="$PWD/002_myPlayerPPC/tests/bin/Debug/net48/myPlayerPPC.Tests.dll"
+source stubs/server/serve.sh tests
 export MONO_IOMAP=all
 xvfb=(); [ -n "${DISPLAY:-}" ] || xvfb=(xvfb-run -a -s "-screen 0 800x600x24")
-mkdir -p run
+rm -rf run/tests-work
+mkdir -p run/tests-work
 set +e
-"${xvfb[@]}" mono "$runner" 002_myPlayerPPC/tests/bin/Debug/net48/myPlayerPPC.Tests.dll -noappdomain -parallel none -xml run/tests.xml "$@" | tee run/tests.log
+(cd run/tests-work && "${xvfb[@]}" mono "$runner" "$tests" -noappdomain -parallel none -xml ../tests.xml "$@") | tee run/tests.log
 rc=${PIPESTATUS[0]}
 set -e
 python3 - <<'PY'

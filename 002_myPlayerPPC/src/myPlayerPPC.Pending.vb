@@ -1,7 +1,4 @@
 Partial Public Class myPlayerPPC
-    Friend Sub loadPage(ByVal refresh As Boolean)
-    End Sub
-
     Private Sub processStream(ByVal streamlink As String)
     End Sub
 
