@@ -14,5 +14,5 @@ cd run/work
 # options.ini gets only what a run here needs, each key once; the program keeps the rest.
 seed() { grep -q "^$1=" options.ini 2>/dev/null || printf '%s=%s\r\n' "$1" "$2" >> options.ini; }
 seed download_path "$PWD/Downloads"
-xvfb=(); [ -n "${DISPLAY:-}" ] || xvfb=(xvfb-run -a -s "-screen 0 800x600x24")
+xvfb=(); [ -n "${DISPLAY:-}" ] || xvfb=(xvfb-run -a -s "-screen 0 240x320x24")
 "${xvfb[@]}" mono "$exe"

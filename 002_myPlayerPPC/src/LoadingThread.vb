@@ -54,8 +54,8 @@ Friend Class LoadingThread
     ''' the header logo: the first picture on a line before the first programme row ("" if none).
     ''' Then each line that parseHTML draws as a programme row adds its picture (img src, or the
     ''' ItemMediaUrl text) to imagelist, its link (href; a /mobile/iplayer/ link keeps what follows,
-    ''' e.g. "episode/b00x1234") to episodelist, and "&lt;h3&gt;title&lt;/h3&gt;&lt;p&gt;text&lt;/p&gt;" found from that
-    ''' line up to the next row to proginfo.
+    ''' e.g. "episode/b00x1234") to episodelist, and to proginfo the row's title and text, found
+    ''' from that line up to the next row, as "&lt;h3&gt;title&lt;/h3&gt;&lt;p&gt;text&lt;/p&gt;".
     ''' </summary>
     Friend Sub readPage(ByVal myhtml As String, ByVal proginfo As ArrayList, ByVal imagelist As ArrayList, ByVal episodelist As ArrayList)
         Dim lines() As String = myhtml.Split(New Char(0) {ChrW(10)})
