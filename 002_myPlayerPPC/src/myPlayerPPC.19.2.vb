@@ -355,6 +355,7 @@ Partial Public Class myPlayerPPC
         _menuFontSmall.Checked = False : _menuFontNormal.Checked = False : _menuFontLarge.Checked = False
         _menuFontSmallest.Checked = True
         _options.fontSize = "smallest"
+        fontSize = 6
         refreshPage()
     End Sub
 
@@ -362,6 +363,7 @@ Partial Public Class myPlayerPPC
         _menuFontSmallest.Checked = False : _menuFontNormal.Checked = False : _menuFontLarge.Checked = False
         _menuFontSmall.Checked = True
         _options.fontSize = "small"
+        fontSize = 7
         refreshPage()
     End Sub
 
@@ -369,6 +371,7 @@ Partial Public Class myPlayerPPC
         _menuFontSmallest.Checked = False : _menuFontSmall.Checked = False : _menuFontLarge.Checked = False
         _menuFontNormal.Checked = True
         _options.fontSize = "normal"
+        fontSize = 8
         refreshPage()
     End Sub
 
@@ -376,6 +379,7 @@ Partial Public Class myPlayerPPC
         _menuFontSmallest.Checked = False : _menuFontSmall.Checked = False : _menuFontNormal.Checked = False
         _menuFontLarge.Checked = True
         _options.fontSize = "large"
+        fontSize = 14
         refreshPage()
     End Sub
 
