@@ -2,18 +2,11 @@ Partial Public Class myPlayerPPC
     Friend Sub loadPage(ByVal refresh As Boolean)
     End Sub
 
-    Private Sub processStream(ByVal streamlink As String)
-    End Sub
-
     Private Sub updateDownload(ByVal episode As String, ByVal bytescomplete As Long, ByVal totalbytes As Long)
     End Sub
 
     Private Sub initDownloadEpisode(ByVal episode As String, ByVal fileName As String, ByVal resumeBytes As Long, ByVal startNow As Boolean)
     End Sub
-
-    Friend Function downloadHighStream(ByVal channel As String) As Boolean
-        Return False
-    End Function
 
     Private Sub downloadLocationUnavailable(ByVal sender As Object, ByVal e As EventArgs)
     End Sub
@@ -21,7 +14,4 @@ Partial Public Class myPlayerPPC
     Private Function requestDownloadViaSQL(ByVal streamID As String, ByVal title As String, ByVal subtitle As String, ByVal size As Int64) As String
         Return ""
     End Function
-
-    Private Sub setTVCLogin()
-    End Sub
 End Class
