@@ -1,7 +1,4 @@
 Partial Public Class myPlayerPPC
-    Friend Sub loadPage(ByVal refresh As Boolean)
-    End Sub
-
     Private Sub updateDownload(ByVal episode As String, ByVal bytescomplete As Long, ByVal totalbytes As Long)
     End Sub
 
