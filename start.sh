@@ -6,6 +6,10 @@ set -euo pipefail
 cd "$(dirname "$0")"
 dotnet build -nologo -v q 002_myPlayerPPC/src/myPlayerPPC.vbproj
 dotnet build -nologo -v q stubs/server/StubServer.vbproj
+dotnet build -nologo -v q stubs/player/Player.vbproj
+dotnet build -nologo -v q stubs/browser/Browser.vbproj
+export PATH="$PWD/stubs/browser:$PATH"
+player="$PWD/stubs/player/bin/Debug/net48/CorePlayer.exe"
 source stubs/server/serve.sh start
 export MONO_IOMAP=all
 exe="$PWD/002_myPlayerPPC/src/bin/Debug/net48/myPlayerPPC.exe"
@@ -14,5 +18,6 @@ cd run/work
 # options.ini gets only what a run here needs, each key once; the program keeps the rest.
 seed() { grep -q "^$1=" options.ini 2>/dev/null || printf '%s=%s\r\n' "$1" "$2" >> options.ini; }
 seed download_path "$PWD/Downloads"
+for key in player tv_player rtmp_player radio_player; do seed $key "$player"; done
 xvfb=(); [ -n "${DISPLAY:-}" ] || xvfb=(xvfb-run -a -s "-screen 0 800x600x24")
 "${xvfb[@]}" mono "$exe"

@@ -14,7 +14,14 @@ Friend Module Program
         New Route("203.0.113.10/content.aspx?channel=hdtv", AddressOf Content.DigitalTV),
         New Route("*/images/", AddressOf Images.Picture),
         New Route("*/auth/appauth.aspx", AddressOf Licence.Check),
-        New Route("stub.control/credit", AddressOf TestControl.SetCredit)
+        New Route("stub.control/credit", AddressOf TestControl.SetCredit),
+        New Route("203.0.113.10/content.aspx?streamsize", AddressOf Streaming.StreamSize),
+        New Route("*/comm/appcomm.aspx", AddressOf Streaming.Comm),
+        New Route("203.0.113.10/php/stream.php", AddressOf Streaming.Stream),
+        New Route("medialocator.itv.com/", AddressOf Streaming.MediaLocator),
+        New Route("mediaweb.musicradio.com/", AddressOf Streaming.Radio),
+        New Route("m.tvcatchup.com/", AddressOf TVSite.Site),
+        New Route("84.234.16.45/live/", AddressOf TVSite.Live)
     }
 
     Sub Main(ByVal args As String())
