@@ -19,5 +19,5 @@ cd run/work
 seed() { grep -q "^$1=" options.ini 2>/dev/null || printf '%s=%s\r\n' "$1" "$2" >> options.ini; }
 seed download_path "$PWD/Downloads"
 for key in player tv_player rtmp_player radio_player; do seed $key "$player"; done
-xvfb=(); [ -n "${DISPLAY:-}" ] || xvfb=(xvfb-run -a -s "-screen 0 800x600x24")
+xvfb=(); [ -n "${DISPLAY:-}" ] || xvfb=(xvfb-run -a -s "-screen 0 240x320x24")
 "${xvfb[@]}" mono "$exe"
