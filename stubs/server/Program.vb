@@ -21,7 +21,9 @@ Friend Module Program
         New Route("medialocator.itv.com/", AddressOf Streaming.MediaLocator),
         New Route("mediaweb.musicradio.com/", AddressOf Streaming.Radio),
         New Route("m.tvcatchup.com/", AddressOf TVSite.Site),
-        New Route("84.234.16.45/live/", AddressOf TVSite.Live)
+        New Route("84.234.16.45/live/", AddressOf TVSite.Live),
+        New Route("203.0.113.10/content.aspx?episode&download=true", AddressOf Downloads.DownloadURL),
+        New Route("203.0.113.10/media/", AddressOf Downloads.MediaFile)
     }
 
     Sub Main(ByVal args As String())

@@ -34,6 +34,7 @@ Friend Module Streaming
     ''' Billing and stream requests. poll=credit: "[credit=&lt;credit&gt;|session=0]"; poll=ports:
     ''' "[portsfailed=0]"; msg=[vlc]-&lt;episode&gt;: "[success=&lt;comm id&gt;]" while there is credit;
     ''' msg=[checkId~&lt;id&gt;]: "[processed=1|pwd=&lt;p&gt;|port=&lt;n&gt;]", the stream being ready.
+    ''' Download requests (msg=[dwn]-...) are taken alike and polled through Downloads.Prepared.
     ''' </summary>
     Friend Function Comm(ByVal req As Request) As Answer
         Dim msg As String = req.Param("msg")
@@ -44,9 +45,10 @@ Friend Module Streaming
         ElseIf msg.StartsWith("[checkId~") Then
             Dim id As Integer = Integer.Parse(msg.Substring(9, msg.IndexOf("]") - 9))
             If Not _requests.ContainsKey(id) Then Return New Answer("[no comm id]", "text/plain")
+            If _requests(id).StartsWith("[dwn]-") Then Return Downloads.Prepared(_requests(id))
             Dim pwd As String = (_requests(id) & req.Param("device")).GetHashCode().ToString("x8")
             Return New Answer("[processed=1|pwd=" & pwd & "|port=" & (6801 + id Mod 9) & "]", "text/plain")
-        ElseIf msg.StartsWith("[vlc]-") Then
+        ElseIf msg.StartsWith("[vlc]-") Or msg.StartsWith("[dwn]-") Then
             If Catalogue.Credit <= 0 Then Return New Answer("[insufficient_credit]", "text/plain")
             SyncLock _requests
                 Dim id As Integer = _requests.Count + 1
