@@ -51,7 +51,8 @@ Friend Class LoadingThread
 
     ''' <summary>
     ''' Fills the lists in the order parseHTML takes them. Entry 0 of imagelist and episodelist is
-    ''' the header logo: the first picture on a line before the first programme row ("" if none).
+    ''' the header logo: the first picture on a line before the first programme row ("" if none);
+    ''' on highlights pages, which parseHTML gives two header pictures, entry 1 is the second.
     ''' Then each line that parseHTML draws as a programme row adds its picture (img src, or the
     ''' ItemMediaUrl text) to imagelist, its link (href; a /mobile/iplayer/ link keeps what follows,
     ''' e.g. "episode/b00x1234") to episodelist, and "&lt;h3&gt;title&lt;/h3&gt;&lt;p&gt;text&lt;/p&gt;" found from that
@@ -60,19 +61,26 @@ Friend Class LoadingThread
     Friend Sub readPage(ByVal myhtml As String, ByVal proginfo As ArrayList, ByVal imagelist As ArrayList, ByVal episodelist As ArrayList)
         Dim lines() As String = myhtml.Split(New Char(0) {ChrW(10)})
         Dim rows As New ArrayList
-        Dim logo As String = ""
+        Dim logos As New ArrayList
+        Dim headers As Integer = 1
+        If _baseURL.StartsWith(_parent.urlHighlights) Then headers = 2
         Dim foundLine As Boolean = False
         Dim itvCount As Integer = 0
         For n As Integer = 0 To lines.Length - 1
             If isProgrammeRow(lines, n, foundLine, itvCount) Then
                 rows.Add(n)
-            ElseIf rows.Count = 0 And logo = "" And lines(n).IndexOf("<img") > -1 Then
-                logo = getText(lines(n), "src=""", """")
+            ElseIf rows.Count = 0 And logos.Count < headers And lines(n).IndexOf("<img") > -1 Then
+                logos.Add(getText(lines(n), "src=""", """"))
             End If
         Next
 
-        imagelist.Add(logo)
-        episodelist.Add("")
+        Do While logos.Count < headers
+            logos.Add("")
+        Loop
+        For Each logo As String In logos
+            imagelist.Add(logo)
+            episodelist.Add("")
+        Next
         For r As Integer = 0 To rows.Count - 1
             Dim first As Integer = rows(r)
             Dim last As Integer = lines.Length - 1

@@ -14,7 +14,16 @@ Friend Module Program
         New Route("203.0.113.10/content.aspx?channel=hdtv", AddressOf Content.DigitalTV),
         New Route("*/images/", AddressOf Images.Picture),
         New Route("*/auth/appauth.aspx", AddressOf Licence.Check),
-        New Route("stub.control/credit", AddressOf TestControl.SetCredit)
+        New Route("stub.control/credit", AddressOf TestControl.SetCredit),
+        New Route("203.0.113.10/content.aspx?channel=iplayer", AddressOf CatchUp.IPlayer),
+        New Route("203.0.113.10/content.aspx?channel=itv", AddressOf CatchUp.Service),
+        New Route("203.0.113.10/content.aspx?channel=four", AddressOf CatchUp.Service),
+        New Route("203.0.113.10/content.aspx?channel=five", AddressOf CatchUp.Service),
+        New Route("203.0.113.10/content.aspx?channel=msn", AddressOf CatchUp.Service),
+        New Route("203.0.113.10/content.aspx?channel=sbs", AddressOf CatchUp.Service),
+        New Route("203.0.113.10/content.aspx?channel=premleague", AddressOf CatchUp.Service),
+        New Route("203.0.113.10/content.aspx?channel=highlights", AddressOf CatchUp.Service),
+        New Route("www.bbc.co.uk/mobile/iplayer/", AddressOf Bbc.Page)
     }
 
     Sub Main(ByVal args As String())
