@@ -39,24 +39,24 @@ Public Class DownloadTests
     <Fact>
     Public Sub DownloadPausesAndResumes()
         Start()
-        Dim panel As Hashtable = OpenInfo("b00t0042")
+        Dim panel As Hashtable = OpenInfo("b00d0012")
         Click("downloadEpisode", panel("download_button"))
         Assert.Equal("Insufficient Credit", InfoControls()("title_label").Text)
 
         SetCredit(100000000)
         Call_("closeInfo", Nothing, EventArgs.Empty)
-        panel = OpenInfo("b00t0042")
+        panel = OpenInfo("b00d0012")
         Dim media As String = Path.Combine(_folder, "Short Stories - The Long Night.mp4")
         Click("downloadEpisode", panel("download_button"))
         WaitFor(Function() File.Exists(media) AndAlso New FileInfo(media).Length > 0)
         Click("downloadEpisode", panel("pause_button"))
-        WaitFor(Function() Status("b00t0042") = "" AndAlso panel("download_status").Text.EndsWith(" of 4,194 KB"))
+        WaitFor(Function() Status("b00d0012") = "" AndAlso panel("download_status").Text.EndsWith(" of 4,194 KB"))
         Assert.InRange(New FileInfo(media).Length, 1, 4194303)
 
         Click("downloadEpisode", panel("download_button"))
         WaitFor(Function() panel("download_label").Text = "This episode is on your device")
         AssertMedia(media, 4194304)
-        Dim xml As String = File.ReadAllText(Path.Combine(_folder, "b00t0042.xml"))
+        Dim xml As String = File.ReadAllText(Path.Combine(_folder, "b00d0012.xml"))
         Assert.Contains("<title>Short Stories</title>", xml)
         Assert.Contains("<subtitle>The Long Night</subtitle>", xml)
         Assert.Contains("<filesize>4194304</filesize>", xml)
@@ -75,9 +75,9 @@ Public Class DownloadTests
             part(i) = CByte(i Mod 251)
         Next
         File.WriteAllBytes(media, part)
-        WriteXml("b00t0041", "The Lighthouse", 3145728)
+        WriteXml("b00d0011", "The Lighthouse", 3145728)
         Start("download_onstart=True")
-        WaitFor(Function() New FileInfo(media).Length = 3145728 AndAlso Status("b00t0041") = "")
+        WaitFor(Function() New FileInfo(media).Length = 3145728 AndAlso Status("b00d0011") = "")
         AssertMedia(media, 3145728)
     End Sub
 
@@ -85,7 +85,7 @@ Public Class DownloadTests
     <Fact>
     Public Sub DownloadChecksSpaceAndFolder()
         Start()
-        Dim panel As Hashtable = OpenInfo("b00t0043")
+        Dim panel As Hashtable = OpenInfo("b00d0013")
         Click("downloadEpisode", panel("download_button"))
         Assert.Equal("Insufficient Memory", _dialogs.Single())
 
@@ -101,9 +101,9 @@ Public Class DownloadTests
     <Fact>
     Public Sub LibraryListsSortsPlaysAndDeletes()
         File.WriteAllBytes(Path.Combine(_folder, "Short Stories - The Lighthouse.mp4"), New Byte(2999) {})
-        WriteXml("b00t0041", "The Lighthouse", 3000)
+        WriteXml("b00d0011", "The Lighthouse", 3000)
         File.WriteAllBytes(Path.Combine(_folder, "Short Stories - The Long Night.mp4"), New Byte(3999) {})
-        WriteXml("b00t0042", "The Long Night", 4000)
+        WriteXml("b00d0012", "The Long Night", 4000)
         Start("library_sortorder=name")
         MenuClick("View", "Downloads", "Library")
         Dim library As Panel = Field("_optionsPanel")
@@ -123,7 +123,7 @@ Public Class DownloadTests
         list.SelectedIndex = 1
         MenuClick("Delete")
         Assert.False(File.Exists(Path.Combine(_folder, "Short Stories - The Lighthouse.mp4")))
-        Assert.False(File.Exists(Path.Combine(_folder, "b00t0041.xml")))
+        Assert.False(File.Exists(Path.Combine(_folder, "b00d0011.xml")))
         Assert.Equal({"Short Stories - The Long Night.mp4"}, CType(library.Controls("download_list"), ListBox).Items.Cast(Of String)())
     End Sub
 
@@ -131,7 +131,7 @@ Public Class DownloadTests
     <Fact>
     Public Sub SettingsShowSpaceAndMoveFolder()
         File.WriteAllBytes(Path.Combine(_folder, "Short Stories - The Lighthouse.mp4"), New Byte(2999) {})
-        WriteXml("b00t0041", "The Lighthouse", 3000)
+        WriteXml("b00d0011", "The Lighthouse", 3000)
         Start()
         MenuClick("View", "Downloads", "Settings")
         Dim settings As Panel = Field("_optionsPanel")
@@ -144,7 +144,7 @@ Public Class DownloadTests
         MenuClick("Save")
         Assert.Equal("Move Existing Files", _dialogs.Single())
         Assert.True(File.Exists(Path.Combine(moved, "Short Stories - The Lighthouse.mp4")))
-        Assert.True(File.Exists(Path.Combine(moved, "b00t0041.xml")))
+        Assert.True(File.Exists(Path.Combine(moved, "b00d0011.xml")))
         Assert.Contains("download_path=" & moved & vbCrLf, File.ReadAllText("options.ini"))
     End Sub
 
@@ -152,9 +152,9 @@ Public Class DownloadTests
     <Fact>
     Public Sub LibraryRefusesDeleteWhileDownloading()
         File.WriteAllBytes(Path.Combine(_folder, "Short Stories - The Lighthouse.mp4"), New Byte(1048575) {})
-        WriteXml("b00t0041", "The Lighthouse", 3145728)
+        WriteXml("b00d0011", "The Lighthouse", 3145728)
         Start("download_onstart=True")
-        WaitFor(Function() Status("b00t0041") = "download")
+        WaitFor(Function() Status("b00d0011") = "download")
         MenuClick("View", "Downloads", "Library")
         MenuClick("Delete")
         Assert.Equal("Deletion Failed", _dialogs.Single())

@@ -23,7 +23,16 @@ Friend Module Program
         New Route("m.tvcatchup.com/", AddressOf TVSite.Site),
         New Route("84.234.16.45/live/", AddressOf TVSite.Live),
         New Route("203.0.113.10/content.aspx?episode&download=true", AddressOf Downloads.DownloadURL),
-        New Route("203.0.113.10/media/", AddressOf Downloads.MediaFile)
+        New Route("203.0.113.10/media/", AddressOf Downloads.MediaFile),
+        New Route("203.0.113.10/content.aspx?channel=iplayer", AddressOf CatchUp.IPlayer),
+        New Route("203.0.113.10/content.aspx?channel=itv", AddressOf CatchUp.Service),
+        New Route("203.0.113.10/content.aspx?channel=four", AddressOf CatchUp.Service),
+        New Route("203.0.113.10/content.aspx?channel=five", AddressOf CatchUp.Service),
+        New Route("203.0.113.10/content.aspx?channel=msn", AddressOf CatchUp.Service),
+        New Route("203.0.113.10/content.aspx?channel=sbs", AddressOf CatchUp.Service),
+        New Route("203.0.113.10/content.aspx?channel=premleague", AddressOf CatchUp.Service),
+        New Route("203.0.113.10/content.aspx?channel=highlights", AddressOf CatchUp.Service),
+        New Route("www.bbc.co.uk/mobile/iplayer/", AddressOf Bbc.Page)
     }
 
     Sub Main(ByVal args As String())
