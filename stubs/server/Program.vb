@@ -14,7 +14,9 @@ Friend Module Program
         New Route("203.0.113.10/content.aspx?channel=hdtv", AddressOf Content.DigitalTV),
         New Route("*/images/", AddressOf Images.Picture),
         New Route("*/auth/appauth.aspx", AddressOf Licence.Check),
-        New Route("stub.control/credit", AddressOf TestControl.SetCredit)
+        New Route("stub.control/credit", AddressOf TestControl.SetCredit),
+        New Route("203.0.113.10/content.aspx?channel=iplayer&category=search_*&platform", AddressOf Search.Results),
+        New Route("203.0.113.10/content.aspx?details", AddressOf Search.Details)
     }
 
     Sub Main(ByVal args As String())

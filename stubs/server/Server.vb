@@ -58,7 +58,8 @@ End Class
 ''' <summary>
 ''' One routing line. The pattern is "host/path?name=value&amp;name": host "*" is any host, a path
 ''' ending in "/" takes everything below it, and each query condition must be present (with that
-''' value, when one is given). Host and path compare without regard to case.
+''' value, when one is given; a value ending in "*" is a prefix). Host and path compare without
+''' regard to case.
 ''' </summary>
 Friend Class Route
     Private _host As String
@@ -90,7 +91,11 @@ Friend Class Route
         End If
         For Each condition As String() In _conditions
             If Not req.Params.ContainsKey(condition(0)) Then Return -1
-            If condition.Length = 2 AndAlso Not String.Equals(condition(1), req.Param(condition(0)), StringComparison.OrdinalIgnoreCase) Then Return -1
+            If condition.Length = 2 AndAlso condition(1).EndsWith("*") Then
+                If Not req.Param(condition(0)).StartsWith(condition(1).TrimEnd("*"c), StringComparison.OrdinalIgnoreCase) Then Return -1
+            ElseIf condition.Length = 2 AndAlso Not String.Equals(condition(1), req.Param(condition(0)), StringComparison.OrdinalIgnoreCase) Then
+                Return -1
+            End If
         Next
         Return _conditions.Count
     End Function
