@@ -7,7 +7,8 @@ Friend Module Search
     ''' The search page: a "Search results" heading, then one row per matching programme (none when
     ''' nothing matches), tagged with its episode, "/mobile/iplayer/episode/&lt;id&gt;". The row shows
     ''' the first episode whose description holds the query, else the programme's first episode. A
-    ''' radio search looks only at programmes of a catalogue station.
+    ''' search looks at BBC TV's programmes (service "iplayer" or none), a radio search at BBC
+    ''' radio's (service "radio").
     ''' </summary>
     Friend Function Results(ByVal req As Request) As Answer
         Dim query As String = req.Param("category").Substring(7)
@@ -15,7 +16,9 @@ Friend Module Search
         If radio Then query = query.Substring(6)
         Dim rows As New List(Of String) From {"<h2>Search results</h2>"}
         For Each programme As XElement In Catalogue.Data.Element("programmes").Elements("programme")
-            If radio <> (Catalogue.Find("station", Catalogue.Attr(programme, "channel")) IsNot Nothing) Then Continue For
+            Dim service As String = Catalogue.Attr(programme, "service")
+            If service = "" Then service = "iplayer"
+            If service <> If(radio, "radio", "iplayer") Then Continue For
             Dim episodes As List(Of XElement) = programme.Elements("episode").ToList()
             Dim episode As XElement = episodes.FirstOrDefault(Function(e) Holds(Catalogue.Attr(e, "description"), query))
             If episode Is Nothing And Holds(Catalogue.Attr(programme, "title"), query) Then episode = episodes.FirstOrDefault()
