@@ -26,6 +26,7 @@ Public Class SearchTests
         Finally
             form.Close()
             form.Dispose()
+            File.Delete("searches.txt")
         End Try
     End Sub
 
