@@ -32,7 +32,9 @@ Friend Module Program
         New Route("203.0.113.10/content.aspx?channel=sbs", AddressOf CatchUp.Service),
         New Route("203.0.113.10/content.aspx?channel=premleague", AddressOf CatchUp.Service),
         New Route("203.0.113.10/content.aspx?channel=highlights", AddressOf CatchUp.Service),
-        New Route("www.bbc.co.uk/mobile/iplayer/", AddressOf Bbc.Page)
+        New Route("www.bbc.co.uk/mobile/iplayer/", AddressOf Bbc.Page),
+        New Route("203.0.113.10/content.aspx?channel=iplayer&category=search_*&platform", AddressOf Search.Results),
+        New Route("203.0.113.10/content.aspx?details", AddressOf Search.Details)
     }
 
     Sub Main(ByVal args As String())
