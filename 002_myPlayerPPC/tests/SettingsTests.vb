@@ -107,7 +107,7 @@ Public Class SettingsTests
 
     ' Clicks the first button of the next ConfirmDialog, from a timer, as ShowDialog blocks.
     Private Shared Sub answerConfirm()
-        Dim t As New Timer With {.Interval = 50}
+        Dim t As New System.Windows.Forms.Timer With {.Interval = 50}
         AddHandler t.Tick, Sub()
                                For Each d As Form In Application.OpenForms
                                    If TypeOf d Is myPlayerPPC.ConfirmDialog Then
