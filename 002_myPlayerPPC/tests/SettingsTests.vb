@@ -301,7 +301,7 @@ Public Class SettingsTests
         setField(field(f, "_options"), "defaultView", view)
         [call](f, "initURL")
         Assert.True(CType(field(f, checked), MenuItem).Checked)
-        Assert.Equal(url, field(f, "_baseURL"))
+        Assert.Equal(url.Replace("&user=&pwd=", "&user=" & f.siteuser & "&pwd=" & f.sitepwd), field(f, "_baseURL"))
         If view = "simpsons" Then
             Assert.Equal("catchup_4od", field(field(f, "_options"), "defaultView"))
             Assert.StartsWith("Hulu is no longer accessible", CStr(field(f, "_privateMessage")))
