@@ -79,20 +79,6 @@ Friend Class DownloadThread
             If ep.url = "" Then Throw New WebException("No download address for " & ep.id)
         End If
 
-        Dim xmlFile As String = folder & "\" & ep.id & ".xml"
-        If Not File.Exists(xmlFile) Then
-            Dim title As String = ep.fileName
-            Dim subtitle As String = ""
-            If title.IndexOf(" - ") > -1 Then
-                subtitle = title.Substring(title.IndexOf(" - ") + 3)
-                title = title.Substring(0, title.IndexOf(" - "))
-            End If
-            Dim sw As New StreamWriter(xmlFile, False)
-            sw.Write("<?xml version=""1.0""?>" & vbCrLf & "<episode>" & vbCrLf & "<title>" & title & "</title>" & vbCrLf & _
-                     "<subtitle>" & subtitle & "</subtitle>" & vbCrLf & "<filesize>" & ep.size & "</filesize>" & vbCrLf & "</episode>" & vbCrLf)
-            sw.Close()
-        End If
-
         Dim fileName As String = _episodes.episodeFile(ep)
         Dim offset As Long = 0
         If File.Exists(fileName) Then
@@ -110,6 +96,19 @@ Friend Class DownloadThread
         Try
             If res.StatusCode <> HttpStatusCode.PartialContent Then offset = 0
             If ep.size <= 0 Then ep.size = offset + res.ContentLength
+            Dim xmlFile As String = folder & "\" & ep.id & ".xml"
+            If Not File.Exists(xmlFile) Then
+                Dim title As String = ep.fileName
+                Dim subtitle As String = ""
+                If title.IndexOf(" - ") > -1 Then
+                    subtitle = title.Substring(title.IndexOf(" - ") + 3)
+                    title = title.Substring(0, title.IndexOf(" - "))
+                End If
+                Dim sw As New StreamWriter(xmlFile, False)
+                sw.Write("<?xml version=""1.0""?>" & vbCrLf & "<episode>" & vbCrLf & "<title>" & title & "</title>" & vbCrLf & _
+                         "<subtitle>" & subtitle & "</subtitle>" & vbCrLf & "<filesize>" & ep.size & "</filesize>" & vbCrLf & "</episode>" & vbCrLf)
+                sw.Close()
+            End If
             output = New FileStream(fileName, FileMode.OpenOrCreate, FileAccess.Write)
             output.SetLength(offset)
             output.Seek(offset, SeekOrigin.Begin)

@@ -30,21 +30,17 @@ Friend Class EpisodeThread
     End Class
 
     Private _parent As myPlayerPPC
-    Private _baseURL As String = ""
     Friend downloadPath As String = ""
     Private _resumeNextOnCompletion As Boolean = False
     Friend retries As Integer = 0
-    Private _debugmode As Boolean = False
     Private _episodes As New ArrayList
     Private _autostarted As String = ""
 
     Friend Sub initThread(ByVal parent As myPlayerPPC, ByVal baseURL As String, ByVal downloadPath As String, ByVal resumeNextOnCompletion As Boolean, ByVal retries As Integer, ByVal debugmode As Boolean)
         _parent = parent
-        _baseURL = baseURL
         Me.downloadPath = downloadPath
         _resumeNextOnCompletion = resumeNextOnCompletion
         Me.retries = retries
-        _debugmode = debugmode
     End Sub
 
     ''' <summary>
