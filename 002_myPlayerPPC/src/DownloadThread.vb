@@ -49,6 +49,7 @@ Friend Class DownloadThread
                 Loop
                 Dim bytes As Long = _episodes.bytesOnDisk(ep)
                 If ep.status = "download" Then ep.status = ""
+                If stopping() Then Exit Do
                 report(ep, bytes)
                 If bytes = ep.size Then _episodes.downloadComplete()
             End If
@@ -120,12 +121,12 @@ Friend Class DownloadThread
                 If count <= 0 Then Exit Do
                 output.Write(buffer, 0, count)
                 offset += count
+                If ep.status <> "download" Or stopping() Then Exit Sub
                 ' Progress is shown every 64 KB.
                 If offset - reported >= 65536 Then
                     reported = offset
                     report(ep, offset)
                 End If
-                If ep.status <> "download" Or stopping() Then Exit Sub
             Loop
         Finally
             If output IsNot Nothing Then output.Close()

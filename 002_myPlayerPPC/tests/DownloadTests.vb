@@ -117,7 +117,7 @@ Public Class DownloadTests
 
         File.Delete("player.log")
         CType(library.Controls("view_button"), Button).PerformClick()
-        WaitFor(Function() File.Exists("player.log"))
+        WaitFor(Function() File.Exists("player.log") AndAlso File.ReadAllText("player.log") <> "")
         Assert.Contains("Short Stories - The Long Night.mp4", File.ReadAllText("player.log"))
 
         list.SelectedIndex = 1
