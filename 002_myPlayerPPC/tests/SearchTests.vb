@@ -2,16 +2,16 @@ Public Class SearchTests
     Private Const ResultsPage As String = "http://203.0.113.10/content.aspx?channel=iplayer&category=search_"
 
     ''' <summary>
-    ''' J9 on an iPlayer page (the results page of an earlier search): a word typed in the Find box
-    ''' and a tap on the Search button list the two catalogue programmes whose titles hold it and
-    ''' add the word to searches.txt; a word no programme holds lists no row and adds nothing.
+    ''' J9 on the iPlayer start page: a word typed in the Find box and a tap on the Search button
+    ''' list the two catalogue programmes whose titles hold it and add the word to searches.txt; a
+    ''' word no programme holds lists no row and adds nothing.
     ''' </summary>
     <Fact>
     Public Sub FindBoxListsMatchingProgrammes()
         File.Delete("searches.txt")
         Dim form As New myPlayerPPC.myPlayerPPC
         Try
-            Start(form, ResultsPage & "coastguard")
+            Start(form, form.urlBBCiPlayer)
 
             Search(form, "harbour")
             Assert.Equal(ResultsPage & "harbour&ver=2.300&platform=WinMobile", StartTests.Field(form, "_baseURL"))
@@ -38,7 +38,8 @@ Public Class SearchTests
     Public Sub InfoIconShowsCatalogueDetails()
         Dim form As New myPlayerPPC.myPlayerPPC
         Try
-            Start(form, ResultsPage & "winter")
+            Start(form, form.urlBBCiPlayer)
+            Search(form, "winter")
             Dim panel As Panel = StartTests.Field(form, "_mypanel")
             Dim icon As PictureBox = panel.Controls.OfType(Of PictureBox).First(Function(p) p.Width = p.Height And p.Tag IsNot Nothing)
             Tap(form, icon)
@@ -61,6 +62,7 @@ Public Class SearchTests
         Finally
             form.Close()
             form.Dispose()
+            File.Delete("searches.txt")
         End Try
     End Sub
 
