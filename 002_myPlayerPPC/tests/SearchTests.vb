@@ -94,7 +94,8 @@ Public Class SearchTests
 
     ''' <summary>
     ''' updateSearchHistory: a new query is appended to searches.txt below the lines already there;
-    ''' one already in the history, or a Spotify search ("[sp]" added) of it, is kept apart.
+    ''' one already in the history is not written again, and a Spotify search of it is kept apart
+    ''' with "[sp]" added.
     ''' </summary>
     <Fact>
     Public Sub SearchHistoryFile()
