@@ -2,8 +2,8 @@
 ' server's iPlayer pages link to, rendered from the catalogue's BBC programmes: tv/highlights
 ' (newest TV episodes), tv/mostpopular, categories/<category> and categories/<category>/radio (the
 ' category's episodes, then links to its programmes) and list/<programme> (its episodes). Each
-' list shows PageSize rows a page, ?page=N, with Previous and Next links; pages that do not exist
-' are 404.
+' list shows PageSize rows a page, ?page=N, with Previous and Next links beside the heading; pages
+' that do not exist are 404.
 Friend Module Bbc
     Friend Const PageSize As Integer = 4
 
@@ -41,17 +41,14 @@ Friend Module Bbc
         Dim lines As New List(Of String)
         lines.Add("<div class=""header""><img class=""logo"" src=""" & Images.Url("logo", "iplayer") & """ /></div>")
         lines.Add("<h2>" & If(episodes.Count = 0, "No episodes available", heading) & "</h2>")
-        lines.AddRange(episodes.Skip((number - 1) * PageSize).Take(PageSize).Select(Function(e) CatchUp.IPlayerRow(e)))
         Dim paging As New List(Of String)
         If number > 1 Then paging.Add("<a href=""" & req.Path & "?page=" & (number - 1) & """>Previous</a>")
         If number < pages Then paging.Add("<a href=""" & req.Path & "?page=" & (number + 1) & """>Next</a>")
         If paging.Count > 0 Then lines.Add("<p class=""paging"">" & String.Join(" | ", paging) & "</p>")
-        If programmes.Count > 0 Then
-            lines.Add("<h2>Programmes</h2>")
-            For Each programme As XElement In programmes
-                lines.Add("<a href=""/mobile/iplayer/list/" & Catalogue.Attr(programme, "id") & """>" & Catalogue.Attr(programme, "title") & "</a>")
-            Next
-        End If
+        lines.AddRange(episodes.Skip((number - 1) * PageSize).Take(PageSize).Select(Function(e) CatchUp.IPlayerRow(e)))
+        For Each programme As XElement In programmes
+            lines.Add("<a href=""/mobile/iplayer/list/" & Catalogue.Attr(programme, "id") & """>" & Catalogue.Attr(programme, "title") & "</a>")
+        Next
         lines.Add("<p>&copy; BBC</p>")
         Return New Answer("<html><body>" & vbLf & String.Join(vbLf, lines) & vbLf & "</body></html>" & vbLf)
     End Function
