@@ -14,7 +14,8 @@ Friend Module Program
         New Route("203.0.113.10/content.aspx?channel=hdtv", AddressOf Content.DigitalTV),
         New Route("*/images/", AddressOf Images.Picture),
         New Route("*/auth/appauth.aspx", AddressOf Licence.Check),
-        New Route("stub.control/credit", AddressOf TestControl.SetCredit)
+        New Route("stub.control/credit", AddressOf TestControl.SetCredit),
+        New Route("www.player-site.example/myPlayer/", AddressOf Site.Page)
     }
 
     Sub Main(ByVal args As String())
