@@ -1,0 +1,222 @@
+''' <summary>
+''' About and update (J17), Help (J18), Upgrade with a registration key (J19) and Exit (J22),
+''' through the form as Main runs it, against the stand-in server behind http_proxy: its update file
+''' names a newer release, its licence service refuses every key and names the release's
+''' notification page. The stand-in browser records what it is asked to open in browser.log.
+''' </summary>
+Public Class AboutTests
+    Implements IDisposable
+
+    Private ReadOnly _release As XElement = XElement.Load(StartTests.Catalogue).Element("release")
+    Private ReadOnly _options As String = If(File.Exists("options.ini"), File.ReadAllText("options.ini"), Nothing)
+
+    Public Sub New()
+        File.Delete("notesread.ini")
+        File.Delete("browser.log")
+    End Sub
+
+    ''' <summary>Leaves the working folder as the test found it for the tests after it.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        File.Delete("notesread.ini")
+        File.Delete("myPlayer.cab")
+        If _options Is Nothing Then File.Delete("options.ini") Else File.WriteAllText("options.ini", _options)
+    End Sub
+
+    <Fact>
+    Public Sub AboutShowsNotificationAndDownloadsNewerVersion()
+        Dim form As myPlayerPPC.myPlayerPPC = Started()
+        Try
+            Click(form, "About")
+            Dim about As Control = StartTests.Field(form, "_infoPanel")
+            Assert.Contains(Controls(about).OfType(Of TextBox), Function(t) t.Text = _release.Element("notification").Value)
+
+            ' "Do not show this message again" keeps the page's address in notesread.ini.
+            Dim check As CheckBox = Controls(about).OfType(Of CheckBox).Single()
+            Assert.Equal("check_notification", check.Name)
+            OnClick(check)
+            Assert.Contains("notification.aspx?id=" & _release.@version & "|", File.ReadAllText("notesread.ini"))
+
+            Controls(about).OfType(Of Button).Single(Function(b) b.Text = "Download myPlayer " & _release.@version).PerformClick()
+            Assert.Equal(CLng(XElement.Load(StartTests.Catalogue).Element("site").@cabsize), New FileInfo("myPlayer.cab").Length)
+            Assert.Equal({"myPlayer.cab"}, Browsed())
+            Assert.True(form.IsDisposed)
+        Finally
+            form.Dispose()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A notification already read (notesread.ini) is not shown again; About then offers the
+    ''' automatic update check, whose box is saved to options.ini.
+    ''' </summary>
+    <Fact>
+    Public Sub NotificationReadIsNotShownAgain()
+        File.WriteAllText("notesread.ini", "http://www.player-site.example/myPlayer/notification.aspx?id=" & _release.@version & "|")
+        Dim form As myPlayerPPC.myPlayerPPC = Started()
+        Try
+            Assert.Equal("", StartTests.Field(form, "_notificationURL"))
+            Click(form, "About")
+            Dim check As CheckBox = Controls(StartTests.Field(form, "_infoPanel")).OfType(Of CheckBox).Single()
+            Assert.Equal("check_update", check.Name)
+            Assert.True(check.Checked)
+            OnClick(check)
+            Assert.Contains("autoupdate=False", File.ReadAllText("options.ini"))
+        Finally
+            form.Close()
+            form.Dispose()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Versions compare as the update file spells them: with the running version the latest,
+    ''' About offers no download but links to the web site, in the browser.
+    ''' </summary>
+    <Fact>
+    Public Sub AboutWithLatestVersionLinksToWebSite()
+        File.WriteAllText("notesread.ini", "http://www.player-site.example/myPlayer/notification.aspx?id=" & _release.@version & "|")
+        Dim form As myPlayerPPC.myPlayerPPC = Started()
+        Try
+            form.GetType().GetField("_latestVersion", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(form, "2.300")
+            Click(form, "About")
+            Dim about As Control = StartTests.Field(form, "_infoPanel")
+            Assert.Empty(Controls(about).OfType(Of Button))
+            Controls(about).OfType(Of TextBox).Single(Function(t) t.Tag IsNot Nothing).Focus()
+            Assert.Equal({"http://www.landarix.example/myPlayer"}, Browsed())
+        Finally
+            form.Close()
+            form.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub HelpOpensSupportPage()
+        Dim form As myPlayerPPC.myPlayerPPC = Started()
+        Try
+            Click(form, "Help")
+            Assert.Equal({"http://www.player-site.example/myPlayer/support.aspx?app=myPlayer&ver=2.300"}, Browsed())
+        Finally
+            form.Close()
+            form.Dispose()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The licence service refuses the key: the program says so and stays Lite. An empty key is
+    ''' sent as it is and draws no message. The paste icon and the upgrade page link work.
+    ''' </summary>
+    <Fact>
+    Public Sub UpgradeKeyIsRefusedAndProgramStaysLite()
+        Dim form As myPlayerPPC.myPlayerPPC = Started()
+        Try
+            Click(form, "Upgrade")
+            Dim upgrade As Panel = StartTests.Field(form, "_optionsPanel")
+            Assert.Equal("Upgrade", upgrade.Name)
+            Dim key As TextBox = Controls(upgrade).OfType(Of TextBox).Single(Function(t) t.Name = "upgrade_key")
+
+            key.Text = ""
+            Click(form, "Save")
+            Assert.Equal("", StartTests.Field(form, "_regKeyStatus"))
+            Assert.DoesNotContain(Controls(form), Function(c) c.Text = "Invalid Registration Key")
+
+            key.Text = "ABCD 1234 EFGH"
+            Dim paste As PictureBox = Controls(upgrade).OfType(Of PictureBox).Single()
+            OnClick(paste)
+            Click(form, "Save")
+            Assert.Equal("unknown_regkey", StartTests.Field(form, "_regKeyStatus"))
+            Assert.Equal("Invalid Registration Key", Controls(StartTests.Field(form, "_infoPanel")).Single(Function(c) c.Name = "title_label").Text)
+            Assert.Equal("Lite", StartTests.Field(form, "_applicationType"))
+            Assert.Equal("myPlayer Lite", form.Text)
+
+            Controls(upgrade).OfType(Of TextBox).Single(Function(t) t.Tag IsNot Nothing).Focus()
+            Assert.Equal({"http://www.upgrades.example/myPlayer/upgrade.aspx"}, Browsed())
+        Finally
+            form.Close()
+            form.Dispose()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The licence answer as logExecution reads it: a key given is unknown, the edition Lite, the
+    ''' country and the notification page from the service; without a key there is nothing unknown.
+    ''' </summary>
+    <Fact>
+    Public Sub LicenceAnswerIsRead()
+        Using form As New myPlayerPPC.myPlayerPPC
+            Dim options As myPlayerPPC.optionSettings = StartTests.Field(form, "_options")
+            options.registrationKey = "ABCD1234"
+            form.logExecution()
+            Assert.Equal("unknown_regkey", StartTests.Field(form, "_regKeyStatus"))
+            Assert.Equal("Lite", StartTests.Field(form, "_applicationType"))
+            Assert.Equal(XElement.Load(StartTests.Catalogue).Element("site").@country, StartTests.Field(form, "_IPCountry"))
+            Assert.Equal("http://www.player-site.example/myPlayer/notification.aspx?id=" & _release.@version, StartTests.Field(form, "_notificationURL"))
+            options.registrationKey = ""
+            form.logExecution()
+            Assert.Equal("", StartTests.Field(form, "_regKeyStatus"))
+        End Using
+    End Sub
+
+    ''' <summary>Exit closes the program: its workers told to stop, the .mps buffers removed.</summary>
+    <Fact>
+    Public Sub ExitClosesAndRemovesBuffers()
+        Dim form As myPlayerPPC.myPlayerPPC = Started()
+        Try
+            Dim folder As String = CType(StartTests.Field(form, "_options"), myPlayerPPC.optionSettings).downloadPath
+            Directory.CreateDirectory(folder)
+            File.WriteAllText(Path.Combine(folder, "BBC1.mps"), "x")
+            File.WriteAllText(Path.Combine(folder, "keep.mp4"), "x")
+            Click(form, "Exit")
+            Assert.True(form.IsDisposed)
+            Assert.True(CType(StartTests.Field(form, "lThread"), myPlayerPPC.LoadingThread).terminate)
+            Assert.False(File.Exists(Path.Combine(folder, "BBC1.mps")))
+            Assert.True(File.Exists(Path.Combine(folder, "keep.mp4")))
+            File.Delete(Path.Combine(folder, "keep.mp4"))
+        Finally
+            form.Dispose()
+        End Try
+    End Sub
+
+    ''' <summary>The form shown and its first page loaded (the splash gone), as Main starts it.</summary>
+    Private Shared Function Started() As myPlayerPPC.myPlayerPPC
+        Dim form As New myPlayerPPC.myPlayerPPC
+        form.Show()
+        Dim splash As PictureBox = StartTests.Field(form, "_splashScreen")
+        Dim deadline As DateTime = DateTime.Now.AddSeconds(30)
+        Do While splash.Visible And DateTime.Now < deadline
+            Application.DoEvents()
+            Thread.Sleep(10)
+        Loop
+        Return form
+    End Function
+
+    ''' <summary>Clicks the menu item with this text, wherever it sits in the form's menu.</summary>
+    Private Shared Sub Click(ByVal form As Form, ByVal text As String)
+        Dim items As New List(Of MenuItem)(form.Menu.MenuItems.Cast(Of MenuItem))
+        Dim i As Integer = 0
+        Do While items(i).Text <> text
+            items.AddRange(items(i).MenuItems.Cast(Of MenuItem))
+            i += 1
+        Loop
+        items(i).PerformClick()
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>A control's click as a tap gives it (a check box toggles first).</summary>
+    Private Shared Sub OnClick(ByVal target As Control)
+        GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, New Object() {EventArgs.Empty})
+    End Sub
+
+    ''' <summary>Every control inside this one, at any depth.</summary>
+    Private Shared Function Controls(ByVal parent As Control) As IEnumerable(Of Control)
+        Return parent.Controls.Cast(Of Control).SelectMany(Function(c) {c}.Concat(Controls(c)))
+    End Function
+
+    ''' <summary>What the stand-in browser was asked to open, waiting a little for it to start.</summary>
+    Private Shared Function Browsed() As String()
+        Dim deadline As DateTime = DateTime.Now.AddSeconds(10)
+        Do Until File.Exists("browser.log") Or DateTime.Now > deadline
+            Thread.Sleep(50)
+        Loop
+        If Not File.Exists("browser.log") Then Return New String() {}
+        Return File.ReadAllLines("browser.log")
+    End Function
+End Class
