@@ -124,7 +124,12 @@ Public Class AboutTests
     Public Sub UpgradeKeyIsRefusedAndProgramStaysLite()
         Dim form As myPlayerPPC.myPlayerPPC = Started()
         Try
-            Click(form, "Upgrade")
+            ' Lite offers Upgrade in the menu and as the advert atop the page: a tap closes the
+            ' About the start showed, the next, on the advert, opens the upgrade panel.
+            Assert.Contains(Items(form.Menu), Function(m) m.Text = "Upgrade")
+            Tap(form, 1, 1)
+            Dim advert As TextBox = Controls(StartTests.Field(form, "_mypanel")).OfType(Of TextBox).First(Function(t) CStr(t.Tag).StartsWith("[advert]-"))
+            Tap(form, advert.Left + 2, advert.Top + 2 - CInt(StartTests.Field(form, "_slidingY")))
             Dim upgrade As Panel = StartTests.Field(form, "_optionsPanel")
             Assert.Equal("Upgrade", upgrade.Name)
             Dim key As TextBox = Controls(upgrade).OfType(Of TextBox).Single(Function(t) t.Name = "upgrade_key")
@@ -216,13 +221,20 @@ Public Class AboutTests
 
     ''' <summary>Clicks the menu item with this text, wherever it sits in the form's menu.</summary>
     Private Shared Sub Click(ByVal form As Form, ByVal text As String)
-        Dim items As New List(Of MenuItem)(form.Menu.MenuItems.Cast(Of MenuItem))
-        Dim i As Integer = 0
-        Do While items(i).Text <> text
-            items.AddRange(items(i).MenuItems.Cast(Of MenuItem))
-            i += 1
-        Loop
-        items(i).PerformClick()
+        Items(form.Menu).First(Function(m) m.Text = text).PerformClick()
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>Every menu item below this menu, at any depth.</summary>
+    Private Shared Function Items(ByVal menu As Menu) As IEnumerable(Of MenuItem)
+        Return menu.MenuItems.Cast(Of MenuItem).SelectMany(Function(m) {m}.Concat(Items(m)))
+    End Function
+
+    ''' <summary>A tap on the form at x, y: pressed and released there.</summary>
+    Private Shared Sub Tap(ByVal form As Form, ByVal x As Integer, ByVal y As Integer)
+        Dim e As New MouseEventArgs(MouseButtons.Left, 1, x, y, 0)
+        GetType(Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, New Object() {e})
+        GetType(Control).GetMethod("OnMouseUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, New Object() {e})
         Application.DoEvents()
     End Sub
 
