@@ -34,9 +34,27 @@ Public Class PlayTests
         Return condition()
     End Function
 
+    ''' <summary>Opens a page through the menu (e.g. "View", "TV Streams", "Favourites").</summary>
+    Private Shared Sub ClickMenu(ByVal form As myPlayerPPC.myPlayerPPC, ByVal ParamArray path As String())
+        Dim items As Menu.MenuItemCollection = form.Menu.MenuItems
+        Dim found As MenuItem = Nothing
+        For Each text As String In path
+            found = items.Cast(Of MenuItem).First(Function(m) m.Text = text)
+            items = found.MenuItems
+        Next
+        found.PerformClick()
+        Dim loading As Panel = StartTests.Field(form, "_loadingPanel")
+        WaitFor(Function() Not loading.Visible, 10)
+    End Sub
+
     ''' <summary>Taps a row: a thumbnail tagged tag on the page baseURL, through clickEpisode.</summary>
     Private Shared Sub Tap(ByVal form As myPlayerPPC.myPlayerPPC, ByVal baseURL As String, ByVal tag As String)
         GetType(myPlayerPPC.myPlayerPPC).GetField("_baseURL", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(form, baseURL)
+        Tap(form, tag)
+    End Sub
+
+    ''' <summary>Taps a row of the current page: a thumbnail tagged tag, through clickEpisode.</summary>
+    Private Shared Sub Tap(ByVal form As myPlayerPPC.myPlayerPPC, ByVal tag As String)
         Call Run(form, "clickEpisode", New PictureBox With {.Tag = tag, .Width = 20}, EventArgs.Empty)
     End Sub
 
@@ -83,8 +101,9 @@ Public Class PlayTests
         Try
             Dim options As myPlayerPPC.optionSettings = StartTests.Field(form, "_options")
             options.tv_cmdlineArgs = "-fullscreen %link%"
-            Dim link As String = "mms://live1.wm.skynews.servecast.net/skynews_wmlz_live300k"
-            Assert.Equal("-fullscreen " & link, NextPlayed(form, Sub() Tap(form, form.urlLiveTV, link), 10))
+            ClickMenu(form, "View", "TV Streams", "Favourites")
+            Dim link As String = CType(CType(StartTests.Field(form, "_customLiveTVChannels"), ArrayList)(0), myPlayerPPC.addChannel).stream
+            Assert.Equal("-fullscreen " & link, NextPlayed(form, Sub() Tap(form, link), 10))
         Finally
             form.Close()
         End Try
@@ -94,7 +113,8 @@ Public Class PlayTests
     Public Sub RadioSdpRowPlaysTheStreamItsDescriptionNames()
         Dim form As myPlayerPPC.myPlayerPPC = OpenForm()
         Try
-            Assert.Equal("rtsp://mediaweb.musicradio.com/classicfm.3gp", NextPlayed(form, Sub() Tap(form, form.urlLiveRadio, "http://mediaweb.musicradio.com/classicfm.sdp"), 10))
+            ClickMenu(form, "View", "Radio Streams", "Favourites")
+            Assert.Equal("rtsp://mediaweb.musicradio.com/classicfm.3gp", NextPlayed(form, Sub() Tap(form, "http://mediaweb.musicradio.com/classicfm.sdp"), 10))
         Finally
             form.Close()
         End Try
