@@ -25,7 +25,15 @@ Friend Module Program
         New Route("203.0.113.10/content.aspx?channel=sbs", AddressOf CatchUp.Service),
         New Route("203.0.113.10/content.aspx?channel=premleague", AddressOf CatchUp.Service),
         New Route("203.0.113.10/content.aspx?channel=highlights", AddressOf CatchUp.Service),
-        New Route("www.bbc.co.uk/mobile/iplayer/", AddressOf Bbc.Page)
+        New Route("www.bbc.co.uk/mobile/iplayer/", AddressOf Bbc.Page),
+        New Route("www.player-site.example/myPlayer/", AddressOf Site.Page),
+        New Route("203.0.113.10/content.aspx?streamsize", AddressOf Streaming.StreamSize),
+        New Route("*/comm/appcomm.aspx", AddressOf Streaming.Comm),
+        New Route("203.0.113.10/php/stream.php", AddressOf Streaming.Stream),
+        New Route("medialocator.itv.com/", AddressOf Streaming.MediaLocator),
+        New Route("mediaweb.musicradio.com/", AddressOf Streaming.Radio),
+        New Route("m.tvcatchup.com/", AddressOf TVSite.Site),
+        New Route("84.234.16.45/live/", AddressOf TVSite.Live)
     }
 
     Sub Main(ByVal args As String())
