@@ -36,7 +36,8 @@ Friend Module Content
 
     ''' <summary>
     ''' The Digital TV page: one row per channel with dtv="true", tagged "[live]-ID_NUMBER", or
-    ''' "[live]-ID_off" while it is not broadcasting. Requests with a category are other pages.
+    ''' "[live]-ID_off" while it is not broadcasting, then the featured Spotify artists
+    ''' (Spotify.Featured). Requests with a category are other pages.
     ''' </summary>
     Friend Function DigitalTV(ByVal req As Request) As Answer
         If req.Param("category") <> "" Then Return Nothing
@@ -47,6 +48,7 @@ Friend Module Content
             If Catalogue.Attr(channel, "available") = "false" Then tag = "[live]-" & Catalogue.Attr(channel, "id") & "_off"
             rows.Add(Row(tag, Images.Url("channel", Catalogue.Attr(channel, "id")), Catalogue.Attr(channel, "name"), Catalogue.Attr(channel, "info")))
         Next
+        rows.AddRange(Spotify.Featured())
         Return New Answer(Page(Images.Url("logo", "hdtv"), rows))
     End Function
 End Module

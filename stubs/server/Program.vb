@@ -21,7 +21,11 @@ Friend Module Program
         New Route("medialocator.itv.com/", AddressOf Streaming.MediaLocator),
         New Route("mediaweb.musicradio.com/", AddressOf Streaming.Radio),
         New Route("m.tvcatchup.com/", AddressOf TVSite.Site),
-        New Route("84.234.16.45/live/", AddressOf TVSite.Live)
+        New Route("84.234.16.45/live/", AddressOf TVSite.Live),
+        New Route("203.0.113.10/content.aspx?channel=spotify", AddressOf Spotify.Page),
+        New Route("203.0.113.10/content.aspx?playlist", AddressOf Spotify.CachedList),
+        New Route("203.0.113.10/php/stream.php?msg", AddressOf Spotify.Stream),
+        New Route("*/comm/appcomm.aspx?msg", AddressOf Spotify.Comm)
     }
 
     Sub Main(ByVal args As String())
