@@ -234,9 +234,11 @@ endOfAttempt:
                 RaiseEvent InfoMessage(Me, "Unable to write play list to the device. An error occurred.", "Play List Error")
                 Return myPlaylist
             End If
-            Dim playlistName As String = "Playlists\"
+            ' The folder with the separator of the system it runs on ("\" on the device), as Mono
+            ' maps no "\" in the folder and attribute calls below.
+            Dim playlistName As String = "Playlists" & Path.DirectorySeparatorChar
             If plsname.StartsWith("album_") Then
-                playlistName = "Albums\"
+                playlistName = "Albums" & Path.DirectorySeparatorChar
             End If
             If plshtml.IndexOf("<!DOCTYPE") > -1 Then
                 plshtml = plshtml.Substring(0, plshtml.IndexOf("<!DOCTYPE"))

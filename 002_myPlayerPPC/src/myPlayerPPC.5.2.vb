@@ -358,9 +358,10 @@ Partial Public Class myPlayerPPC
     End Sub
 
     Private Sub clickEpisodeFromInfoPanel(ByVal sender As Object, ByVal e As System.EventArgs)
-        ' Clear info panel
+        ' Clear info panel: taken off the form, not disposed, as the link clicked sits on it and
+        ' Mono's LinkLabel redraws itself once its Click handlers are done.
         If _infoPanel IsNot Nothing Then
-            _infoPanel.Dispose()
+            Controls.Remove(_infoPanel)
             _infoPanel = Nothing
             Application.DoEvents()
         End If
@@ -368,9 +369,10 @@ Partial Public Class myPlayerPPC
     End Sub
 
     Private Sub navigateFromInfoPanel(ByVal sender As Object, ByVal e As System.EventArgs)
-        ' Clear info panel
+        ' Clear info panel: taken off the form, not disposed, as the link clicked sits on it and
+        ' Mono's LinkLabel redraws itself once its Click handlers are done.
         If _infoPanel IsNot Nothing Then
-            _infoPanel.Dispose()
+            Controls.Remove(_infoPanel)
             _infoPanel = Nothing
             Application.DoEvents()
         End If

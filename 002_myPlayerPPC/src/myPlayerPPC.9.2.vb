@@ -761,15 +761,15 @@ Partial Public Class myPlayerPPC
             ' draw menu
             _optionsPanel = New Panel()
 
-            ' If the Spotify page is already shown, its links are patched in place instead of
-            ' reloaded. Everything from "&max=" onward is replaced, so "...&max=10&user=a&pwd=x"
-            ' becomes "...&max=15&user=a&pwd=" plus the encryptParam result.
+            ' If the Spotify page is already shown, its links (link labels and the navigation
+            ' icons) are patched in place instead of reloaded. Everything from "&max=" onward is
+            ' replaced, so "...&max=10&user=a&pwd=x" becomes "...&max=15&user=a&pwd=" plus the
+            ' encryptParam result.
             If _baseURL = urlSpotify Then
                 For Each c As Control In mypanel.Controls
-                    If TypeOf c Is LinkLabel Then
-                        Dim ln As LinkLabel = CType(c, LinkLabel)
-                        If Not ln.Tag Is Nothing AndAlso ln.Tag.ToString.IndexOf("&max=") > -1 Then
-                            ln.Tag = ln.Tag.ToString.Substring(0, ln.Tag.ToString.IndexOf("&max=")) & "&max=" & _options.maxSpotifyResults & "&user=" & _options.spotifyUser & "&pwd=" & encryptParam(_options.spotifyPwd)
+                    If TypeOf c Is LinkLabel Or c.Name.StartsWith("navicon_") Then
+                        If Not c.Tag Is Nothing AndAlso c.Tag.ToString.IndexOf("&max=") > -1 Then
+                            c.Tag = c.Tag.ToString.Substring(0, c.Tag.ToString.IndexOf("&max=")) & "&max=" & _options.maxSpotifyResults & "&user=" & _options.spotifyUser & "&pwd=" & encryptParam(_options.spotifyPwd)
                         End If
                     End If
                 Next
