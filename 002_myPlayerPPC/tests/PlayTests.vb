@@ -3,6 +3,22 @@
 ''' the stand-in player (stubs/player) holding the link, or on the program's notice.
 ''' </summary>
 Public Class PlayTests
+    Implements IDisposable
+
+    Private ReadOnly _oldDir As String = Environment.CurrentDirectory
+    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "playtests-" & Guid.NewGuid().ToString("N"))
+
+    ''' <summary>Each test runs in a working folder of its own (options.ini, player.log, Downloads).</summary>
+    Public Sub New()
+        Directory.CreateDirectory(_dir)
+        Environment.CurrentDirectory = _dir
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Environment.CurrentDirectory = _oldDir
+        Try : Directory.Delete(_dir, True) : Catch : End Try
+    End Sub
+
     Private Shared ReadOnly Root As String = Path.Combine(Path.GetDirectoryName(GetType(PlayTests).Assembly.Location), "..", "..", "..", "..", "..")
     Private Shared ReadOnly Player As String = Path.GetFullPath(Path.Combine(Root, "stubs", "player", "bin", "Debug", "net48", "CorePlayer.exe"))
 
@@ -34,9 +50,27 @@ Public Class PlayTests
         Return condition()
     End Function
 
+    ''' <summary>Opens a page through the menu (e.g. "View", "TV Streams", "Favourites").</summary>
+    Private Shared Sub ClickMenu(ByVal form As myPlayerPPC.myPlayerPPC, ByVal ParamArray path As String())
+        Dim items As Menu.MenuItemCollection = form.Menu.MenuItems
+        Dim found As MenuItem = Nothing
+        For Each text As String In path
+            found = items.Cast(Of MenuItem).First(Function(m) m.Text = text)
+            items = found.MenuItems
+        Next
+        found.PerformClick()
+        Dim loading As Panel = StartTests.Field(form, "_loadingPanel")
+        WaitFor(Function() Not loading.Visible, 10)
+    End Sub
+
     ''' <summary>Taps a row: a thumbnail tagged tag on the page baseURL, through clickEpisode.</summary>
     Private Shared Sub Tap(ByVal form As myPlayerPPC.myPlayerPPC, ByVal baseURL As String, ByVal tag As String)
         GetType(myPlayerPPC.myPlayerPPC).GetField("_baseURL", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(form, baseURL)
+        Tap(form, tag)
+    End Sub
+
+    ''' <summary>Taps a row of the current page: a thumbnail tagged tag, through clickEpisode.</summary>
+    Private Shared Sub Tap(ByVal form As myPlayerPPC.myPlayerPPC, ByVal tag As String)
         Call Run(form, "clickEpisode", New PictureBox With {.Tag = tag, .Width = 20}, EventArgs.Empty)
     End Sub
 
@@ -83,8 +117,9 @@ Public Class PlayTests
         Try
             Dim options As myPlayerPPC.optionSettings = StartTests.Field(form, "_options")
             options.tv_cmdlineArgs = "-fullscreen %link%"
-            Dim link As String = "mms://live1.wm.skynews.servecast.net/skynews_wmlz_live300k"
-            Assert.Equal("-fullscreen " & link, NextPlayed(form, Sub() Tap(form, form.urlLiveTV, link), 10))
+            ClickMenu(form, "View", "TV Streams", "Favourites")
+            Dim link As String = CType(CType(StartTests.Field(form, "_customLiveTVChannels"), ArrayList)(0), myPlayerPPC.addChannel).stream
+            Assert.Equal("-fullscreen " & link, NextPlayed(form, Sub() Tap(form, link), 10))
         Finally
             form.Close()
         End Try
@@ -94,7 +129,8 @@ Public Class PlayTests
     Public Sub RadioSdpRowPlaysTheStreamItsDescriptionNames()
         Dim form As myPlayerPPC.myPlayerPPC = OpenForm()
         Try
-            Assert.Equal("rtsp://mediaweb.musicradio.com/classicfm.3gp", NextPlayed(form, Sub() Tap(form, form.urlLiveRadio, "http://mediaweb.musicradio.com/classicfm.sdp"), 10))
+            ClickMenu(form, "View", "Radio Streams", "Favourites")
+            Assert.Equal("rtsp://mediaweb.musicradio.com/classicfm.3gp", NextPlayed(form, Sub() Tap(form, "http://mediaweb.musicradio.com/classicfm.sdp"), 10))
         Finally
             form.Close()
         End Try
