@@ -124,7 +124,7 @@ Friend Class LoadingThread
                 (line.IndexOf("href=""categories/") > -1 And (_baseURL.IndexOf(_parent.urlHighlights) > -1 Or _baseURL.IndexOf(_parent.urlPremLeague) > -1 Or _
                 _baseURL.IndexOf(_parent.urlITV) > -1 Or _baseURL.IndexOf(_parent.urlFourOnDemand) > -1 Or _baseURL.IndexOf(_parent.urlFiveOnDemand) > -1 Or _
                 _baseURL.IndexOf(_parent.urlMSNVideo) > -1 Or _baseURL.IndexOf(_parent.urlSBS) > -1 Or _baseURL.IndexOf(_parent.urlHulu) > -1 Or _
-                _baseURL.IndexOf(_parent.urlLiveHDTV) > -1 Or _baseURL.StartsWith("http://www.portal.example/"))) Then
+                _baseURL.IndexOf(_parent.urlLiveHDTV) > -1 Or _baseURL.StartsWith("http://www.todaypda.com/"))) Then
             Return False
         ElseIf line.IndexOf("<img src=") > -1 And (line.IndexOf("images/episode/") > -1 Or _
                 (line.IndexOf(".png") > -1 And line.IndexOf("bbc_iplayer.png") = -1 And live) Or _

@@ -136,7 +136,7 @@ Partial Public Class myPlayerPPC
                                                         clickInfo(ctrl, e)
                                                     End If
                                                 ElseIf ctrl.Height > 16 Then
-                                                    If tagText.StartsWith("http://www.mediaguide.example/") Then
+                                                    If tagText.StartsWith("http://www.todaypda.com/") Then
                                                         ' The frame sits 8*scaleY above the control,
                                                         ' corrected for scrolling. For example, Y=200,
                                                         ' scaleY=2 and _scrollOffset=50 give 200 - 16 - 50 =
@@ -176,7 +176,7 @@ Partial Public Class myPlayerPPC
                                         ' keep the two in step.
                                         If ctrl.Tag.ToString() = urlBBCiPlayer Then
                                             navigateBack(ctrl, e)
-                                        ElseIf _baseURL.StartsWith("http://www.mediaguide.example/en/stream/television_country_") Then
+                                        ElseIf _baseURL.StartsWith("http://www.todaypda.com/en/stream/television_country_") Then
                                             _selectionFrameSmall.Location = New Point(ctrl.Location.X - 2 * scaleX, ctrl.Location.Y - 8 * scaleY)
                                             processEpisode(ctrl.Tag.ToString())
                                         Else
@@ -195,7 +195,7 @@ Partial Public Class myPlayerPPC
                                             Application.DoEvents()
                                             If ctrl.Tag.ToString() = urlBBCiPlayer Then
                                                 navigateBack(ctrl, e)
-                                            ElseIf _baseURL.StartsWith("http://www.mediaguide.example/en/stream/television_country_") Then
+                                            ElseIf _baseURL.StartsWith("http://www.todaypda.com/en/stream/television_country_") Then
                                                 _selectionFrameSmall.Location = New Point(ctrl.Location.X - 2 * scaleX, ctrl.Location.Y - 8 * scaleY)
                                                 processEpisode(ctrl.Tag.ToString())
                                             Else
@@ -481,7 +481,27 @@ Class InfoThread
     End Function
 
     ' Load Off-Line TV Guide...
+    ''' <summary>
+    ''' Fetches the TV guide's page of what is on now and hands it to the form as guide text
+    ''' (description "[tv_guide]"), where getProgInfo reads each channel's now and next from it. A
+    ''' guide that cannot be fetched leaves the now/next boxes blank; no error is shown.
+    ''' </summary>
     Private Sub loadTVGuide()
+        Dim reader As StreamReader = Nothing
+        Try
+            Dim request As HttpWebRequest = HttpWebRequest.Create("http://www.tiscali.co.uk/tv/")
+            Dim response As HttpWebResponse = request.GetResponse
+            reader = New StreamReader(response.GetResponseStream())
+            Dim html As String = reader.ReadToEnd()
+            reader.Close()
+            response.Close()
+            RaiseEvent ProcessInfo(Me, html, "", "", "", "[tv_guide]", "", "")
+        Catch ex As Exception
+        Finally
+            If reader IsNot Nothing Then
+                reader.Close()
+            End If
+        End Try
     End Sub
 
     Private Sub loadInfo()

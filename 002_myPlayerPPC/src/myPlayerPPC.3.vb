@@ -18,8 +18,26 @@ Partial Public Class myPlayerPPC
         End If
     End Sub
 
+    ''' <summary>
+    ''' Fills the now and next boxes of the live TV page from the TV guide: getProgInfo, given the
+    ''' boxes' Name, returns "now|next". In the kinetic view the list's copy of each box is
+    ''' redrawn as well.
+    ''' </summary>
     Private Sub updateNowNext()
-
+        Try
+            For i As Integer = 0 To _customNow.Count - 1
+                Dim progInfo As String = getProgInfo(CType(_customNow(i), TextBox).Name)
+                CType(_customNow(i), TextBox).Text = progInfo.Substring(0, progInfo.IndexOf("|"))
+                CType(_customNext(i), TextBox).Text = progInfo.Substring(progInfo.IndexOf("|") + 1)
+                If _options.touchFlo Then
+                    klist.updateTextBox(_customNow(i))
+                    klist.updateTextBox(_customNext(i))
+                End If
+            Next
+            Me.Invalidate()
+        Catch ex As Exception
+            showError(ex.ToString)
+        End Try
     End Sub
 
     ''' <summary>

@@ -152,7 +152,7 @@ Partial Public Class myPlayerPPC
                     End If
                     imageCount = imageCount + 1
                 End If
-            ElseIf _baseURL.IndexOf(urlFourOnDemand) > -1 Or _baseURL.StartsWith(urlFiveOnDemand) Or _baseURL.StartsWith(urlMSNVideo) Or _baseURL.StartsWith(urlSBS) Or _baseURL.StartsWith(urlHulu) Or _baseURL.StartsWith(urlPremLeague) Or _baseURL.StartsWith("http://www.portal.example/") Or _baseURL.StartsWith(urlSpotify) Or (_baseURL.StartsWith(urlLiveHDTV) And _baseURL.IndexOf(urlLiveTV) = -1) Then
+            ElseIf _baseURL.IndexOf(urlFourOnDemand) > -1 Or _baseURL.StartsWith(urlFiveOnDemand) Or _baseURL.StartsWith(urlMSNVideo) Or _baseURL.StartsWith(urlSBS) Or _baseURL.StartsWith(urlHulu) Or _baseURL.StartsWith(urlPremLeague) Or _baseURL.StartsWith("http://www.todaypda.com/") Or _baseURL.StartsWith(urlSpotify) Or (_baseURL.StartsWith(urlLiveHDTV) And _baseURL.IndexOf(urlLiveTV) = -1) Then
                 If scaleX = 2 Then
                     If _baseURL.StartsWith(urlSpotify) Then
                         carouselImg.Size = New Size(360, 70)
@@ -655,9 +655,9 @@ Partial Public Class myPlayerPPC
                                         foundMoreLink = True
                                     End If
 
-                                    ' On portal pages a fixed "Add to Favourites" link is placed
+                                    ' On the TV index pages a fixed "Add to Favourites" link is placed
                                     ' near the top right.
-                                    If _baseURL.IndexOf("http://www.portal.example/") > -1 Then
+                                    If _baseURL.IndexOf("http://www.todaypda.com/") > -1 Then
                                         moreLinkShift = New LinkLabel
                                         moreLinkShift.Name = "add_favourite"
                                         moreLinkShift.Location = New Point(screenWidth - getScaledWidth(102), 13 * scaleY)
@@ -898,7 +898,7 @@ Partial Public Class myPlayerPPC
                     Or _baseURL.IndexOf(urlMSNVideo) > -1 _
                     Or _baseURL.IndexOf(urlSBS) > -1 _
                     Or _baseURL.IndexOf(urlHulu) > -1 _
-                    Or _baseURL.IndexOf(urlLiveHDTV) > -1 Or _baseURL.StartsWith("http://www.portal.example/")) Then
+                    Or _baseURL.IndexOf(urlLiveHDTV) > -1 Or _baseURL.StartsWith("http://www.todaypda.com/")) Then
 
                     ' VB's And binds tighter than Or. The base-URL condition above therefore
                     ' restricts only the plain "categories/" links; the two /mobile/iplayer/ link
@@ -927,9 +927,9 @@ Partial Public Class myPlayerPPC
                         If strArray(lineCount).IndexOf("/mobile/iplayer") > -1 Then
                             btn.Tag = "http://www.bbc.co.uk/mobile/iplayer/" + strArray(lineCount).Substring(strArray(lineCount).IndexOf("/iplayer/") + 9)
                         Else
-                            If _baseURL.StartsWith("http://www.portal.example/") Then
+                            If _baseURL.StartsWith("http://www.todaypda.com/") Then
                                 navURL = _baseURL
-                                ' Portal links replace the last path segment of the base URL.
+                                ' TV index links replace the last path segment of the base URL.
                                 ' Other services add the category as a query parameter.
                                 navURL = navURL.Substring(0, navURL.LastIndexOf("/"))
                                 btn.Tag = navURL + "/" + strArray(lineCount).Substring(strArray(lineCount).IndexOf("categories/") + 11)
@@ -961,7 +961,7 @@ Partial Public Class myPlayerPPC
                         If strArray(lineCount).IndexOf("/mobile/iplayer") > -1 Then
                             lnk.Tag = "http://www.bbc.co.uk/mobile/iplayer/" + strArray(lineCount).Substring(strArray(lineCount).IndexOf("/iplayer/") + 9)
                         Else
-                            If _baseURL.StartsWith("http://www.portal.example/") Then
+                            If _baseURL.StartsWith("http://www.todaypda.com/") Then
                                 navURL = _baseURL
                                 navURL = navURL.Substring(0, navURL.LastIndexOf("/"))
                                 lnk.Tag = navURL + "/" + strArray(lineCount).Substring(strArray(lineCount).IndexOf("categories/") + 11)

@@ -14,7 +14,11 @@ Friend Module Program
         New Route("203.0.113.10/content.aspx?channel=hdtv", AddressOf Content.DigitalTV),
         New Route("*/images/", AddressOf Images.Picture),
         New Route("*/auth/appauth.aspx", AddressOf Licence.Check),
-        New Route("stub.control/credit", AddressOf TestControl.SetCredit)
+        New Route("stub.control/credit", AddressOf TestControl.SetCredit),
+        New Route("203.0.113.10/content.aspx?channel=hdtv&category=LiveTV", AddressOf LivePages.LiveTV),
+        New Route("203.0.113.10/content.aspx?channel=radio", AddressOf LivePages.LiveRadio),
+        New Route("www.tiscali.co.uk/tv/", AddressOf LivePages.Guide),
+        New Route("www.todaypda.com/en/stream/", AddressOf TodayPda.Site)
     }
 
     Sub Main(ByVal args As String())
