@@ -1,16 +1,22 @@
 ' Stand-in for the live pages of the content server 203.0.113.10 and for the TV guide, rendered
-' from the catalogue. The Live TV page (content.aspx?channel=hdtv&category=LiveTV) and the Live
-' Radio page (content.aspx?channel=radio) are a header logo and the end marker: the program draws
-' their channel rows from its own lists (built-in channels, channels.txt, stations.txt). The TV
-' guide (www.tiscali.co.uk/tv/) shows what is on now and next on each catalogue channel with a
-' <listing>, in the shape getProgInfo reads.
+' from the catalogue. The Live TV page (content.aspx?channel=hdtv&category=LiveTV) is a header logo
+' and the end marker, where the program draws the channels of its own lists (built-in channels,
+' channels.txt); the Live Radio page (content.aspx?channel=radio) has a row for each of the
+' catalogue's <liveradio> stations before the end marker, where the program adds the built-in
+' stations and those of stations.txt. The TV guide (www.tiscali.co.uk/tv/) shows what is on now
+' and next on each catalogue channel with a <listing>, in the shape getProgInfo reads.
 Friend Module LivePages
     Friend Function LiveTV(ByVal req As Request) As Answer
         Return New Answer(Content.Page(Images.Url("logo", "livetv"), New String() {}))
     End Function
 
+    ''' <summary>The Live Radio page: a row for each of the content server's own stations.</summary>
     Friend Function LiveRadio(ByVal req As Request) As Answer
-        Return New Answer(Content.Page(Images.Url("logo", "liveradio"), New String() {}))
+        Dim rows As New List(Of String)
+        For Each station As XElement In Catalogue.Data.Element("liveradio").Elements("station")
+            rows.Add(Content.Row(Catalogue.Attr(station, "stream"), Images.Url("station", Catalogue.Attr(station, "id")), Catalogue.Attr(station, "name"), Catalogue.Attr(station, "info")))
+        Next
+        Return New Answer(Content.Page(Images.Url("logo", "liveradio"), rows))
     End Function
 
     ''' <summary>
