@@ -1,10 +1,24 @@
 ''' <summary>
 ''' Live TV favourites (J2), the global TV index (J4) and live radio (J5), opened through the View
-''' menu against the stand-in server; channels.txt and stations.txt are written in the working
-''' folder before the form starts and removed after.
+''' menu against the stand-in server, each in a working folder of its own, where channels.txt and
+''' stations.txt are written before the form starts.
 ''' </summary>
 Public Class LiveTests
+    Implements IDisposable
+
     Private Shared ReadOnly Catalogue As XElement = XElement.Load(StartTests.Catalogue)
+    Private ReadOnly _oldDir As String = Environment.CurrentDirectory
+    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "livetests-" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        Directory.CreateDirectory(_dir)
+        Environment.CurrentDirectory = _dir
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Environment.CurrentDirectory = _oldDir
+        Try : Directory.Delete(_dir, True) : Catch : End Try
+    End Sub
 
     ''' <summary>
     ''' channels.txt: a built-in channel with its info, then two channels without info (in another
@@ -39,7 +53,6 @@ Public Class LiveTests
             Assert.Equal(2, nowBoxes.Count)
         Finally
             form.Close()
-            File.Delete("channels.txt")
         End Try
     End Sub
 
@@ -77,7 +90,6 @@ Public Class LiveTests
             Assert.Contains(link, Tags(form))
         Finally
             form.Close()
-            File.Delete("channels.txt")
         End Try
     End Sub
 
@@ -103,7 +115,6 @@ Public Class LiveTests
             Assert.Contains("Late jazz", texts)
         Finally
             form.Close()
-            File.Delete("stations.txt")
         End Try
     End Sub
 
@@ -126,12 +137,13 @@ Public Class LiveTests
         End Try
     End Sub
 
-    ''' <summary>The form, shown and past its first page.</summary>
+    ''' <summary>The form, shown and past its first page, its first-run notice tapped away.</summary>
     Private Shared Function Open() As myPlayerPPC.myPlayerPPC
         Dim form As New myPlayerPPC.myPlayerPPC
         form.Show()
         Dim splash As PictureBox = StartTests.Field(form, "_splashScreen")
         WaitFor(Function() Not splash.Visible, 30)
+        If StartTests.Field(form, "_infoPanel") IsNot Nothing Then Run(form, "myPlayerPPC_MouseUp", form, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
         Return form
     End Function
 
