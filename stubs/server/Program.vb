@@ -37,7 +37,11 @@ Friend Module Program
         New Route("medialocator.itv.com/", AddressOf Streaming.MediaLocator),
         New Route("mediaweb.musicradio.com/", AddressOf Streaming.Radio),
         New Route("m.tvcatchup.com/", AddressOf TVSite.Site),
-        New Route("84.234.16.45/live/", AddressOf TVSite.Live)
+        New Route("84.234.16.45/live/", AddressOf TVSite.Live),
+        New Route("203.0.113.10/content.aspx?channel=hdtv&category=LiveTV", AddressOf LivePages.LiveTV),
+        New Route("203.0.113.10/content.aspx?channel=radio", AddressOf LivePages.LiveRadio),
+        New Route("www.tiscali.co.uk/tv/", AddressOf LivePages.Guide),
+        New Route("www.todaypda.com/en/stream/", AddressOf TodayPda.Site)
     }
 
     Sub Main(ByVal args As String())
