@@ -38,6 +38,10 @@ Friend Module Program
         New Route("mediaweb.musicradio.com/", AddressOf Streaming.Radio),
         New Route("m.tvcatchup.com/", AddressOf TVSite.Site),
         New Route("84.234.16.45/live/", AddressOf TVSite.Live),
+        New Route("203.0.113.10/content.aspx?channel=hdtv&category=LiveTV", AddressOf LivePages.LiveTV),
+        New Route("203.0.113.10/content.aspx?channel=radio", AddressOf LivePages.LiveRadio),
+        New Route("www.tiscali.co.uk/tv/", AddressOf LivePages.Guide),
+        New Route("www.todaypda.com/en/stream/", AddressOf TodayPda.Site),
         New Route("203.0.113.10/content.aspx?episode&download=true", AddressOf Downloads.DownloadURL),
         New Route("203.0.113.10/media/", AddressOf Downloads.MediaFile)
     }
