@@ -1,2 +1,0 @@
-Partial Public Class myPlayerPPC
-End Class
