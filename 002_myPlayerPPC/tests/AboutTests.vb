@@ -5,24 +5,16 @@
 ''' notification page. The stand-in browser records what it is asked to open in browser.log.
 ''' </summary>
 Public Class AboutTests
-    Implements IDisposable
+    Inherits TestPlace
 
     ''' <summary>Why the tests of what opens through the shell (the stand-in browser) are skipped.</summary>
     Private Const NoShell As String = "Mono 6.8 here never runs xdg-open for Process.Start of a URL or file (ShellExecute gives up after finding it)"
 
     Private ReadOnly _release As XElement = XElement.Load(StartTests.Catalogue).Element("release")
-    Private ReadOnly _options As String = If(File.Exists("options.ini"), File.ReadAllText("options.ini"), Nothing)
 
+    ''' <summary>A plain working folder: the notice unread, automatic updates on.</summary>
     Public Sub New()
-        File.Delete("notesread.ini")
-        File.Delete("browser.log")
-    End Sub
-
-    ''' <summary>Leaves the working folder as the test found it for the tests after it.</summary>
-    Public Sub Dispose() Implements IDisposable.Dispose
-        File.Delete("notesread.ini")
-        File.Delete("myPlayer.cab")
-        If _options Is Nothing Then File.Delete("options.ini") Else File.WriteAllText("options.ini", _options)
+        MyBase.New(plain:=True)
     End Sub
 
     <Fact>

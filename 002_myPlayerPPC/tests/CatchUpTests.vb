@@ -1,4 +1,6 @@
 Public Class CatchUpTests
+    Inherits TestPlace
+
     ''' <summary>
     ''' The catch-up job as a user starts it: with ITV Player as the default view, the start shows
     ''' every ITV episode of the catalogue with its title and subtitle; tapping a category shows
@@ -160,7 +162,7 @@ Public Class CatchUpTests
 
     ''' <summary>Starts the program with the given default view and waits for its first page.</summary>
     Private Shared Function Open(ByVal view As String) As myPlayerPPC.myPlayerPPC
-        File.WriteAllText("options.ini", "defaultview=" & view & vbCrLf)
+        File.AppendAllText("options.ini", "defaultview=" & view & vbCrLf)
         Dim form As New myPlayerPPC.myPlayerPPC
         form.Show()
         Dim splash As PictureBox = StartTests.Field(form, "_splashScreen")
@@ -171,7 +173,6 @@ Public Class CatchUpTests
     Private Shared Sub Close(ByVal form As myPlayerPPC.myPlayerPPC)
         form.Close()
         form.Dispose()
-        File.Delete("options.ini")
     End Sub
 
     Private Shared Sub WaitFor(ByVal done As Func(Of Boolean))

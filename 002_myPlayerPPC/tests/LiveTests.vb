@@ -4,21 +4,9 @@
 ''' stations.txt are written before the form starts.
 ''' </summary>
 Public Class LiveTests
-    Implements IDisposable
+    Inherits TestPlace
 
     Private Shared ReadOnly Catalogue As XElement = XElement.Load(StartTests.Catalogue)
-    Private ReadOnly _oldDir As String = Environment.CurrentDirectory
-    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "livetests-" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(_dir)
-        Environment.CurrentDirectory = _dir
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Environment.CurrentDirectory = _oldDir
-        Try : Directory.Delete(_dir, True) : Catch : End Try
-    End Sub
 
     ''' <summary>
     ''' channels.txt: a built-in channel with its info, then two channels without info (in another
@@ -137,13 +125,12 @@ Public Class LiveTests
         End Try
     End Sub
 
-    ''' <summary>The form, shown and past its first page, its first-run notice tapped away.</summary>
+    ''' <summary>The form, shown and past its first page.</summary>
     Private Shared Function Open() As myPlayerPPC.myPlayerPPC
         Dim form As New myPlayerPPC.myPlayerPPC
         form.Show()
         Dim splash As PictureBox = StartTests.Field(form, "_splashScreen")
         WaitFor(Function() Not splash.Visible, 30)
-        If StartTests.Field(form, "_infoPanel") IsNot Nothing Then Run(form, "myPlayerPPC_MouseUp", form, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
         Return form
     End Function
 

@@ -3,21 +3,7 @@
 ''' the stand-in player (stubs/player) holding the link, or on the program's notice.
 ''' </summary>
 Public Class PlayTests
-    Implements IDisposable
-
-    Private ReadOnly _oldDir As String = Environment.CurrentDirectory
-    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "playtests-" & Guid.NewGuid().ToString("N"))
-
-    ''' <summary>Each test runs in a working folder of its own (options.ini, player.log, Downloads).</summary>
-    Public Sub New()
-        Directory.CreateDirectory(_dir)
-        Environment.CurrentDirectory = _dir
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Environment.CurrentDirectory = _oldDir
-        Try : Directory.Delete(_dir, True) : Catch : End Try
-    End Sub
+    Inherits TestPlace
 
     Private Shared ReadOnly Root As String = Path.Combine(Path.GetDirectoryName(GetType(PlayTests).Assembly.Location), "..", "..", "..", "..", "..")
     Private Shared ReadOnly Player As String = Path.GetFullPath(Path.Combine(Root, "stubs", "player", "bin", "Debug", "net48", "CorePlayer.exe"))

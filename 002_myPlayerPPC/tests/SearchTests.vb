@@ -1,4 +1,6 @@
 Public Class SearchTests
+    Inherits TestPlace
+
     Private Const ResultsPage As String = "http://203.0.113.10/content.aspx?channel=iplayer&category=search_"
 
     ''' <summary>
@@ -8,7 +10,6 @@ Public Class SearchTests
     ''' </summary>
     <Fact>
     Public Sub FindBoxListsMatchingProgrammes()
-        File.Delete("searches.txt")
         Dim form As New myPlayerPPC.myPlayerPPC
         Try
             Start(form, form.urlBBCiPlayer)
@@ -26,7 +27,6 @@ Public Class SearchTests
         Finally
             form.Close()
             form.Dispose()
-            File.Delete("searches.txt")
         End Try
     End Sub
 
@@ -62,7 +62,6 @@ Public Class SearchTests
         Finally
             form.Close()
             form.Dispose()
-            File.Delete("searches.txt")
         End Try
     End Sub
 
@@ -112,7 +111,6 @@ Public Class SearchTests
             Assert.Equal(New String() {"older", "harbour", "harbour[sp]"}, File.ReadAllLines("searches.txt"))
         Finally
             form.Dispose()
-            File.Delete("searches.txt")
         End Try
     End Sub
 

@@ -1,25 +1,20 @@
 ' Settings jobs: options and player configuration (J15), font size (J16), default view (J7) and
 ' the TV and radio channel lists (J6), each run in a fresh working folder, as programPath is "".
 Public Class SettingsTests
-    Implements IDisposable
+    Inherits TestPlace
 
-    Private ReadOnly _oldDir As String = Environment.CurrentDirectory
-    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "settings_" & Guid.NewGuid().ToString("N"))
     Private ReadOnly _forms As New ArrayList
 
     Public Sub New()
-        Directory.CreateDirectory(_dir)
-        Environment.CurrentDirectory = _dir
         ' Without the runner's stand-in server every request goes to a closed local port.
         If Environment.GetEnvironmentVariable("http_proxy") Is Nothing Then System.Net.WebRequest.DefaultWebProxy = New System.Net.WebProxy("http://127.0.0.1:9/")
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         For Each f As Form In _forms
             f.Close() : f.Dispose()
         Next
-        Environment.CurrentDirectory = _oldDir
-        Try : Directory.Delete(_dir, True) : Catch : End Try
+        MyBase.Dispose()
     End Sub
 
 #Region "helpers"

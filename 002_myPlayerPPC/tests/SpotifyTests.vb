@@ -4,6 +4,8 @@
 ''' then the rules that rest under it: the cached .pls and the notices for the stream answers.
 ''' </summary>
 Public Class SpotifyTests
+    Inherits TestPlace
+
     Private Shared ReadOnly Player As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(SpotifyTests).Assembly.Location), "..", "..", "..", "..", "..", "stubs", "player", "bin", "Debug", "net48", "CorePlayer.exe"))
 
     Private Shared Function WaitFor(ByVal condition As Func(Of Boolean), ByVal seconds As Integer) As Boolean
@@ -32,7 +34,6 @@ Public Class SpotifyTests
 
     <Fact>
     Public Sub SpotifyRowOpensListingSettingsSaveAndTrackPlays()
-        Dim ini As String = If(File.Exists("options.ini"), File.ReadAllText("options.ini"), Nothing)
         Dim form As New myPlayerPPC.myPlayerPPC
         Try
             form.Show()
@@ -68,7 +69,6 @@ Public Class SpotifyTests
             Assert.Matches("^http://203\.0\.113\.10/php/stream\.php\?device=\w*&msg=listener\|(\d+[a-z])+\|artist_tracks_lanterns\|sp0101\|$", File.ReadAllLines("player.log")(before))
         Finally
             form.Close()
-            If ini Is Nothing Then File.Delete("options.ini") Else File.WriteAllText("options.ini", ini)
         End Try
     End Sub
 
@@ -90,12 +90,6 @@ Public Class SpotifyTests
             Assert.Equal("[playlist]" & vbLf & "File1=b" & vbLf, File.ReadAllText(album))
             Assert.True(New FileInfo(album).IsReadOnly)
         Finally
-            For Each pls As String In New String() {album, Path.Combine("Playlists", "listener_test.pls")}
-                If File.Exists(pls) Then
-                    File.SetAttributes(pls, FileAttributes.Normal)
-                    File.Delete(pls)
-                End If
-            Next
             form.Dispose()
         End Try
     End Sub

@@ -1,4 +1,6 @@
 Public Class StartTests
+    Inherits TestPlace
+
     ''' <summary>
     ''' The start as Main runs it, against the stand-in server behind http_proxy: once the page has
     ''' loaded (the splash is gone), the Digital TV page has a row for every catalogue channel
