@@ -22,7 +22,7 @@ Public Class AboutTests
         Dim form As myPlayerPPC.myPlayerPPC = Started()
         Try
             Click(form, "About")
-            Dim about As Control = StartTests.Field(form, "_infoPanel")
+            Dim about As Control = Field(form, "_infoPanel")
             Assert.Contains(Controls(about).OfType(Of TextBox), Function(t) t.Text = _release.Element("notification").Value)
 
             ' "Do not show this message again" keeps the page's address in notesread.ini.
@@ -45,7 +45,7 @@ Public Class AboutTests
         Dim form As myPlayerPPC.myPlayerPPC = Started()
         Try
             Click(form, "About")
-            Controls(StartTests.Field(form, "_infoPanel")).OfType(Of Button).Single().PerformClick()
+            Controls(Field(form, "_infoPanel")).OfType(Of Button).Single().PerformClick()
             Assert.Equal({"myPlayer.cab"}, Browsed())
             Assert.True(form.IsDisposed)
         Finally
@@ -62,9 +62,9 @@ Public Class AboutTests
         File.WriteAllText("notesread.ini", "http://www.player-site.example/myPlayer/notification.aspx?id=" & _release.@version & "|")
         Dim form As myPlayerPPC.myPlayerPPC = Started()
         Try
-            Assert.Equal("", StartTests.Field(form, "_notificationURL"))
+            Assert.Equal("", Field(form, "_notificationURL"))
             Click(form, "About")
-            Dim check As CheckBox = Controls(StartTests.Field(form, "_infoPanel")).OfType(Of CheckBox).Single()
+            Dim check As CheckBox = Controls(Field(form, "_infoPanel")).OfType(Of CheckBox).Single()
             Assert.Equal("check_update", check.Name)
             Assert.True(check.Checked)
             OnClick(check)
@@ -84,9 +84,9 @@ Public Class AboutTests
         File.WriteAllText("notesread.ini", "http://www.player-site.example/myPlayer/notification.aspx?id=" & _release.@version & "|")
         Dim form As myPlayerPPC.myPlayerPPC = Started()
         Try
-            form.GetType().GetField("_latestVersion", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(form, "2.300")
+            SetField(form, "_latestVersion", "2.300")
             Click(form, "About")
-            Dim about As Control = StartTests.Field(form, "_infoPanel")
+            Dim about As Control = Field(form, "_infoPanel")
             Assert.Empty(Controls(about).OfType(Of Button))
             Assert.Equal("http://www.landarix.example/myPlayer", Controls(about).OfType(Of TextBox).Single(Function(t) t.Tag IsNot Nothing).Tag)
         Finally
@@ -120,24 +120,24 @@ Public Class AboutTests
             ' About the start showed, the next, on the advert, opens the upgrade panel.
             Assert.Contains(Items(form.Menu), Function(m) m.Text = "Upgrade")
             Tap(form, 1, 1)
-            Dim advert As TextBox = Controls(StartTests.Field(form, "_mypanel")).OfType(Of TextBox).First(Function(t) CStr(t.Tag).StartsWith("[advert]-"))
-            Tap(form, advert.Left + 2, advert.Top + 2 - CInt(StartTests.Field(form, "_slidingY")))
-            Dim upgrade As Panel = StartTests.Field(form, "_optionsPanel")
+            Dim advert As TextBox = Controls(Field(form, "_mypanel")).OfType(Of TextBox).First(Function(t) CStr(t.Tag).StartsWith("[advert]-"))
+            Tap(form, advert.Left + 2, advert.Top + 2 - CInt(Field(form, "_slidingY")))
+            Dim upgrade As Panel = Field(form, "_optionsPanel")
             Assert.Equal("Upgrade", upgrade.Name)
             Dim key As TextBox = Controls(upgrade).OfType(Of TextBox).Single(Function(t) t.Name = "upgrade_key")
 
             key.Text = ""
             Click(form, "Save")
-            Assert.Equal("", StartTests.Field(form, "_regKeyStatus"))
+            Assert.Equal("", Field(form, "_regKeyStatus"))
             Assert.DoesNotContain(Controls(form), Function(c) c.Text = "Invalid Registration Key")
 
             key.Text = "ABCD 1234 EFGH"
             OnClick(Controls(upgrade).OfType(Of PictureBox).Single())
             Assert.Equal("ABCD 1234 EFGH", key.Text)
             Click(form, "Save")
-            Assert.Equal("unknown_regkey", StartTests.Field(form, "_regKeyStatus"))
-            Assert.Equal("Invalid Registration Key", Controls(StartTests.Field(form, "_infoPanel")).Single(Function(c) c.Name = "title_label").Text)
-            Assert.Equal("Lite", StartTests.Field(form, "_applicationType"))
+            Assert.Equal("unknown_regkey", Field(form, "_regKeyStatus"))
+            Assert.Equal("Invalid Registration Key", Controls(Field(form, "_infoPanel")).Single(Function(c) c.Name = "title_label").Text)
+            Assert.Equal("Lite", Field(form, "_applicationType"))
             Assert.Equal("myPlayer Lite", form.Text)
         Finally
             form.Close()
@@ -150,7 +150,7 @@ Public Class AboutTests
         Dim form As myPlayerPPC.myPlayerPPC = Started()
         Try
             Click(form, "Upgrade")
-            Controls(StartTests.Field(form, "_optionsPanel")).OfType(Of TextBox).Single(Function(t) t.Tag IsNot Nothing).Focus()
+            Controls(Field(form, "_optionsPanel")).OfType(Of TextBox).Single(Function(t) t.Tag IsNot Nothing).Focus()
             Assert.Equal({"http://www.upgrades.example/myPlayer/upgrade.aspx"}, Browsed())
         Finally
             form.Close()
@@ -165,16 +165,16 @@ Public Class AboutTests
     <Fact>
     Public Sub LicenceAnswerIsRead()
         Using form As New myPlayerPPC.myPlayerPPC
-            Dim options As myPlayerPPC.optionSettings = StartTests.Field(form, "_options")
+            Dim options As myPlayerPPC.optionSettings = Field(form, "_options")
             options.registrationKey = "ABCD1234"
             form.logExecution()
-            Assert.Equal("unknown_regkey", StartTests.Field(form, "_regKeyStatus"))
-            Assert.Equal("Lite", StartTests.Field(form, "_applicationType"))
-            Assert.Equal(XElement.Load(StartTests.Catalogue).Element("site").@country, StartTests.Field(form, "_IPCountry"))
-            Assert.Equal("http://www.player-site.example/myPlayer/notification.aspx?id=" & _release.@version, StartTests.Field(form, "_notificationURL"))
+            Assert.Equal("unknown_regkey", Field(form, "_regKeyStatus"))
+            Assert.Equal("Lite", Field(form, "_applicationType"))
+            Assert.Equal(XElement.Load(StartTests.Catalogue).Element("site").@country, Field(form, "_IPCountry"))
+            Assert.Equal("http://www.player-site.example/myPlayer/notification.aspx?id=" & _release.@version, Field(form, "_notificationURL"))
             options.registrationKey = ""
             form.logExecution()
-            Assert.Equal("", StartTests.Field(form, "_regKeyStatus"))
+            Assert.Equal("", Field(form, "_regKeyStatus"))
         End Using
     End Sub
 
@@ -183,13 +183,13 @@ Public Class AboutTests
     Public Sub ExitClosesAndRemovesBuffers()
         Dim form As myPlayerPPC.myPlayerPPC = Started()
         Try
-            Dim folder As String = CType(StartTests.Field(form, "_options"), myPlayerPPC.optionSettings).downloadPath
+            Dim folder As String = CType(Field(form, "_options"), myPlayerPPC.optionSettings).downloadPath
             Directory.CreateDirectory(folder)
             File.WriteAllText(Path.Combine(folder, "BBC1.mps"), "x")
             File.WriteAllText(Path.Combine(folder, "keep.mp4"), "x")
             Click(form, "Exit")
             Assert.True(form.IsDisposed)
-            Assert.True(CType(StartTests.Field(form, "lThread"), myPlayerPPC.LoadingThread).terminate)
+            Assert.True(CType(Field(form, "lThread"), myPlayerPPC.LoadingThread).terminate)
             Assert.False(File.Exists(Path.Combine(folder, "BBC1.mps")))
             Assert.True(File.Exists(Path.Combine(folder, "keep.mp4")))
             File.Delete(Path.Combine(folder, "keep.mp4"))
@@ -198,18 +198,6 @@ Public Class AboutTests
         End Try
     End Sub
 
-    ''' <summary>The form shown and its first page loaded (the splash gone), as Main starts it.</summary>
-    Private Shared Function Started() As myPlayerPPC.myPlayerPPC
-        Dim form As New myPlayerPPC.myPlayerPPC
-        form.Show()
-        Dim splash As PictureBox = StartTests.Field(form, "_splashScreen")
-        Dim deadline As DateTime = DateTime.Now.AddSeconds(30)
-        Do While splash.Visible And DateTime.Now < deadline
-            Application.DoEvents()
-            Thread.Sleep(10)
-        Loop
-        Return form
-    End Function
 
     ''' <summary>Clicks the menu item with this text, wherever it sits in the form's menu.</summary>
     Private Shared Sub Click(ByVal form As Form, ByVal text As String)

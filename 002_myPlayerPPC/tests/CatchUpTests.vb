@@ -39,7 +39,7 @@ Public Class CatchUpTests
             Assert.Contains("Highlights", Headings(form))
 
             Tap(form, Link(form, "< Back"))
-            Assert.Equal(form.urlBBCiPlayer, StartTests.Field(form, "_baseURL"))
+            Assert.Equal(form.urlBBCiPlayer, Field(form, "_baseURL"))
             Assert.Equal(8, RowTags(form).Count)
             Assert.All(RowTags(form), Sub(t) Assert.StartsWith("episode/", t))
             AssertRowsShowTheirEpisode(form)
@@ -88,19 +88,19 @@ Public Class CatchUpTests
         Dim form As myPlayerPPC.myPlayerPPC = Open("catchup_five")
         Try
             Load(form, form.urlBBCiPlayer)
-            Dim links As List(Of String) = CType(StartTests.Field(form, "_programmeCategories"), ArrayList).Cast(Of Control).Select(Function(c) c.Tag.ToString()).ToList()
+            Dim links As List(Of String) = CType(Field(form, "_programmeCategories"), ArrayList).Cast(Of Control).Select(Function(c) c.Tag.ToString()).ToList()
             Dim categories As List(Of String) = Episodes("iplayer", Nothing).Select(Function(e) "http://www.bbc.co.uk/mobile/iplayer/categories/" & e.Parent.@category).Distinct().ToList()
             Assert.Equal(categories.OrderBy(Function(c) c), links.OrderBy(Function(c) c))
 
-            Dim start As Object = StartTests.Field(form, "_baseURL")
-            Dim klist As Scroller.KList = StartTests.Field(form, "_klist")
+            Dim start As Object = Field(form, "_baseURL")
+            Dim klist As Scroller.KList = Field(form, "_klist")
             Mouse(form, "myPlayerPPC_MouseDown", 100, 500)
             For y As Integer = 480 To 100 Step -20
                 Mouse(form, "myPlayerPPC_MouseMove", 100, y)
             Next
             Mouse(form, "myPlayerPPC_MouseUp", 100, 100)
             Assert.True(klist.slidingY > 0)
-            Assert.Equal(start, StartTests.Field(form, "_baseURL"))
+            Assert.Equal(start, Field(form, "_baseURL"))
 
             Tap(form, Link(form, "Comedy"))
             Assert.Equal(Tags(Episodes("iplayer", "comedy"), "episode/"), RowTags(form))
@@ -117,14 +117,14 @@ Public Class CatchUpTests
     Public Sub ArrowKeysAndEnterOpenACategory()
         Dim form As myPlayerPPC.myPlayerPPC = Open("catchup_4od")
         Try
-            Dim thumbs As ArrayList = StartTests.Field(form, "_programmeThumbs")
-            Dim first As Control = CType(StartTests.Field(form, "_programmeCategories"), ArrayList)(0)
+            Dim thumbs As ArrayList = Field(form, "_programmeThumbs")
+            Dim first As Control = CType(Field(form, "_programmeCategories"), ArrayList)(0)
             For i As Integer = 1 To thumbs.Count
                 Key(form, Keys.Down)
             Next
             Key(form, Keys.Enter)
             WaitLoaded(form)
-            Assert.Equal(first.Tag, StartTests.Field(form, "_baseURL"))
+            Assert.Equal(first.Tag, Field(form, "_baseURL"))
             Dim category As String = first.Tag.ToString().Substring(first.Tag.ToString().LastIndexOf("=") + 1)
             Assert.Equal(Tags(Episodes("four", category), "[vlc]-"), RowTags(form))
         Finally
@@ -163,11 +163,7 @@ Public Class CatchUpTests
     ''' <summary>Starts the program with the given default view and waits for its first page.</summary>
     Private Shared Function Open(ByVal view As String) As myPlayerPPC.myPlayerPPC
         File.AppendAllText("options.ini", "defaultview=" & view & vbCrLf)
-        Dim form As New myPlayerPPC.myPlayerPPC
-        form.Show()
-        Dim splash As PictureBox = StartTests.Field(form, "_splashScreen")
-        WaitFor(Function() Not splash.Visible)
-        Return form
+        Return Started()
     End Function
 
     Private Shared Sub Close(ByVal form As myPlayerPPC.myPlayerPPC)
@@ -175,48 +171,37 @@ Public Class CatchUpTests
         form.Dispose()
     End Sub
 
-    Private Shared Sub WaitFor(ByVal done As Func(Of Boolean))
-        Dim deadline As DateTime = DateTime.Now.AddSeconds(30)
-        Do Until done() Or DateTime.Now > deadline
-            Application.DoEvents()
-            Thread.Sleep(10)
-        Loop
-    End Sub
-
     Private Shared Sub WaitLoaded(ByVal form As myPlayerPPC.myPlayerPPC)
-        Dim loading As Panel = StartTests.Field(form, "_loadingPanel")
+        Dim loading As Panel = Field(form, "_loadingPanel")
         WaitFor(Function() Not loading.Visible)
     End Sub
 
     ''' <summary>Follows a link to url as the program does, and waits for the page.</summary>
     Private Shared Sub Load(ByVal form As myPlayerPPC.myPlayerPPC, ByVal url As String)
-        Invoke(form, "navigateLink", New LinkLabel With {.Tag = url}, EventArgs.Empty)
+        Run(form, "navigateLink", New LinkLabel With {.Tag = url}, EventArgs.Empty)
         WaitLoaded(form)
     End Sub
 
-    Private Shared Sub Invoke(ByVal form As myPlayerPPC.myPlayerPPC, ByVal name As String, ByVal ParamArray args As Object())
-        form.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, args)
-    End Sub
 
     Private Shared Sub Mouse(ByVal form As myPlayerPPC.myPlayerPPC, ByVal handler As String, ByVal x As Integer, ByVal y As Integer)
-        Invoke(form, handler, form, New MouseEventArgs(MouseButtons.Left, 1, x, y, 0))
+        Run(form, handler, form, New MouseEventArgs(MouseButtons.Left, 1, x, y, 0))
     End Sub
 
     Private Shared Sub Key(ByVal form As myPlayerPPC.myPlayerPPC, ByVal key As Keys)
-        Invoke(form, "myPlayerPPC_KeyUp", form, New KeyEventArgs(key))
+        Run(form, "myPlayerPPC_KeyUp", form, New KeyEventArgs(key))
     End Sub
 
     ''' <summary>A tap on the kinetic list at the middle of the control, and the page it loads.</summary>
     Private Shared Sub Tap(ByVal form As myPlayerPPC.myPlayerPPC, ByVal target As Control)
         Mouse(form, "myPlayerPPC_MouseDown", 0, 0)
         form.Refresh()
-        Dim y As Integer = target.Top + target.Height \ 2 - CInt(StartTests.Field(form, "_slidingY"))
+        Dim y As Integer = target.Top + target.Height \ 2 - CInt(Field(form, "_slidingY"))
         Mouse(form, "myPlayerPPC_MouseUp", target.Left + target.Width \ 2, y)
         WaitLoaded(form)
     End Sub
 
     Private Shared Function Panel(ByVal form As myPlayerPPC.myPlayerPPC) As Panel
-        Return StartTests.Field(form, "_mypanel")
+        Return Field(form, "_mypanel")
     End Function
 
     ''' <summary>
@@ -237,7 +222,7 @@ Public Class CatchUpTests
 
     ''' <summary>The programme thumbnails of the page but the advert.</summary>
     Private Shared Function RowThumbs(ByVal form As myPlayerPPC.myPlayerPPC) As List(Of PictureBox)
-        Return CType(StartTests.Field(form, "_programmeThumbs"), ArrayList).Cast(Of PictureBox).Where(Function(p) Not If(p.Tag, "").ToString().StartsWith("[advert]-")).ToList()
+        Return CType(Field(form, "_programmeThumbs"), ArrayList).Cast(Of PictureBox).Where(Function(p) Not If(p.Tag, "").ToString().StartsWith("[advert]-")).ToList()
     End Function
 
     Private Shared Function RowTags(ByVal form As myPlayerPPC.myPlayerPPC) As List(Of String)

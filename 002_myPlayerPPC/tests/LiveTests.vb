@@ -24,11 +24,11 @@ Public Class LiveTests
         Try
             ClickMenu(form, "View", "TV Streams", "Favourites")
             Assert.Equal(New String() {"mms://live1.wm.skynews.servecast.net/skynews_wmlz_live300k", "mms://live.tv.example/bbcnews", "mms://live.tv.example/bbc1"}, Tags(form))
-            Dim boxes As List(Of TextBox) = CType(StartTests.Field(form, "_mypanel"), Panel).Controls.OfType(Of TextBox).ToList()
+            Dim boxes As List(Of TextBox) = CType(Field(form, "_mypanel"), Panel).Controls.OfType(Of TextBox).ToList()
             Assert.Equal(New String() {"Sky News (live)", "All the Latest News"}, boxes.Where(Function(b) b.Name = "SKYNEWS(LIVE)").Select(Function(b) b.Text))
 
-            Dim nowBoxes As ArrayList = StartTests.Field(form, "_customNow")
-            Dim nextBoxes As ArrayList = StartTests.Field(form, "_customNext")
+            Dim nowBoxes As ArrayList = Field(form, "_customNow")
+            Dim nextBoxes As ArrayList = Field(form, "_customNext")
             Assert.True(WaitFor(Function() nowBoxes.Cast(Of TextBox).All(Function(b) b.Text <> ""), 10))
             For i As Integer = 0 To nowBoxes.Count - 1
                 Dim name As String = CType(nowBoxes(i), TextBox).Name
@@ -56,7 +56,7 @@ Public Class LiveTests
         Dim feed As XElement = country.Elements("feed").Last()
         Dim form As myPlayerPPC.myPlayerPPC = Open()
         Try
-            CType(StartTests.Field(form, "_options"), myPlayerPPC.optionSettings).tv_cmdline = player
+            CType(Field(form, "_options"), myPlayerPPC.optionSettings).tv_cmdline = player
             ClickMenu(form, "View", "TV Streams", "Full Index")
             Assert.Equal(Catalogue.Element("tvindex").Elements("country").Select(Function(c) c.@name), Links(form).Select(Function(l) l.Text))
             Tap(form, Links(form).First(Function(l) l.Text = country.@name))
@@ -71,7 +71,7 @@ Public Class LiveTests
             Dim confirm As New Windows.Forms.Timer With {.Interval = 200}
             AddHandler confirm.Tick, Sub() Application.OpenForms.OfType(Of myPlayerPPC.ConfirmDialog).ToList().ForEach(Sub(d) d.YesButton.PerformClick())
             confirm.Start()
-            Tap(form, CType(StartTests.Field(form, "_mypanel"), Panel).Controls.OfType(Of LinkLabel).First(Function(l) l.Name = "add_favourite"))
+            Tap(form, CType(Field(form, "_mypanel"), Panel).Controls.OfType(Of LinkLabel).First(Function(l) l.Name = "add_favourite"))
             confirm.Stop()
             Assert.Contains(feed.@name & "|" & link & "|feed|" & feed.@name & "|visible", File.ReadAllLines("channels.txt"))
             ClickMenu(form, "View", "TV Streams", "Favourites")
@@ -95,7 +95,7 @@ Public Class LiveTests
             ClickMenu(form, "View", "Radio Streams", "Favourites")
             Dim stations As List(Of XElement) = Catalogue.Element("liveradio").Elements("station").ToList()
             Assert.Equal(stations.Select(Function(s) s.@stream).Concat({"http://mediaweb.musicradio.com/show.asx?StreamID=8", "rtsp://radio.example/jazz"}), Tags(form))
-            Dim texts As List(Of String) = CType(StartTests.Field(form, "_mypanel"), Panel).Controls.OfType(Of Control).Select(Function(c) c.Text).ToList()
+            Dim texts As List(Of String) = CType(Field(form, "_mypanel"), Panel).Controls.OfType(Of Control).Select(Function(c) c.Text).ToList()
             For Each station As XElement In stations
                 Assert.Contains(station.@name, texts)
                 Assert.Contains(station.@info, texts)
@@ -116,7 +116,7 @@ Public Class LiveTests
         Try
             ClickMenu(form, "View", "TV Streams", "Favourites")
             Assert.NotEmpty(Tags(form))
-            Dim page As String = CStr(StartTests.Field(form, "_currentHTML"))
+            Dim page As String = CStr(Field(form, "_currentHTML"))
             Run(form, "clearPanel")
             form.parseHTML(page.Replace("<footer />", ""), New ArrayList, New ArrayList From {""}, New ArrayList From {""})
             Assert.Empty(Tags(form))
@@ -127,56 +127,31 @@ Public Class LiveTests
 
     ''' <summary>The form, shown and past its first page.</summary>
     Private Shared Function Open() As myPlayerPPC.myPlayerPPC
-        Dim form As New myPlayerPPC.myPlayerPPC
-        form.Show()
-        Dim splash As PictureBox = StartTests.Field(form, "_splashScreen")
-        WaitFor(Function() Not splash.Visible, 30)
-        Return form
-    End Function
-
-    Private Shared Function WaitFor(ByVal condition As Func(Of Boolean), ByVal seconds As Integer) As Boolean
-        Dim deadline As DateTime = DateTime.Now.AddSeconds(seconds)
-        Do Until condition() OrElse DateTime.Now > deadline
-            Application.DoEvents()
-            Thread.Sleep(20)
-        Loop
-        Return condition()
+        Return Started()
     End Function
 
     ''' <summary>Waits until the page (or stream) started by action has finished loading.</summary>
     Private Shared Sub Await(ByVal form As myPlayerPPC.myPlayerPPC, ByVal action As Action)
         action()
-        Dim loading As Panel = StartTests.Field(form, "_loadingPanel")
+        Dim loading As Panel = Field(form, "_loadingPanel")
         WaitFor(Function() Not loading.Visible, 10)
     End Sub
 
-    Private Shared Sub ClickMenu(ByVal form As myPlayerPPC.myPlayerPPC, ByVal ParamArray path As String())
-        Dim items As Menu.MenuItemCollection = form.Menu.MenuItems
-        Dim found As MenuItem = Nothing
-        For Each text As String In path
-            found = items.Cast(Of MenuItem).First(Function(m) m.Text = text)
-            items = found.MenuItems
-        Next
-        Await(form, Sub() found.PerformClick())
-    End Sub
 
     ''' <summary>A tap on the control, through the form's MouseUp as the kinetic list passes it on.</summary>
     Private Shared Sub Tap(ByVal form As myPlayerPPC.myPlayerPPC, ByVal target As Control)
-        Dim y As Integer = target.Top + 4 - CInt(StartTests.Field(form, "_slidingY"))
+        Dim y As Integer = target.Top + 4 - CInt(Field(form, "_slidingY"))
         Await(form, Sub() Run(form, "myPlayerPPC_MouseUp", form, New MouseEventArgs(MouseButtons.Left, 1, target.Left + 4, y, 0)))
     End Sub
 
-    Private Shared Function Run(ByVal form As myPlayerPPC.myPlayerPPC, ByVal method As String, ParamArray args As Object()) As Object
-        Return GetType(myPlayerPPC.myPlayerPPC).GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, args)
-    End Function
 
     ''' <summary>The page's category links (buttons on large screens), in page order.</summary>
     Private Shared Function Links(ByVal form As myPlayerPPC.myPlayerPPC) As List(Of Control)
-        Return CType(StartTests.Field(form, "_programmeCategories"), ArrayList).Cast(Of Control).ToList()
+        Return CType(Field(form, "_programmeCategories"), ArrayList).Cast(Of Control).ToList()
     End Function
 
     ''' <summary>The tags of the page's rows (thumbnails), in page order.</summary>
     Private Shared Function Tags(ByVal form As myPlayerPPC.myPlayerPPC) As List(Of String)
-        Return CType(StartTests.Field(form, "_programmeThumbs"), ArrayList).Cast(Of PictureBox).Where(Function(p) p.Tag IsNot Nothing AndAlso Not p.IsDisposed).Select(Function(p) p.Tag.ToString).ToList()
+        Return CType(Field(form, "_programmeThumbs"), ArrayList).Cast(Of PictureBox).Where(Function(p) p.Tag IsNot Nothing AndAlso Not p.IsDisposed).Select(Function(p) p.Tag.ToString).ToList()
     End Function
 End Class

@@ -10,11 +10,8 @@ Public Class PlayTests
 
     ''' <summary>The form, shown and past its first page (Digital TV, the default view).</summary>
     Private Shared Function OpenForm() As myPlayerPPC.myPlayerPPC
-        Dim form As New myPlayerPPC.myPlayerPPC
-        form.Show()
-        Dim splash As PictureBox = StartTests.Field(form, "_splashScreen")
-        WaitFor(Function() Not splash.Visible, 30)
-        Dim options As myPlayerPPC.optionSettings = StartTests.Field(form, "_options")
+        Dim form As myPlayerPPC.myPlayerPPC = Started()
+        Dim options As myPlayerPPC.optionSettings = Field(form, "_options")
         options.playerPref = "custom"
         options.cmdline = Player
         options.tv_cmdline = Player
@@ -26,32 +23,9 @@ Public Class PlayTests
         Return form
     End Function
 
-    ''' <summary>Pumps the form's messages until condition holds or the time is up.</summary>
-    Private Shared Function WaitFor(ByVal condition As Func(Of Boolean), ByVal seconds As Integer) As Boolean
-        Dim deadline As DateTime = DateTime.Now.AddSeconds(seconds)
-        Do Until condition() OrElse DateTime.Now > deadline
-            Application.DoEvents()
-            Thread.Sleep(20)
-        Loop
-        Return condition()
-    End Function
-
-    ''' <summary>Opens a page through the menu (e.g. "View", "TV Streams", "Favourites").</summary>
-    Private Shared Sub ClickMenu(ByVal form As myPlayerPPC.myPlayerPPC, ByVal ParamArray path As String())
-        Dim items As Menu.MenuItemCollection = form.Menu.MenuItems
-        Dim found As MenuItem = Nothing
-        For Each text As String In path
-            found = items.Cast(Of MenuItem).First(Function(m) m.Text = text)
-            items = found.MenuItems
-        Next
-        found.PerformClick()
-        Dim loading As Panel = StartTests.Field(form, "_loadingPanel")
-        WaitFor(Function() Not loading.Visible, 10)
-    End Sub
-
     ''' <summary>Taps a row: a thumbnail tagged tag on the page baseURL, through clickEpisode.</summary>
     Private Shared Sub Tap(ByVal form As myPlayerPPC.myPlayerPPC, ByVal baseURL As String, ByVal tag As String)
-        GetType(myPlayerPPC.myPlayerPPC).GetField("_baseURL", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(form, baseURL)
+        SetField(form, "_baseURL", baseURL)
         Tap(form, tag)
     End Sub
 
@@ -59,10 +33,6 @@ Public Class PlayTests
     Private Shared Sub Tap(ByVal form As myPlayerPPC.myPlayerPPC, ByVal tag As String)
         Call Run(form, "clickEpisode", New PictureBox With {.Tag = tag, .Width = 20}, EventArgs.Empty)
     End Sub
-
-    Private Shared Function Run(ByVal form As myPlayerPPC.myPlayerPPC, ByVal method As String, ParamArray args As Object()) As Object
-        Return GetType(myPlayerPPC.myPlayerPPC).GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, args)
-    End Function
 
     ''' <summary>The next line the stand-in player records, "" when none comes within seconds.</summary>
     Private Shared Function NextPlayed(ByVal form As myPlayerPPC.myPlayerPPC, ByVal action As Action, ByVal seconds As Integer) As String
@@ -80,7 +50,7 @@ Public Class PlayTests
     ''' <summary>Every text on the open info panel (title, message, buttons).</summary>
     Private Shared Function InfoTexts(ByVal form As myPlayerPPC.myPlayerPPC) As List(Of String)
         Dim texts As New List(Of String)
-        Dim info As Panel = StartTests.Field(form, "_infoPanel")
+        Dim info As Panel = Field(form, "_infoPanel")
         Dim pending As New Stack(Of Control)
         If info IsNot Nothing Then pending.Push(info)
         Do While pending.Count > 0
@@ -101,10 +71,10 @@ Public Class PlayTests
     Public Sub LiveTVRowPlaysItsStreamWithTheTVPlayerArguments()
         Dim form As myPlayerPPC.myPlayerPPC = OpenForm()
         Try
-            Dim options As myPlayerPPC.optionSettings = StartTests.Field(form, "_options")
+            Dim options As myPlayerPPC.optionSettings = Field(form, "_options")
             options.tv_cmdlineArgs = "-fullscreen %link%"
             ClickMenu(form, "View", "TV Streams", "Favourites")
-            Dim link As String = CType(CType(StartTests.Field(form, "_customLiveTVChannels"), ArrayList)(0), myPlayerPPC.addChannel).stream
+            Dim link As String = CType(CType(Field(form, "_customLiveTVChannels"), ArrayList)(0), myPlayerPPC.addChannel).stream
             Assert.Equal("-fullscreen " & link, NextPlayed(form, Sub() Tap(form, link), 10))
         Finally
             form.Close()
@@ -126,7 +96,7 @@ Public Class PlayTests
     Public Sub ItvMediaLocatorRowPlaysTheWindowsMediaStream()
         Dim form As myPlayerPPC.myPlayerPPC = OpenForm()
         Try
-            CType(StartTests.Field(form, "_options"), myPlayerPPC.optionSettings).streamSetting = "direct"
+            CType(Field(form, "_options"), myPlayerPPC.optionSettings).streamSetting = "direct"
             Assert.Equal("mms://itvbrdbnd.wm.itv.com/b00t0011.wmv", NextPlayed(form, Sub() Tap(form, form.urlITV, "http://medialocator.itv.com/?vodcrid=crid://itv.com/b00t0011"), 10))
         Finally
             form.Close()
@@ -162,7 +132,7 @@ Public Class PlayTests
         Try
             Tap(form, form.urlBBCiPlayer, "episode/b00t0001")
             Assert.True(WaitFor(Function() InfoTexts(form).Contains("Insufficient Credit"), 10))
-            Dim info As Panel = StartTests.Field(form, "_infoPanel")
+            Dim info As Panel = Field(form, "_infoPanel")
             Dim button As Button = info.Controls.OfType(Of Control).SelectMany(Function(c) c.Controls.OfType(Of Button)).First(Function(b) b.Text = "myPlayer Streaming Credit")
             button.PerformClick()
             Assert.True(WaitFor(Function() File.Exists("browser.log") AndAlso File.ReadAllText("browser.log").Contains("http://www.landarix.example/myPlayer/credit.aspx"), 10))
@@ -189,8 +159,8 @@ Public Class PlayTests
     Public Sub DigitalTVRowPlaysTheBufferedChannel()
         Dim form As myPlayerPPC.myPlayerPPC = OpenForm()
         Try
-            Dim options As myPlayerPPC.optionSettings = StartTests.Field(form, "_options")
-            Dim row As PictureBox = CType(StartTests.Field(form, "_mypanel"), Panel).Controls.OfType(Of PictureBox).First(Function(p) p.Tag IsNot Nothing AndAlso p.Tag.ToString = "[live]-BBC1_1")
+            Dim options As myPlayerPPC.optionSettings = Field(form, "_options")
+            Dim row As PictureBox = CType(Field(form, "_mypanel"), Panel).Controls.OfType(Of PictureBox).First(Function(p) p.Tag IsNot Nothing AndAlso p.Tag.ToString = "[live]-BBC1_1")
             Dim played As String = NextPlayed(form, Sub() Run(form, "clickEpisode", row, EventArgs.Empty), 30)
             Assert.Equal(options.downloadPath & "\bbc1.mps", played)
             Assert.True(New FileInfo(options.downloadPath & "/bbc1.mps").Length > 0)
@@ -203,7 +173,7 @@ Public Class PlayTests
     Public Sub OffAirChannelIsUnavailable()
         Dim form As myPlayerPPC.myPlayerPPC = OpenForm()
         Try
-            Dim row As PictureBox = CType(StartTests.Field(form, "_mypanel"), Panel).Controls.OfType(Of PictureBox).First(Function(p) p.Tag IsNot Nothing AndAlso p.Tag.ToString.EndsWith("_off"))
+            Dim row As PictureBox = CType(Field(form, "_mypanel"), Panel).Controls.OfType(Of PictureBox).First(Function(p) p.Tag IsNot Nothing AndAlso p.Tag.ToString.EndsWith("_off"))
             Run(form, "clickEpisode", row, EventArgs.Empty)
             Assert.True(WaitFor(Function() InfoTexts(form).Contains("Stream Unavailable"), 10))
         Finally
@@ -219,7 +189,7 @@ Public Class PlayTests
     Public Sub BufferThreadAppendsThePlaylistSegments()
         Dim form As New myPlayerPPC.myPlayerPPC
         Try
-            Dim options As myPlayerPPC.optionSettings = StartTests.Field(form, "_options")
+            Dim options As myPlayerPPC.optionSettings = Field(form, "_options")
             options.downloadPath = Path.GetFullPath("Downloads")
             Directory.CreateDirectory(options.downloadPath)
             Dim livetv As XElement = XElement.Load(StartTests.Catalogue).Element("livetv")
@@ -234,7 +204,7 @@ Public Class PlayTests
             Assert.Equal(expected, mps.Length)
             Assert.Equal(&H47, File.ReadAllBytes(mps.FullName)(CInt(livetv.@segmentsize)))
         Finally
-            CType(StartTests.Field(form, "bThread"), myPlayerPPC.BufferThread).terminate = True
+            CType(Field(form, "bThread"), myPlayerPPC.BufferThread).terminate = True
             form.Dispose()
         End Try
     End Sub
@@ -244,13 +214,13 @@ Public Class PlayTests
     Public Sub PlayerAndArgumentsFollowThePage()
         Dim form As New myPlayerPPC.myPlayerPPC
         Try
-            Dim options As myPlayerPPC.optionSettings = StartTests.Field(form, "_options")
+            Dim options As myPlayerPPC.optionSettings = Field(form, "_options")
             options.cmdline = "main" : options.cmdlineArgs = "m"
             options.tv_cmdline = "tv" : options.tv_cmdlineArgs = "t"
             options.rtmp_cmdline = "rtmp" : options.rtmp_cmdlineArgs = "r"
             options.radio_cmdline = "radio" : options.radio_cmdlineArgs = "a"
             Dim choice = Function(url As String) As String
-                             GetType(myPlayerPPC.myPlayerPPC).GetField("_baseURL", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(form, url)
+                             SetField(form, "_baseURL", url)
                              Return form.getPlayerSetting(False) & " " & CStr(Run(form, "getPlayerArguments"))
                          End Function
             options.defaultStreamDTV = "3g"
@@ -277,7 +247,7 @@ Public Class PlayTests
     Public Sub StreamSizeAndCreditAnswers()
         Dim form As New myPlayerPPC.myPlayerPPC
         Try
-            Dim options As myPlayerPPC.optionSettings = StartTests.Field(form, "_options")
+            Dim options As myPlayerPPC.optionSettings = Field(form, "_options")
             options.cmdline = Player
             Assert.Equal("52428800|insufficient_credit", form.getStreamSize("[vlc]-iplayer\b00t0001.mp4"))
             Assert.Equal("0|0", form.getCredit("", True))
@@ -305,8 +275,8 @@ Public Class PlayTests
             Run(form, "processStream", "")
             Assert.Contains("myPlayer was unable to access the media stream requested.", InfoTexts(form))
             Run(form, "processStream", "[update_mandatory]")
-            Assert.True(CBool(StartTests.Field(form, "_updateMandatory")))
-            Dim menus As List(Of MenuItem) = CType(StartTests.Field(form, "_menuList"), ArrayList).OfType(Of MenuItem).ToList()
+            Assert.True(CBool(Field(form, "_updateMandatory")))
+            Dim menus As List(Of MenuItem) = CType(Field(form, "_menuList"), ArrayList).OfType(Of MenuItem).ToList()
             Assert.NotEmpty(menus)
             Assert.All(menus, Sub(m) Assert.False(m.Enabled))
             Assert.Contains(InfoTexts(form), Function(t) t.StartsWith("Version: 2.300"))

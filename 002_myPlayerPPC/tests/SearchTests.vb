@@ -15,14 +15,14 @@ Public Class SearchTests
             Start(form, form.urlBBCiPlayer)
 
             Search(form, "harbour")
-            Assert.Equal(ResultsPage & "harbour&ver=2.300&platform=WinMobile", StartTests.Field(form, "_baseURL"))
-            Dim titles As List(Of String) = CType(StartTests.Field(form, "_mypanel"), Panel).Controls.OfType(Of TextBox).Select(Function(t) t.Text).ToList()
+            Assert.Equal(ResultsPage & "harbour&ver=2.300&platform=WinMobile", Field(form, "_baseURL"))
+            Dim titles As List(Of String) = CType(Field(form, "_mypanel"), Panel).Controls.OfType(Of TextBox).Select(Function(t) t.Text).ToList()
             Assert.Contains("Harbour Lights", titles)
             Assert.Contains("Harbour Watch", titles)
-            Assert.Equal(2, CType(StartTests.Field(form, "_programmeThumbs"), ArrayList).Count)
+            Assert.Equal(2, CType(Field(form, "_programmeThumbs"), ArrayList).Count)
 
             Search(form, "zebra")
-            Assert.Equal(0, CType(StartTests.Field(form, "_programmeThumbs"), ArrayList).Count)
+            Assert.Equal(0, CType(Field(form, "_programmeThumbs"), ArrayList).Count)
             Assert.Equal(New String() {"harbour"}, File.ReadAllLines("searches.txt"))
         Finally
             form.Close()
@@ -40,16 +40,16 @@ Public Class SearchTests
         Try
             Start(form, form.urlBBCiPlayer)
             Search(form, "winter")
-            Dim panel As Panel = StartTests.Field(form, "_mypanel")
+            Dim panel As Panel = Field(form, "_mypanel")
             Dim icon As PictureBox = panel.Controls.OfType(Of PictureBox).First(Function(p) p.Width = p.Height And p.Tag IsNot Nothing)
             Tap(form, icon)
             Dim deadline As DateTime = DateTime.Now.AddSeconds(20)
-            Do While StartTests.Field(form, "_infoPanel") Is Nothing And DateTime.Now < deadline
+            Do While Field(form, "_infoPanel") Is Nothing And DateTime.Now < deadline
                 Application.DoEvents()
                 Thread.Sleep(10)
             Loop
 
-            Dim info As Panel = StartTests.Field(form, "_infoPanel")
+            Dim info As Panel = Field(form, "_infoPanel")
             Dim texts As List(Of String) = info.Controls(0).Controls.Cast(Of Control).Select(Function(c) c.Text).ToList()
             Assert.Equal("episode/b00w0001", info.Tag)
             For Each text As String In {"Harbour Watch", "A night with the coastguard.", "Duration: 30 mins", "Expires: 5 Feb 2027", "The coastguard crews keep watch over the boats through a winter night."}
@@ -58,7 +58,7 @@ Public Class SearchTests
             Assert.Contains(info.Controls(0).Controls.Cast(Of Control), Function(c) c.Name = "download_button")
 
             Tap(form, icon)
-            Assert.Null(StartTests.Field(form, "_infoPanel"))
+            Assert.Null(Field(form, "_infoPanel"))
         Finally
             form.Close()
             form.Dispose()
@@ -75,16 +75,15 @@ Public Class SearchTests
         Dim form As New myPlayerPPC.myPlayerPPC
         Dim button As New PictureBox With {.Name = "SearchButton"}
         Try
-            form.Show()
-            WaitForPage(form)
+            Started(form)
             SetField(form, "_searchValue", "Harbour Lights")
             SetField(form, "_baseURL", "http://203.0.113.10/content.aspx?channel=iplayer&category=radio&reg=&ver=2.300&platform=WinMobile")
             Navigate(form, button)
-            Assert.Equal(ResultsPage & "radio:Harbour Lights&ver=2.300&platform=WinMobile", StartTests.Field(form, "_baseURL"))
+            Assert.Equal(ResultsPage & "radio:Harbour Lights&ver=2.300&platform=WinMobile", Field(form, "_baseURL"))
 
             SetField(form, "_searchValue", "The Premier League")
             Navigate(form, button)
-            Assert.Equal(form.urlPremLeague, StartTests.Field(form, "_baseURL"))
+            Assert.Equal(form.urlPremLeague, Field(form, "_baseURL"))
         Finally
             form.Close()
             form.Dispose()
@@ -100,13 +99,12 @@ Public Class SearchTests
     Public Sub SearchHistoryFile()
         File.WriteAllText("searches.txt", "older" & vbCrLf)
         Dim form As New myPlayerPPC.myPlayerPPC
-        Dim update As MethodInfo = GetType(myPlayerPPC.myPlayerPPC).GetMethod("updateSearchHistory", BindingFlags.NonPublic Or BindingFlags.Instance)
         Try
-            CType(StartTests.Field(form, "_searchHistory"), ArrayList).Add("older")
+            CType(Field(form, "_searchHistory"), ArrayList).Add("older")
             For Each page As String In New String() {ResultsPage & "x", ResultsPage & "x", form.urlSpotify & "&search=x"}
                 SetField(form, "_searchValue", "harbour")
                 SetField(form, "_baseURL", page)
-                update.Invoke(form, Nothing)
+                Run(form, "updateSearchHistory")
             Next
             Assert.Equal(New String() {"older", "harbour", "harbour[sp]"}, File.ReadAllLines("searches.txt"))
         Finally
@@ -138,44 +136,38 @@ Public Class SearchTests
 
     ''' <summary>Shows the form, waits for the start page, then follows a link to url.</summary>
     Private Shared Sub Start(ByVal form As myPlayerPPC.myPlayerPPC, ByVal url As String)
-        form.Show()
-        WaitForPage(form)
+        Started(form)
         Navigate(form, New LinkLabel With {.Tag = url})
     End Sub
 
     ''' <summary>navigateLink as a tap on sender calls it, then waits for the page.</summary>
     Private Shared Sub Navigate(ByVal form As myPlayerPPC.myPlayerPPC, ByVal sender As Control)
-        GetType(myPlayerPPC.myPlayerPPC).GetMethod("navigateLink", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, New Object() {sender, EventArgs.Empty})
+        Run(form, "navigateLink", sender, EventArgs.Empty)
         WaitForPage(form)
     End Sub
 
     ''' <summary>Types text in the Find box and taps the Search button, then waits for the page.</summary>
     Private Shared Sub Search(ByVal form As myPlayerPPC.myPlayerPPC, ByVal text As String)
-        CType(StartTests.Field(form, "_searchBox"), TextBox).Text = text
-        Dim panel As Panel = StartTests.Field(form, "_mypanel")
+        CType(Field(form, "_searchBox"), TextBox).Text = text
+        Dim panel As Panel = Field(form, "_mypanel")
         Tap(form, panel.Controls.Find("SearchButton", False)(0))
         WaitForPage(form)
     End Sub
 
     ''' <summary>A tap on a control of the list: the form's MouseUp at the control's middle.</summary>
     Private Shared Sub Tap(ByVal form As myPlayerPPC.myPlayerPPC, ByVal target As Control)
-        Dim y As Integer = target.Top + target.Height \ 2 - CInt(StartTests.Field(form, "_slidingY"))
-        Dim mouseUp As MethodInfo = GetType(myPlayerPPC.myPlayerPPC).GetMethod("myPlayerPPC_MouseUp", BindingFlags.NonPublic Or BindingFlags.Instance)
-        mouseUp.Invoke(form, New Object() {form, New MouseEventArgs(MouseButtons.Left, 1, target.Left + target.Width \ 2, y, 0)})
+        Dim y As Integer = target.Top + target.Height \ 2 - CInt(Field(form, "_slidingY"))
+        Run(form, "myPlayerPPC_MouseUp", form, New MouseEventArgs(MouseButtons.Left, 1, target.Left + target.Width \ 2, y, 0))
     End Sub
 
     ''' <summary>Pumps messages until the list panel is enabled again (the page has loaded).</summary>
     Private Shared Sub WaitForPage(ByVal form As myPlayerPPC.myPlayerPPC)
-        Dim panel As Panel = StartTests.Field(form, "_mypanel")
-        Dim splash As PictureBox = StartTests.Field(form, "_splashScreen")
+        Dim panel As Panel = Field(form, "_mypanel")
+        Dim splash As PictureBox = Field(form, "_splashScreen")
         Dim deadline As DateTime = DateTime.Now.AddSeconds(30)
         Do
             Application.DoEvents()
             Thread.Sleep(10)
-        Loop Until (panel.Enabled And Not splash.Visible And Not CType(StartTests.Field(form, "_loadingPanel"), Panel).Visible) Or DateTime.Now > deadline
-    End Sub
-
-    Private Shared Sub SetField(ByVal target As Object, ByVal name As String, ByVal value As Object)
-        target.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(target, value)
+        Loop Until (panel.Enabled And Not splash.Visible And Not CType(Field(form, "_loadingPanel"), Panel).Visible) Or DateTime.Now > deadline
     End Sub
 End Class

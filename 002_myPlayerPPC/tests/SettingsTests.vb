@@ -18,22 +18,12 @@ Public Class SettingsTests
     End Sub
 
 #Region "helpers"
-    ' Shows a new form and pumps until InitThread has built the Menu/View menu.
+    ' Shows a new form and pumps until its first page is there and InitThread has built the Menu/View menu.
     Private Function start() As myPlayerPPC.myPlayerPPC
         Dim f As New myPlayerPPC.myPlayerPPC
         _forms.Add(f)
-        f.Show()
-        pump(Function() f.Menu.MenuItems.Count = 2 AndAlso f.Menu.MenuItems(1).Text = "View")
-        Return f
+        Return Started(f)
     End Function
-
-    Private Shared Sub pump(ByVal done As Func(Of Boolean))
-        Dim until As Date = Date.Now.AddSeconds(20)
-        Do Until done() OrElse Date.Now > until
-            Application.DoEvents() : Threading.Thread.Sleep(10)
-        Loop
-        Assert.True(done(), "timed out")
-    End Sub
 
     Private Shared Function item(ByVal f As Form, ByVal ParamArray path() As String) As MenuItem
         Dim items As Menu.MenuItemCollection = f.Menu.MenuItems
@@ -67,22 +57,10 @@ Public Class SettingsTests
         Return Nothing
     End Function
 
-    Private Shared Function field(ByVal o As Object, ByVal name As String) As Object
-        Return o.GetType().GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(o)
-    End Function
-
-    Private Shared Sub setField(ByVal o As Object, ByVal name As String, ByVal value As Object)
-        o.GetType().GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(o, value)
-    End Sub
-
-    Private Shared Function [call](ByVal o As Object, ByVal name As String, ByVal ParamArray args() As Object) As Object
-        Return o.GetType().GetMethod(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(o, args)
-    End Function
-
     Private Shared Function names(ByVal list As Object) As String
         Dim s As New ArrayList
         For Each c As Object In CType(list, ArrayList)
-            s.Add(field(c, "name"))
+            s.Add(Field(c, "name"))
         Next
         Return String.Join(",", CType(s.ToArray(GetType(String)), String()))
     End Function
@@ -90,7 +68,7 @@ Public Class SettingsTests
     ' The text boxes of the open panel, in the order the panel added them.
     Private Shared Function textBoxes(ByVal f As Form) As ArrayList
         Dim boxes As New ArrayList
-        For Each c As Control In CType(field(f, "_optionsPanel"), Panel).Controls
+        For Each c As Control In CType(Field(f, "_optionsPanel"), Panel).Controls
             If TypeOf c Is TextBox Then boxes.Add(c)
         Next
         Return boxes
@@ -130,10 +108,10 @@ Public Class SettingsTests
         click(f, "Menu", "Options")
         ctl(Of ComboBox)(f, "FontSize").SelectedIndex = 2
         click(f, "Cancel")
-        Assert.Equal("smallest", field(field(f, "_options"), "fontSize"))
+        Assert.Equal("smallest", Field(Field(f, "_options"), "fontSize"))
 
         Dim g = start()
-        Assert.Equal("hd", field(field(g, "_options"), "defaultStreamDTV"))
+        Assert.Equal("hd", Field(Field(g, "_options"), "defaultStreamDTV"))
         Assert.Equal(6, g.fontSize)
         click(g, "Menu", "Options")
         Assert.Equal("Smallest", ctl(Of ComboBox)(g, "FontSize").Text)
@@ -177,7 +155,7 @@ Public Class SettingsTests
         Assert.Contains("defaultview=live_radio" & vbCrLf, ini())
         Dim g = start()
         Assert.True(item(g, "View", "Radio Streams", "Favourites").Checked)
-        Assert.Equal(g.urlLiveRadio & "&reg=", field(g, "_baseURL"))
+        Assert.Equal(g.urlLiveRadio & "&reg=", Field(g, "_baseURL"))
     End Sub
 
     <Fact>
@@ -209,7 +187,7 @@ Public Class SettingsTests
 
         Dim g = start()
         click(g, "View", "TV Streams", "Favourites")
-        Assert.Equal("Sky News (live),MooVee TV", names(field(g, "_customLiveTVChannels")))
+        Assert.Equal("Sky News (live),MooVee TV", names(Field(g, "_customLiveTVChannels")))
     End Sub
 
     <Fact>
@@ -236,32 +214,32 @@ Public Class SettingsTests
     <Fact>
     Public Sub OptionsFileRoundTripKeepsItsQuirks()
         Dim f As New myPlayerPPC.myPlayerPPC : _forms.Add(f)
-        Dim o = field(f, "_options")
-        setField(o, "tv_streamSetting", "myplayer") : setField(o, "touchFlo", False) : setField(o, "showBBCLiveTV", True)
-        setField(o, "debugmode", True) : setField(o, "thumbQuality", "178_100") : setField(o, "fontSize", "small")
-        [call](f, "saveOptionsToFile")
+        Dim o = Field(f, "_options")
+        SetField(o, "tv_streamSetting", "myplayer") : SetField(o, "touchFlo", False) : SetField(o, "showBBCLiveTV", True)
+        SetField(o, "debugmode", True) : SetField(o, "thumbQuality", "178_100") : SetField(o, "fontSize", "small")
+        Run(f, "saveOptionsToFile")
         Assert.Contains("thumbquality=high" & vbCrLf, ini())
         Assert.DoesNotContain("debugmode", ini())
 
         Dim g As New myPlayerPPC.myPlayerPPC : _forms.Add(g)
-        [call](g, "loadOptions", False)
-        Dim p = field(g, "_options")
-        Assert.Equal("direct", field(p, "tv_streamSetting"))
-        Assert.True(CBool(field(p, "touchFlo")))
-        Assert.False(CBool(field(p, "showBBCLiveTV")))
-        Assert.False(CBool(field(p, "debugmode")))
-        Assert.Equal("178_100", field(p, "thumbQuality"))
+        Run(g, "loadOptions", False)
+        Dim p = Field(g, "_options")
+        Assert.Equal("direct", Field(p, "tv_streamSetting"))
+        Assert.True(CBool(Field(p, "touchFlo")))
+        Assert.False(CBool(Field(p, "showBBCLiveTV")))
+        Assert.False(CBool(Field(p, "debugmode")))
+        Assert.Equal("178_100", Field(p, "thumbQuality"))
         Assert.Equal(7, g.fontSize)
-        Assert.True(CType(field(g, "_menuFontSmall"), MenuItem).Checked)
+        Assert.True(CType(Field(g, "_menuFontSmall"), MenuItem).Checked)
 
         File.WriteAllText("options.ini", "playerpref=specify" & vbCrLf & "player=""\Old\player.exe""" & vbCrLf & "tv_player=\Windows\wmplayer.exe" & vbCrLf & "defaultview=iplayer_radio" & vbCrLf & "thumbquality=VeryHigh" & vbCrLf)
         Dim h As New myPlayerPPC.myPlayerPPC : _forms.Add(h)
-        [call](h, "loadOptions", False)
-        Dim q = field(h, "_options")
-        Assert.Equal("custom", field(q, "playerPref"))
-        Assert.Equal("\Old\player.exe", field(q, "tv_cmdline"))
-        Assert.Equal("live_radio", field(q, "defaultView"))
-        Assert.Equal("512_288", field(q, "thumbQuality"))
+        Run(h, "loadOptions", False)
+        Dim q = Field(h, "_options")
+        Assert.Equal("custom", Field(q, "playerPref"))
+        Assert.Equal("\Old\player.exe", Field(q, "tv_cmdline"))
+        Assert.Equal("live_radio", Field(q, "defaultView"))
+        Assert.Equal("512_288", Field(q, "thumbQuality"))
     End Sub
 
     ' channels.txt: a line whose stream is a built-in's reuses that channel, ITV broadband lines
@@ -272,15 +250,15 @@ Public Class SettingsTests
         File.WriteAllLines("channels.txt", {"Sky|mms://live1.wm.skynews.servecast.net/skynews_wmlz_live300k|skynews|News|hidden", "Mine|rtsp://tv.example/mine|feed|My TV|visible", "ITV|mms://itvbrdbnd-itv1.example/x|||visible"})
         File.WriteAllLines("stations.txt", {"Classic FM|http://radio.example/classic|classicfm|Classic|hidden", "Other|http://radio.example/other|feed|Other|hidden"})
         Dim f As New myPlayerPPC.myPlayerPPC : _forms.Add(f)
-        [call](f, "initChannels", False)
-        Assert.Equal("Sky News (live),MooVee TV,ESPN Sports,Mine", names(field(f, "_additionalLiveTVChannels")))
-        Assert.Equal("Mine", names(field(f, "_customLiveTVChannels")))
-        Assert.Equal("News", field(CType(field(f, "_additionalLiveTVChannels"), ArrayList)(0), "info"))
-        [call](f, "initStations")
-        Assert.Equal("Captial Radio,Captial Gold,Classic FM,Choice FM,Other", names(field(f, "_additionalLiveRadioStations")))
-        Dim shown = CType(field(f, "_customLiveRadioStations"), ArrayList)
+        Run(f, "initChannels", False)
+        Assert.Equal("Sky News (live),MooVee TV,ESPN Sports,Mine", names(Field(f, "_additionalLiveTVChannels")))
+        Assert.Equal("Mine", names(Field(f, "_customLiveTVChannels")))
+        Assert.Equal("News", Field(CType(Field(f, "_additionalLiveTVChannels"), ArrayList)(0), "info"))
+        Run(f, "initStations")
+        Assert.Equal("Captial Radio,Captial Gold,Classic FM,Choice FM,Other", names(Field(f, "_additionalLiveRadioStations")))
+        Dim shown = CType(Field(f, "_customLiveRadioStations"), ArrayList)
         Assert.Equal("Classic FM", names(shown))
-        Assert.Equal("http://radio.example/classic", field(shown(0), "stream"))
+        Assert.Equal("http://radio.example/classic", Field(shown(0), "stream"))
     End Sub
 
     ' defaultview= as initURL reads it: each view checks its menu and sets the first page; the
@@ -293,13 +271,13 @@ Public Class SettingsTests
     <InlineData("unknown", "_menuLiveHDTV", "http://203.0.113.10/content.aspx?channel=hdtv&ver=2.300&user=&pwd=&reg=")>
     Public Sub DefaultViewOpensItsPage(ByVal view As String, ByVal checked As String, ByVal url As String)
         Dim f As New myPlayerPPC.myPlayerPPC : _forms.Add(f)
-        setField(field(f, "_options"), "defaultView", view)
-        [call](f, "initURL")
-        Assert.True(CType(field(f, checked), MenuItem).Checked)
-        Assert.Equal(url.Replace("&user=&pwd=", "&user=" & f.siteuser & "&pwd=" & f.sitepwd), field(f, "_baseURL"))
+        SetField(Field(f, "_options"), "defaultView", view)
+        Run(f, "initURL")
+        Assert.True(CType(Field(f, checked), MenuItem).Checked)
+        Assert.Equal(url.Replace("&user=&pwd=", "&user=" & f.siteuser & "&pwd=" & f.sitepwd), Field(f, "_baseURL"))
         If view = "simpsons" Then
-            Assert.Equal("catchup_4od", field(field(f, "_options"), "defaultView"))
-            Assert.StartsWith("Hulu is no longer accessible", CStr(field(f, "_privateMessage")))
+            Assert.Equal("catchup_4od", Field(Field(f, "_options"), "defaultView"))
+            Assert.StartsWith("Hulu is no longer accessible", CStr(Field(f, "_privateMessage")))
         End If
     End Sub
 End Class

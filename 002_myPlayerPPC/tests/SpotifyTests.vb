@@ -8,18 +8,6 @@ Public Class SpotifyTests
 
     Private Shared ReadOnly Player As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(SpotifyTests).Assembly.Location), "..", "..", "..", "..", "..", "stubs", "player", "bin", "Debug", "net48", "CorePlayer.exe"))
 
-    Private Shared Function WaitFor(ByVal condition As Func(Of Boolean), ByVal seconds As Integer) As Boolean
-        Dim deadline As DateTime = DateTime.Now.AddSeconds(seconds)
-        Do Until condition() OrElse DateTime.Now > deadline
-            Application.DoEvents()
-            Thread.Sleep(20)
-        Loop
-        Return condition()
-    End Function
-
-    Private Shared Function Run(ByVal target As Object, ByVal method As String, ParamArray args As Object()) As Object
-        Return target.GetType().GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, args)
-    End Function
 
     ''' <summary>Every control on c and below it.</summary>
     Private Shared Function All(ByVal c As Control) As IEnumerable(Of Control)
@@ -29,29 +17,26 @@ Public Class SpotifyTests
 
     ''' <summary>The page's thumbnail tagged tag, Nothing while there is none.</summary>
     Private Shared Function Row(ByVal form As myPlayerPPC.myPlayerPPC, ByVal tag As String) As PictureBox
-        Return CType(StartTests.Field(form, "_mypanel"), Panel).Controls.OfType(Of PictureBox).FirstOrDefault(Function(p) p.Width > 40 AndAlso tag.Equals(p.Tag))
+        Return CType(Field(form, "_mypanel"), Panel).Controls.OfType(Of PictureBox).FirstOrDefault(Function(p) p.Width > 40 AndAlso tag.Equals(p.Tag))
     End Function
 
     <Fact>
     Public Sub SpotifyRowOpensListingSettingsSaveAndTrackPlays()
-        Dim form As New myPlayerPPC.myPlayerPPC
+        Dim form As myPlayerPPC.myPlayerPPC = Started()
         Try
-            form.Show()
-            Dim splash As PictureBox = StartTests.Field(form, "_splashScreen")
-            WaitFor(Function() Not splash.Visible, 30)
-            Dim options As myPlayerPPC.optionSettings = StartTests.Field(form, "_options")
+            Dim options As myPlayerPPC.optionSettings = Field(form, "_options")
             options.playerPref = "custom"
             options.cmdline = Player
 
             ' No account yet: the artist's listing is refused, and the notice offers the settings.
             Assert.NotNull(Row(form, "[ogg]-artist_lanterns"))
             Run(form, "clickEpisode", Row(form, "[ogg]-artist_lanterns"), EventArgs.Empty)
-            Dim settings As Func(Of Button) = Function() All(StartTests.Field(form, "_infoPanel")).OfType(Of Button).FirstOrDefault(Function(b) b.Text = "Spotify Settings")
+            Dim settings As Func(Of Button) = Function() All(Field(form, "_infoPanel")).OfType(Of Button).FirstOrDefault(Function(b) b.Text = "Spotify Settings")
             Assert.True(WaitFor(Function() settings() IsNot Nothing, 10))
-            Assert.Contains("Authentication Error", All(StartTests.Field(form, "_infoPanel")).Select(Function(c) c.Text))
+            Assert.Contains("Authentication Error", All(Field(form, "_infoPanel")).Select(Function(c) c.Text))
             settings().PerformClick()
 
-            Dim panel As Panel = StartTests.Field(form, "_optionsPanel")
+            Dim panel As Panel = Field(form, "_optionsPanel")
             Assert.Equal("SpotifySettings", panel.Name)
             panel.Controls("spotify_user").Text = "listener"
             panel.Controls("spotify_pwd").Text = "tide42"
@@ -59,7 +44,7 @@ Public Class SpotifyTests
             Assert.Contains("spotify_user=listener" & vbCrLf & "spotify_pwd=tide42" & vbCrLf, File.ReadAllText("options.ini"))
 
             ' Signed in, the row opens the artist's tracks, and a track goes to the player.
-            Dim list As Panel = StartTests.Field(form, "_mypanel")
+            Dim list As Panel = Field(form, "_mypanel")
             Assert.True(WaitFor(Function() list.Enabled, 10))
             Run(form, "clickEpisode", New PictureBox With {.Tag = "[ogg]-artist_lanterns", .Width = 20}, EventArgs.Empty)
             Assert.True(WaitFor(Function() Row(form, "[ogg]-sp0101_1") IsNot Nothing And list.Enabled, 10))

@@ -8,16 +8,8 @@ Public Class StartTests
     ''' </summary>
     <Fact>
     Public Sub StartShowsDigitalTVChannels()
-        Dim form As New myPlayerPPC.myPlayerPPC
+        Dim form As myPlayerPPC.myPlayerPPC = Started()
         Try
-            form.Show()
-            Dim splash As PictureBox = Field(form, "_splashScreen")
-            Dim deadline As DateTime = DateTime.Now.AddSeconds(30)
-            Do While splash.Visible And DateTime.Now < deadline
-                Application.DoEvents()
-                Thread.Sleep(10)
-            Loop
-
             Dim panel As Panel = Field(form, "_mypanel")
             Dim titles As List(Of String) = panel.Controls.OfType(Of TextBox).Select(Function(t) t.Text).ToList()
             Dim tags As List(Of String) = panel.Controls.OfType(Of PictureBox).Where(Function(p) p.Tag IsNot Nothing).Select(Function(p) p.Tag.ToString()).ToList()
@@ -67,9 +59,4 @@ Public Class StartTests
             Return Path.Combine(Path.GetDirectoryName(GetType(StartTests).Assembly.Location), "..", "..", "..", "..", "..", "stubs", "server", "catalogue.xml")
         End Get
     End Property
-
-    ''' <summary>A private field of the form, read by reflection.</summary>
-    Friend Shared Function Field(ByVal target As Object, ByVal name As String) As Object
-        Return target.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(target)
-    End Function
 End Class

@@ -23,4 +23,53 @@ Public MustInherit Class TestPlace
         Environment.CurrentDirectory = _oldDir
         Try : Directory.Delete(_dir, True) : Catch : End Try
     End Sub
+
+    ''' <summary>
+    ''' The form (a new one unless given) shown as Main shows it, once its first page is there (the
+    ''' splash gone) and InitThread has built the menu, its last call on the form.
+    ''' </summary>
+    Friend Shared Function Started(Optional ByVal form As myPlayerPPC.myPlayerPPC = Nothing) As myPlayerPPC.myPlayerPPC
+        If form Is Nothing Then form = New myPlayerPPC.myPlayerPPC
+        form.Show()
+        Dim splash As PictureBox = Field(form, "_splashScreen")
+        Assert.True(WaitFor(Function() Not splash.Visible AndAlso form.Menu.MenuItems.Count = 2 AndAlso form.Menu.MenuItems(1).Text = "View"), "the first page did not load")
+        Return form
+    End Function
+
+    ''' <summary>Pumps the form's messages until condition holds or seconds have passed; whether it holds.</summary>
+    Friend Shared Function WaitFor(ByVal condition As Func(Of Boolean), Optional ByVal seconds As Integer = 30) As Boolean
+        Dim deadline As DateTime = DateTime.Now.AddSeconds(seconds)
+        Do Until condition() OrElse DateTime.Now > deadline
+            Application.DoEvents()
+            Thread.Sleep(10)
+        Loop
+        Return condition()
+    End Function
+
+    ''' <summary>Clicks the menu item at path (e.g. "View", "TV Streams", "Favourites") and waits for the page it loads.</summary>
+    Friend Shared Sub ClickMenu(ByVal form As myPlayerPPC.myPlayerPPC, ByVal ParamArray path As String())
+        Dim items As Menu.MenuItemCollection = form.Menu.MenuItems
+        Dim found As MenuItem = Nothing
+        For Each text As String In path
+            found = items.Cast(Of MenuItem).First(Function(m) m.Text = text)
+            items = found.MenuItems
+        Next
+        found.PerformClick()
+        Dim loading As Panel = Field(form, "_loadingPanel")
+        WaitFor(Function() Not loading.Visible, 10)
+    End Sub
+
+    ''' <summary>A private field of target, read by reflection.</summary>
+    Friend Shared Function Field(ByVal target As Object, ByVal name As String) As Object
+        Return target.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(target)
+    End Function
+
+    Friend Shared Sub SetField(ByVal target As Object, ByVal name As String, ByVal value As Object)
+        target.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(target, value)
+    End Sub
+
+    ''' <summary>Calls a private method of target by reflection.</summary>
+    Friend Shared Function Run(ByVal target As Object, ByVal method As String, ByVal ParamArray args As Object()) As Object
+        Return target.GetType().GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, args)
+    End Function
 End Class
