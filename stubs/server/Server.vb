@@ -219,7 +219,9 @@ Friend Module Server
         For Each header As KeyValuePair(Of String, String) In answer.Headers
             head.Append(header.Key & ": " & header.Value & vbCrLf)
         Next
-        head.Append("Connection: close" & vbCrLf & vbCrLf)
+        ' As the proxy it is, the server says it closes in Proxy-Connection too: Mono's client reads
+        ' only that one from a proxy, and would else send its next request on this closed connection.
+        head.Append("Connection: close" & vbCrLf & "Proxy-Connection: close" & vbCrLf & vbCrLf)
         Dim bytes As Byte() = Encoding.ASCII.GetBytes(head.ToString())
         stream.Write(bytes, 0, bytes.Length)
         Using answer.Body
