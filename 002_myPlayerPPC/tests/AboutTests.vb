@@ -198,7 +198,6 @@ Public Class AboutTests
         End Try
     End Sub
 
-
     ''' <summary>Clicks the menu item with this text, wherever it sits in the form's menu.</summary>
     Private Shared Sub Click(ByVal form As Form, ByVal text As String)
         Items(form.Menu).First(Function(m) m.Text = text).PerformClick()

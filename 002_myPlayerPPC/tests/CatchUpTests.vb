@@ -182,7 +182,6 @@ Public Class CatchUpTests
         WaitLoaded(form)
     End Sub
 
-
     Private Shared Sub Mouse(ByVal form As myPlayerPPC.myPlayerPPC, ByVal handler As String, ByVal x As Integer, ByVal y As Integer)
         Run(form, handler, form, New MouseEventArgs(MouseButtons.Left, 1, x, y, 0))
     End Sub

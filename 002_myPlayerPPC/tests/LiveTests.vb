@@ -137,13 +137,11 @@ Public Class LiveTests
         WaitFor(Function() Not loading.Visible, 10)
     End Sub
 
-
     ''' <summary>A tap on the control, through the form's MouseUp as the kinetic list passes it on.</summary>
     Private Shared Sub Tap(ByVal form As myPlayerPPC.myPlayerPPC, ByVal target As Control)
         Dim y As Integer = target.Top + 4 - CInt(Field(form, "_slidingY"))
         Await(form, Sub() Run(form, "myPlayerPPC_MouseUp", form, New MouseEventArgs(MouseButtons.Left, 1, target.Left + 4, y, 0)))
     End Sub
-
 
     ''' <summary>The page's category links (buttons on large screens), in page order.</summary>
     Private Shared Function Links(ByVal form As myPlayerPPC.myPlayerPPC) As List(Of Control)

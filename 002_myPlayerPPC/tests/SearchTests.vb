@@ -43,11 +43,7 @@ Public Class SearchTests
             Dim panel As Panel = Field(form, "_mypanel")
             Dim icon As PictureBox = panel.Controls.OfType(Of PictureBox).First(Function(p) p.Width = p.Height And p.Tag IsNot Nothing)
             Tap(form, icon)
-            Dim deadline As DateTime = DateTime.Now.AddSeconds(20)
-            Do While Field(form, "_infoPanel") Is Nothing And DateTime.Now < deadline
-                Application.DoEvents()
-                Thread.Sleep(10)
-            Loop
+            WaitFor(Function() Field(form, "_infoPanel") IsNot Nothing, 20)
 
             Dim info As Panel = Field(form, "_infoPanel")
             Dim texts As List(Of String) = info.Controls(0).Controls.Cast(Of Control).Select(Function(c) c.Text).ToList()

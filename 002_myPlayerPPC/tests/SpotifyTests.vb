@@ -8,7 +8,6 @@ Public Class SpotifyTests
 
     Private Shared ReadOnly Player As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(SpotifyTests).Assembly.Location), "..", "..", "..", "..", "..", "stubs", "player", "bin", "Debug", "net48", "CorePlayer.exe"))
 
-
     ''' <summary>Every control on c and below it.</summary>
     Private Shared Function All(ByVal c As Control) As IEnumerable(Of Control)
         If c Is Nothing Then Return New Control() {}
