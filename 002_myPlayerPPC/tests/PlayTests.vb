@@ -42,6 +42,11 @@ Public Class PlayTests
         Return If(Played().Length > before, Played()(before), "")
     End Function
 
+    ''' <summary>Whether the stream thread a tap started has handed on its link: processStream enables the list again.</summary>
+    Private Shared Function Streamed(ByVal form As myPlayerPPC.myPlayerPPC) As Boolean
+        Return CType(Field(form, "_mypanel"), Panel).Enabled
+    End Function
+
     Private Shared Function Played() As String()
         If Not File.Exists("player.log") Then Return New String() {}
         Return File.ReadAllLines("player.log")
@@ -113,7 +118,7 @@ Public Class PlayTests
         Try
             Dim before As Integer = Played().Length
             Tap(form, form.urlBBCiPlayer, "episode/b00t0001")
-            Assert.True(WaitFor(Function() InfoTexts(form).Contains("Insufficient Credit"), 10))
+            Assert.True(WaitFor(Function() InfoTexts(form).Contains("Insufficient Credit") AndAlso Streamed(form), 10))
             Assert.Contains(InfoTexts(form), Function(t) t.StartsWith("You do not have sufficient streaming credit"))
             Assert.Contains("myPlayer Streaming Credit", InfoTexts(form))
             Assert.Equal(before, Played().Length)
@@ -175,7 +180,7 @@ Public Class PlayTests
         Try
             Dim row As PictureBox = CType(Field(form, "_mypanel"), Panel).Controls.OfType(Of PictureBox).First(Function(p) p.Tag IsNot Nothing AndAlso p.Tag.ToString.EndsWith("_off"))
             Run(form, "clickEpisode", row, EventArgs.Empty)
-            Assert.True(WaitFor(Function() InfoTexts(form).Contains("Stream Unavailable"), 10))
+            Assert.True(WaitFor(Function() InfoTexts(form).Contains("Stream Unavailable") AndAlso Streamed(form), 10))
         Finally
             form.Close()
         End Try
