@@ -4,7 +4,7 @@
 ''' generates (byte i is i mod 251).
 ''' </summary>
 Public Class DownloadTests
-    Implements IDisposable
+    Inherits TestPlace
 
     Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "dltest-" & Guid.NewGuid().ToString("N"))
     Private _form As myPlayerPPC.myPlayerPPC
@@ -16,14 +16,12 @@ Public Class DownloadTests
         SetCredit(0)
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         _answer.Dispose()
         If _form IsNot Nothing Then
             _form.Close()
             _form.Dispose()
         End If
-        File.Delete("options.ini")
-        File.Delete("player.log")
         ' A download stopping with the form may still be closing its file.
         For attempt As Integer = 1 To 20
             Try
@@ -33,6 +31,7 @@ Public Class DownloadTests
                 Thread.Sleep(100)
             End Try
         Next
+        MyBase.Dispose()
     End Sub
 
     ''' <summary>J12: unpaid, Download shows the credit notice; with credit it downloads, pauses and resumes.</summary>
@@ -164,11 +163,8 @@ Public Class DownloadTests
 
     ''' <summary>options.ini with the download folder (and the lines given), then the form, shown and started.</summary>
     Private Sub Start(ByVal ParamArray lines As String())
-        File.WriteAllText("options.ini", "download_path=" & _folder & vbCrLf & "player=" & Player & vbCrLf & "tv_player=" & Player & vbCrLf & String.Join("", lines.Select(Function(l) l & vbCrLf)))
-        _form = New myPlayerPPC.myPlayerPPC
-        _form.Show()
-        Dim splash As PictureBox = Field("_splashScreen")
-        WaitFor(Function() Not splash.Visible)
+        File.AppendAllText("options.ini", "download_path=" & _folder & vbCrLf & "player=" & Player & vbCrLf & "tv_player=" & Player & vbCrLf & String.Join("", lines.Select(Function(l) l & vbCrLf)))
+        _form = Started()
         ' Dialogs the program opens are answered Yes, and their titles noted.
         AddHandler _answer.Tick, Sub()
                                    For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()

@@ -20,6 +20,14 @@ Public MustInherit Class TestPlace
     End Sub
 
     Public Overridable Sub Dispose() Implements IDisposable.Dispose
+        ' The test's fonts, images and windows are freed here, while no form is drawing or being
+        ' made: libgdiplus here can abort the process when its finalizer frees a font while another
+        ' is being made, and Mono's X11 driver can lose a new window whose number an old one that
+        ' is finalized later had.
+        For pass As Integer = 1 To 2
+            GC.Collect()
+            GC.WaitForPendingFinalizers()
+        Next
         Environment.CurrentDirectory = _oldDir
         Try : Directory.Delete(_dir, True) : Catch : End Try
     End Sub
