@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # Builds both parts, the stand-ins and the tests, starts the stand-in server (stubs/server, on a
 # free port; http_proxy points at it), then runs the tests under Mono (Xvfb where there is no
-# display) in the scratch working folder run/tests-work. Prints "N passed, N failed" last.
+# display); each test makes a working folder of its own (TestPlace). Prints "N passed, N failed" last.
 set -euo pipefail
 cd "$(dirname "$0")"
 dotnet build -nologo -v q 002_myPlayerPPC/tests/myPlayerPPC.Tests.vbproj

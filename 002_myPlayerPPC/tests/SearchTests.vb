@@ -71,7 +71,7 @@ Public Class SearchTests
         Dim form As New myPlayerPPC.myPlayerPPC
         Dim button As New PictureBox With {.Name = "SearchButton"}
         Try
-            Started(form)
+            form = Started(form)
             SetField(form, "_searchValue", "Harbour Lights")
             SetField(form, "_baseURL", "http://203.0.113.10/content.aspx?channel=iplayer&category=radio&reg=&ver=2.300&platform=WinMobile")
             Navigate(form, button)
@@ -131,8 +131,8 @@ Public Class SearchTests
     End Sub
 
     ''' <summary>Shows the form, waits for the start page, then follows a link to url.</summary>
-    Private Shared Sub Start(ByVal form As myPlayerPPC.myPlayerPPC, ByVal url As String)
-        Started(form)
+    Private Shared Sub Start(ByRef form As myPlayerPPC.myPlayerPPC, ByVal url As String)
+        form = Started(form)
         Navigate(form, New LinkLabel With {.Tag = url})
     End Sub
 

@@ -20,9 +20,9 @@ Public Class SettingsTests
 #Region "helpers"
     ' Shows a new form and pumps until its first page is there and InitThread has built the Menu/View menu.
     Private Function start() As myPlayerPPC.myPlayerPPC
-        Dim f As New myPlayerPPC.myPlayerPPC
+        Dim f As myPlayerPPC.myPlayerPPC = Started()
         _forms.Add(f)
-        Return Started(f)
+        Return f
     End Function
 
     Private Shared Function item(ByVal f As Form, ByVal ParamArray path() As String) As MenuItem

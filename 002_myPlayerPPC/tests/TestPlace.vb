@@ -20,29 +20,48 @@ Public MustInherit Class TestPlace
     End Sub
 
     Public Overridable Sub Dispose() Implements IDisposable.Dispose
-        ' The test's fonts, images and windows are freed here, while no form is drawing or being
-        ' made: libgdiplus here can abort the process when its finalizer frees a font while another
-        ' is being made, and Mono's X11 driver can lose a new window whose number an old one that
-        ' is finalized later had.
-        For pass As Integer = 1 To 2
-            GC.Collect()
-            GC.WaitForPendingFinalizers()
-        Next
+        Settle()
         Environment.CurrentDirectory = _oldDir
         Try : Directory.Delete(_dir, True) : Catch : End Try
     End Sub
 
     ''' <summary>
-    ''' The form (a new one unless given) shown as Main shows it, once its first page is there (the
-    ''' splash gone) and InitThread has built the menu, its last call on the form.
+    ''' The form (a new one unless given, or if Mono fails to make the given one) shown as Main
+    ''' shows it, once its first page is there (the splash gone) and InitThread has built the menu,
+    ''' its last call on the form.
     ''' </summary>
     Friend Shared Function Started(Optional ByVal form As myPlayerPPC.myPlayerPPC = Nothing) As myPlayerPPC.myPlayerPPC
-        If form Is Nothing Then form = New myPlayerPPC.myPlayerPPC
-        form.Show()
+        For attempt As Integer = 1 To 3
+            Settle()
+            If form Is Nothing Then form = New myPlayerPPC.myPlayerPPC
+            Try
+                form.Show()
+                Exit For
+            Catch ex As NullReferenceException When ex.StackTrace.Contains("XplatUIX11.SetMenu")
+                ' Mono's X11 driver now and then loses a new window's record before it sets the
+                ' window's menu; such a form never loads, so a new one is taken.
+                form.Dispose()
+                form = Nothing
+            End Try
+        Next
         Dim splash As PictureBox = Field(form, "_splashScreen")
         Assert.True(WaitFor(Function() Not splash.Visible AndAlso form.Menu.MenuItems.Count = 2 AndAlso form.Menu.MenuItems(1).Text = "View"), "the first page did not load")
         Return form
     End Function
+
+    ''' <summary>
+    ''' Frees the fonts, images and windows of forms gone before, while no form is drawing or being
+    ''' made, and handles their last window messages: libgdiplus here can abort the process when its
+    ''' finalizer frees a font while another is being made, and Mono's X11 driver can lose the menu
+    ''' of a window made while an old one is still going.
+    ''' </summary>
+    Private Shared Sub Settle()
+        For pass As Integer = 1 To 2
+            GC.Collect()
+            GC.WaitForPendingFinalizers()
+            Application.DoEvents()
+        Next
+    End Sub
 
     ''' <summary>Pumps the form's messages until condition holds or seconds have passed; whether it holds.</summary>
     Friend Shared Function WaitFor(ByVal condition As Func(Of Boolean), Optional ByVal seconds As Integer = 30) As Boolean
