@@ -111,6 +111,7 @@ namespace Scroller
                 if (backBitmap != null)
                 {
                     backBitmap.Dispose();
+                    backBitmap = null;
                 }
 
                 // The bitmap is the full content height, not the visible height. totalHeight must
@@ -234,10 +235,12 @@ namespace Scroller
                 if (this.backBitmap != null)
                 {
                     Graphics g = Graphics.FromImage(this.backBitmap);
-                    // The old text is painted out in black before the new text is drawn, because
-                    // DrawString does not clear what was there.
-                    g.FillRectangle(new SolidBrush(Color.Black), new Rectangle(mytext.Location.X, mytext.Location.Y, mytext.Width, mytext.Height));
-                    g.DrawString(mytext.Text, mytext.Font, new SolidBrush(mytext.ForeColor), new RectangleF(mytext.Location.X, mytext.Location.Y, mytext.Width, mytext.Height));
+                    // The old text is painted out before the new text is drawn, because DrawString
+                    // does not clear what was there: in black, or in white with the text inset 3
+                    // pixels for text_search, as PreRender draws it.
+                    int indent = (mytext.Name == "text_search") ? 3 : 0;
+                    g.FillRectangle(new SolidBrush(indent != 0 ? Color.White : Color.Black), new Rectangle(mytext.Location.X, mytext.Location.Y, mytext.Width, mytext.Height));
+                    g.DrawString(mytext.Text, mytext.Font, new SolidBrush(mytext.ForeColor), new RectangleF(mytext.Location.X + indent, mytext.Location.Y + indent, mytext.Width, mytext.Height));
                 }
             }
             catch (Exception ex)
@@ -402,7 +405,9 @@ namespace Scroller
 		public bool ScreenUpdateTick()
 		{
 				// Called on each timer tick while coasting. It returns true while veloc is not
-				// zero so the caller knows to repaint.
+				// zero, or when it has moved the view back within the content, so the caller
+				// knows to repaint.
+				int startY = slidingY;
 				this.slidingY += veloc;
 				if (slidingY < 0) 
 				{
@@ -421,9 +426,8 @@ namespace Scroller
 					{
 						veloc = 1;
 					}
-					veloc = 1;
 				}
-				if (veloc != 0){return true;}else{return false;}
+				if ((veloc != 0) || (slidingY != startY)){return true;}else{return false;}
 		}
 
         /// <summary>
