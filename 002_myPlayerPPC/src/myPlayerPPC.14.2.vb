@@ -61,14 +61,14 @@ Partial Public Class myPlayerPPC
             optionsPanel.Controls.Add(label_historyList)
 
             Dim historyList As New ListBox
-            Dim adjowidth As Integer = 0
+            Dim adjustY As Integer = 0
             ' The same layout rules as Manage Channels apply: 8 rows in portrait, 5 in landscape.
-            ' adjowidth is scaled twice, once here and once in the button position.
+            ' adjustY is scaled twice, once here and once in the button position.
             Dim height As Integer = 8
 
             If landscape Then
                 height = 5
-                adjowidth = -2 - (4 * scaleY)
+                adjustY = -2 - (4 * scaleY)
             End If
 
             historyList.Location = New System.Drawing.Point(getScaledWidth(4), 28 * scaleY)
@@ -89,7 +89,7 @@ Partial Public Class myPlayerPPC
             optionsPanel.Controls.Add(historyList)
 
             Dim clearItems As New Button
-            clearItems.Location = New System.Drawing.Point(getScaledWidth(4), ((height * 16) + 26 + adjowidth) * scaleY)
+            clearItems.Location = New System.Drawing.Point(getScaledWidth(4), ((height * 16) + 26 + adjustY) * scaleY)
             clearItems.Size = New System.Drawing.Size(getScaledWidth(104), 22 * scaleY)
             clearItems.Text = "Remove Item"
             ' Both buttons share removeItems. The list is reached through Tag, and the handler
@@ -100,7 +100,7 @@ Partial Public Class myPlayerPPC
             optionsPanel.Controls.Add(clearItems)
 
             Dim clearAll As New Button
-            clearAll.Location = New System.Drawing.Point(getScaledWidth(112), ((height * 16) + 26 + adjowidth) * scaleY)
+            clearAll.Location = New System.Drawing.Point(getScaledWidth(112), ((height * 16) + 26 + adjustY) * scaleY)
             clearAll.Size = New System.Drawing.Size(getScaledWidth(92), 22 * scaleY)
             clearAll.Text = "Clear All"
             clearAll.Tag = historyList
@@ -184,16 +184,16 @@ Partial Public Class myPlayerPPC
             ChannelsLoaded.Name = "ChannelsLoaded"
             ChannelsLoaded.Location = New System.Drawing.Point(getScaledWidth(4), 28 * scaleY)
 
-            Dim adjowidth As Integer = 0
+            Dim adjustY As Integer = 0
             ' The list shows 8 rows of 16 units in portrait and 5 in landscape, and everything is
             ' then scaled by scaleY.
             Dim height As Integer = 8
 
             If landscape Then
                 height = 5
-                ' adjowidth is multiplied by scaleY again where it is used. With scaleY 2 it is
+                ' adjustY is multiplied by scaleY again where it is used. With scaleY 2 it is
                 ' -10, and the button row sits at (80 + 26 - 10) * 2 = 192.
-                adjowidth = -2 - (4 * scaleY)
+                adjustY = -2 - (4 * scaleY)
             End If
 
             ChannelsLoaded.Size = New System.Drawing.Size(getScaledWidth(100), height * 16 * scaleY)
@@ -260,55 +260,55 @@ Partial Public Class myPlayerPPC
 
             '########################################################
 
-            Dim addd As New Button
+            Dim hideButton As New Button
             ' The buttons sit just under the list. In portrait with scaleY 1 this is (128 + 26) *
             ' 1 = 154, while the list spans 28 to 156.
-            addd.Location = New System.Drawing.Point(getScaledWidth(4), ((height * 16) + 26 + adjowidth) * scaleY)
-            addd.Size = New System.Drawing.Size(getScaledWidth(100), 22 * scaleY)
+            hideButton.Location = New System.Drawing.Point(getScaledWidth(4), ((height * 16) + 26 + adjustY) * scaleY)
+            hideButton.Size = New System.Drawing.Size(getScaledWidth(100), 22 * scaleY)
             If optionsPanel.Tag = "tv" Then
-                addd.Text = "Hide Channel >"
+                hideButton.Text = "Hide Channel >"
             Else
-                addd.Text = "Hide Station >"
+                hideButton.Text = "Hide Station >"
             End If
-            addd.Font = New System.Drawing.Font("Tahoma", fontSize, System.Drawing.FontStyle.Regular)
+            hideButton.Font = New System.Drawing.Font("Tahoma", fontSize, System.Drawing.FontStyle.Regular)
             ' moveChannel takes its source list from Tag: this button moves from favourites, and
             ' the one below moves from the other list.
-            addd.Tag = ChannelsLoaded
-            AddHandler addd.Click, AddressOf moveChannel
-            optionsPanel.Controls.Add(addd)
+            hideButton.Tag = ChannelsLoaded
+            AddHandler hideButton.Click, AddressOf moveChannel
+            optionsPanel.Controls.Add(hideButton)
 
             '########################################################
 
-            Dim clear As New Button
-            clear.Location = New System.Drawing.Point(getScaledWidth(108), ((height * 16) + 26 + adjowidth) * scaleY)
-            clear.Size = New System.Drawing.Size(getScaledWidth(100), 22 * scaleY)
+            Dim showButton As New Button
+            showButton.Location = New System.Drawing.Point(getScaledWidth(108), ((height * 16) + 26 + adjustY) * scaleY)
+            showButton.Size = New System.Drawing.Size(getScaledWidth(100), 22 * scaleY)
             If optionsPanel.Tag = "tv" Then
-                clear.Text = "< Show Channel"
+                showButton.Text = "< Show Channel"
             Else
-                clear.Text = "< Show Station"
+                showButton.Text = "< Show Station"
             End If
-            clear.Font = New System.Drawing.Font("Tahoma", fontSize, System.Drawing.FontStyle.Regular)
-            clear.Tag = otherStationsLoaded
-            AddHandler clear.Click, AddressOf moveChannel
-            optionsPanel.Controls.Add(clear)
+            showButton.Font = New System.Drawing.Font("Tahoma", fontSize, System.Drawing.FontStyle.Regular)
+            showButton.Tag = otherStationsLoaded
+            AddHandler showButton.Click, AddressOf moveChannel
+            optionsPanel.Controls.Add(showButton)
 
             '########################################################
 
-            Dim addme As New Button
-            addme.Location = New System.Drawing.Point(getScaledWidth(108), ((height * 16) + 52 + adjowidth) * scaleY)
-            addme.Size = New System.Drawing.Size(getScaledWidth(100), 22 * scaleY)
-            addme.Text = "Add Custom ..."
-            addme.Font = New System.Drawing.Font("Tahoma", fontSize, System.Drawing.FontStyle.Regular)
+            Dim addCustomButton As New Button
+            addCustomButton.Location = New System.Drawing.Point(getScaledWidth(108), ((height * 16) + 52 + adjustY) * scaleY)
+            addCustomButton.Size = New System.Drawing.Size(getScaledWidth(100), 22 * scaleY)
+            addCustomButton.Text = "Add Custom ..."
+            addCustomButton.Font = New System.Drawing.Font("Tahoma", fontSize, System.Drawing.FontStyle.Regular)
             ' editChannel is also wired to the "Edit" menu item, where sender is a MenuItem with
             ' no list in Tag.
-            addme.Tag = otherStationsLoaded
-            AddHandler addme.Click, AddressOf editChannel
-            optionsPanel.Controls.Add(addme)
+            addCustomButton.Tag = otherStationsLoaded
+            AddHandler addCustomButton.Click, AddressOf editChannel
+            optionsPanel.Controls.Add(addCustomButton)
 
             '########################################################
 
             Dim label_gap As New Label
-            label_gap.Location = New System.Drawing.Point(getScaledWidth(8), ((height * 16) + 86 + adjowidth) * scaleY)
+            label_gap.Location = New System.Drawing.Point(getScaledWidth(8), ((height * 16) + 86 + adjustY) * scaleY)
             label_gap.Size = New System.Drawing.Size(getScaledWidth(210), 32 * scaleY)
             label_gap.Font = New System.Drawing.Font("Tahoma", fontSize, System.Drawing.FontStyle.Regular)
             label_gap.Text = "Add custom links to direct http/rstp/mms sources or specify a defined sdp source"

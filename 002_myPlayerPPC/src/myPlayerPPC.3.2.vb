@@ -554,14 +554,14 @@ Partial Public Class myPlayerPPC
                 Dim episodesToDownload As New ArrayList
                 Dim episodeTitles As New ArrayList
                 Dim bytesToUse As New ArrayList
-                Dim febFileSize As New ArrayList
+                Dim episodeSizes As New ArrayList
                 For i As Integer = 0 To files.Length - 1
                     ' Only details files whose path contains "\b0" and that end in ".xml" are
                     ' read. The id runs from "b0" up to ".xml", so "\Storage\b0abc.xml" gives
                     ' "b0abc".
                     If files(i).IndexOf("\b0") > -1 And files(i).EndsWith(".xml") Then
-                        Dim febArray As String = files(i).Substring(files(i).IndexOf("\b0") + 1)
-                        febArray = febArray.Substring(0, febArray.IndexOf(".xml"))
+                        Dim episodeId As String = files(i).Substring(files(i).IndexOf("\b0") + 1)
+                        episodeId = episodeId.Substring(0, episodeId.IndexOf(".xml"))
 
                         Dim relatedxml As String
                         Dim objReader As New StreamReader(files(i))
@@ -600,7 +600,7 @@ Partial Public Class myPlayerPPC
                             ' the recorded filesize. The four lists are appended together, so
                             ' index i refers to the same episode in each of them.
                             If fi.Length < filesize And filesize > 0 Then
-                                episodesToDownload.Add(febArray)
+                                episodesToDownload.Add(episodeId)
                                 episodeTitles.Add(episodeTitle)
 
                                 ' The resume offset backs off 1,048,576 bytes from the current
@@ -610,29 +610,29 @@ Partial Public Class myPlayerPPC
                                 Dim byteCount As Int64 = fi.Length - 1048576L
                                 If byteCount < 0 Then byteCount = 0
                                 bytesToUse.Add(byteCount)
-                                febFileSize.Add(filesize)
+                                episodeSizes.Add(filesize)
                             End If
                         ElseIf File.Exists(_options.downloadPath + "\" + episodeTitle + ".mp4") Then
                             Dim fi As New FileInfo(_options.downloadPath + "\" + episodeTitle + ".mp4")
                             If fi.Length < filesize And filesize > 0 Then
-                                episodesToDownload.Add(febArray)
+                                episodesToDownload.Add(episodeId)
                                 episodeTitles.Add(episodeTitle)
 
                                 Dim byteCount As Int64 = fi.Length - 1048576L
                                 If byteCount < 0 Then byteCount = 0
                                 bytesToUse.Add(byteCount)
-                                febFileSize.Add(filesize)
+                                episodeSizes.Add(filesize)
                             End If
                         ElseIf File.Exists(_options.downloadPath + "\" + episodeTitle + ".mp3") Then
                             Dim fi As New FileInfo(_options.downloadPath + "\" + episodeTitle + ".mp3")
                             If fi.Length < filesize And filesize > 0 Then
-                                episodesToDownload.Add(febArray)
+                                episodesToDownload.Add(episodeId)
                                 episodeTitles.Add(episodeTitle)
 
                                 Dim byteCount As Int64 = fi.Length - 1048576L
                                 If byteCount < 0 Then byteCount = 0
                                 bytesToUse.Add(byteCount)
-                                febFileSize.Add(filesize)
+                                episodeSizes.Add(filesize)
                             End If
                         End If
                     End If
@@ -642,7 +642,7 @@ Partial Public Class myPlayerPPC
 
                     ' Only the first episode is authenticated, using its full filesize. If that
                     ' fails, none of the episodes resume.
-                    If authenticateDownload(episodesToDownload(0).ToString, Int64.Parse(febFileSize(0).ToString)) Then
+                    If authenticateDownload(episodesToDownload(0).ToString, Int64.Parse(episodeSizes(0).ToString)) Then
                         For i As Integer = 0 To episodesToDownload.Count - 1
                             initDownloadEpisode(episodesToDownload(i).ToString, episodeTitles(i).ToString, Int64.Parse(bytesToUse(i).ToString), False)
                             ' Episodes are initialised one at a time, with 50 ms between each and

@@ -39,7 +39,7 @@ Partial Public Class myPlayerPPC
             Dim foundSearchResults As Boolean = False
             Dim foundMoreLink As Boolean = False
             Dim foundSearchBox As Boolean = False
-            Dim verticalOffset As Integer = 0
+            Dim extraWidth As Integer = 0
             Dim foundLine As Boolean
             Dim imageCount As Integer
             Dim imgres As System.Resources.ResourceManager
@@ -80,16 +80,16 @@ Partial Public Class myPlayerPPC
             Dim foundImg As Boolean
             Dim noStream As Boolean
             Dim result As String
-            Dim bytaSplit1 As Char()
+            Dim lineBreak As Char()
 
-            ' Despite its name, verticalOffset is only added to the width of the now/next text
-            ' boxes. Example: touchFlo, landscape, widescreen, scaleX 1 gives (10 + 20) * 1.25 =
-            ' 37.5, which rounds to 38 when stored in the Integer.
-            If _options.touchFlo Then verticalOffset = 10
+            ' extraWidth widens the now/next text boxes and the programme labels. Example:
+            ' touchFlo, landscape, widescreen, scaleX 1 gives (10 + 20) * 1.25 = 37.5, which
+            ' rounds to 38 when stored in the Integer.
+            If _options.touchFlo Then extraWidth = 10
             If landscape Then
-                verticalOffset = verticalOffset + 20 * scaleX
+                extraWidth = extraWidth + 20 * scaleX
                 If widescreen Then
-                    verticalOffset = verticalOffset * 1.25
+                    extraWidth = extraWidth * 1.25
                 End If
             End If
 
@@ -237,8 +237,8 @@ Partial Public Class myPlayerPPC
 
             ' The split is on LF only. A trailing CR stays on each line, which the IndexOf tests
             ' below ignore.
-            bytaSplit1 = New Char(0) {ChrW(10)}
-            strArray = myhtml.Split(bytaSplit1)
+            lineBreak = New Char(0) {ChrW(10)}
+            strArray = myhtml.Split(lineBreak)
 
             foundLine = False
             programmeCount = 0
@@ -353,7 +353,7 @@ Partial Public Class myPlayerPPC
                             ' name with spaces removed and upper-cased. Example: "BBC One" becomes
                             ' "BBCONE".
                             tb.Name = CType(proglist(i), addChannel).name.ToString().Replace(" ", "").ToUpper
-                            tb.Size = New Size(getScaledWidth(120) + verticalOffset, 18 * scaleY)
+                            tb.Size = New Size(getScaledWidth(120) + extraWidth, 18 * scaleY)
                             tb.BorderStyle = BorderStyle.None
                             AddHandler tb.GotFocus, AddressOf hideFocus
                             tb.HideSelection = True
@@ -378,7 +378,7 @@ Partial Public Class myPlayerPPC
 
                             tb2 = New TextBox
                             tb2.Name = CType(proglist(i), addChannel).name.ToString().Replace(" ", "").ToUpper
-                            tb2.Size = New Size(getScaledWidth(120) + verticalOffset, 18 * scaleY)
+                            tb2.Size = New Size(getScaledWidth(120) + extraWidth, 18 * scaleY)
                             tb2.BorderStyle = BorderStyle.None
                             AddHandler tb2.GotFocus, AddressOf hideFocus
                             tb2.HideSelection = True
@@ -1064,7 +1064,7 @@ Partial Public Class myPlayerPPC
                         End If
 
                         If programmeCount < proginfo.Count Then
-                            displayProgrammeInfo(CType(proginfo.Item(programmeCount), String), epg_img, leftInit, topInit, verticalOffset)
+                            displayProgrammeInfo(CType(proginfo.Item(programmeCount), String), epg_img, leftInit, topInit, extraWidth)
                             programmeCount = programmeCount + 1
                         End If
 
@@ -1084,7 +1084,7 @@ Partial Public Class myPlayerPPC
                         End If
 
                         If programmeCount < proginfo.Count Then
-                            displayProgrammeInfo(CType(proginfo.Item(programmeCount), String), epg_img, leftInit, topInit, verticalOffset)
+                            displayProgrammeInfo(CType(proginfo.Item(programmeCount), String), epg_img, leftInit, topInit, extraWidth)
                             programmeCount = programmeCount + 1
                         End If
 
