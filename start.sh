@@ -4,7 +4,7 @@
 # xvfb-run when there is no display). The server stops when the program exits.
 set -euo pipefail
 cd "$(dirname "$0")"
-dotnet build -nologo -v q 002_myPlayerPPC/src/myPlayerPPC.vbproj
+dotnet build -nologo -v q myPlayerPPC/src/myPlayerPPC.vbproj
 dotnet build -nologo -v q stubs/server/StubServer.vbproj
 dotnet build -nologo -v q stubs/player/Player.vbproj
 dotnet build -nologo -v q stubs/browser/Browser.vbproj
@@ -12,7 +12,7 @@ export PATH="$PWD/stubs/browser:$PATH"
 player="$PWD/stubs/player/bin/Debug/net48/CorePlayer.exe"
 source stubs/server/serve.sh start
 export MONO_IOMAP=all
-exe="$PWD/002_myPlayerPPC/src/bin/Debug/net48/myPlayerPPC.exe"
+exe="$PWD/myPlayerPPC/src/bin/Debug/net48/myPlayerPPC.exe"
 mkdir -p run/work/Downloads
 cd run/work
 # options.ini gets only what a run here needs, each key once; the program keeps the rest.

@@ -4,13 +4,13 @@
 # display); each test makes a working folder of its own (TestPlace). Prints "N passed, N failed" last.
 set -euo pipefail
 cd "$(dirname "$0")"
-dotnet build -nologo -v q 002_myPlayerPPC/tests/myPlayerPPC.Tests.vbproj
+dotnet build -nologo -v q myPlayerPPC/tests/myPlayerPPC.Tests.vbproj
 dotnet build -nologo -v q stubs/server/StubServer.vbproj
 dotnet build -nologo -v q stubs/player/Player.vbproj
 dotnet build -nologo -v q stubs/browser/Browser.vbproj
 export PATH="$PWD/stubs/browser:$PATH"
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
-tests="$PWD/002_myPlayerPPC/tests/bin/Debug/net48/myPlayerPPC.Tests.dll"
+tests="$PWD/myPlayerPPC/tests/bin/Debug/net48/myPlayerPPC.Tests.dll"
 source stubs/server/serve.sh tests
 export MONO_IOMAP=all
 xvfb=(); [ -n "${DISPLAY:-}" ] || xvfb=(xvfb-run -a -s "-screen 0 800x600x24")
