@@ -15,16 +15,12 @@ Friend Module Search
         Dim radio As Boolean = query.StartsWith("radio:")
         If radio Then query = query.Substring(6)
         Dim rows As New List(Of String) From {"<h2>Search results</h2>"}
-        For Each programme As XElement In Catalogue.Data.Element("programmes").Elements("programme")
-            Dim service As String = Catalogue.Attr(programme, "service")
-            If service = "" Then service = "iplayer"
-            If service <> If(radio, "radio", "iplayer") Then Continue For
+        For Each programme As XElement In CatchUp.Programmes(If(radio, "radio", "iplayer"), Nothing)
             Dim episodes As List(Of XElement) = programme.Elements("episode").ToList()
             Dim episode As XElement = episodes.FirstOrDefault(Function(e) Holds(Catalogue.Attr(e, "description"), query))
             If episode Is Nothing And Holds(Catalogue.Attr(programme, "title"), query) Then episode = episodes.FirstOrDefault()
             If episode Is Nothing Then Continue For
-            Dim id As String = Catalogue.Attr(episode, "id")
-            rows.Add(Content.Row("/mobile/iplayer/episode/" & id, Images.Url("episode", id), Catalogue.Attr(programme, "title"), Catalogue.Attr(episode, "subtitle")))
+            rows.Add(CatchUp.IPlayerRow(episode))
         Next
         Return New Answer(Content.Page(Images.Url("logo", "iplayer"), rows))
     End Function
