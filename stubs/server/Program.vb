@@ -18,7 +18,6 @@ Friend Module Program
         New Route("203.0.113.10/content.aspx?channel=spotify", AddressOf Spotify.Page),
         New Route("203.0.113.10/content.aspx?playlist", AddressOf Spotify.CachedList),
         New Route("203.0.113.10/php/stream.php?msg", AddressOf Spotify.Stream),
-        New Route("*/comm/appcomm.aspx?msg", AddressOf Spotify.Comm),
         New Route("203.0.113.10/content.aspx?channel=iplayer&category=search_*&platform", AddressOf Search.Results),
         New Route("203.0.113.10/content.aspx?details", AddressOf Search.Details),
         New Route("203.0.113.10/content.aspx?channel=iplayer", AddressOf CatchUp.IPlayer),

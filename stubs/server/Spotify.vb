@@ -8,7 +8,6 @@
 ' catalogue's featured artists (Featured).
 Friend Module Spotify
     ''' <summary>Spotify requests queued in Comm: comm id and the request.</summary>
-    Private _requests As New Dictionary(Of Integer, String)
 
     Private ReadOnly Property Data As XElement
         Get
@@ -234,28 +233,16 @@ Friend Module Spotify
     End Function
 
     ''' <summary>
-    ''' Comm/appcomm.aspx with msg=: a Spotify request (msg=[ogg]-...) is queued, "[success=ID]",
-    ''' and its poll (msg=[checkId~ID]) answers "[processed=2|pwd=TRACK|]" when the track can be
-    ''' had, 3 for an account that may not play, 4 when the source is unavailable. Its ids count from
-    ''' 1001, apart from those of Streaming.Comm, which answers every other request.
+    ''' The poll (Comm/appcomm.aspx msg=[checkId~ID]) of a Spotify request msg=[ogg]-..., which
+    ''' Streaming.Comm queues: "[processed=2|pwd=TRACK|]" when the track can be had, 3 for an
+    ''' account that may not play, 4 when the source is unavailable.
     ''' </summary>
-    Friend Function Comm(ByVal req As Request) As Answer
-        Dim msg As String = req.Param("msg")
-        Dim id As Integer
-        If msg.StartsWith("[ogg]-") Then
-            SyncLock _requests
-                id = 1001 + _requests.Count
-                _requests(id) = msg
-            End SyncLock
-            Return New Answer("[success=" & id & "]", "text/plain")
-        ElseIf msg.StartsWith("[checkId~") AndAlso Integer.TryParse(msg.Substring(9).TrimEnd("]"c), id) AndAlso _requests.ContainsKey(id) Then
-            Dim parts As String() = (_requests(id).Substring(6) & "||||").Split("|"c)
-            Dim user As XElement = Account(parts(0), parts(1))
-            Dim track As XElement = RequestedTrack(parts)
-            If user Is Nothing OrElse Catalogue.Attr(user, "premium") <> "true" Then Return New Answer("[processed=3|]", "text/plain")
-            If track Is Nothing OrElse Catalogue.Attr(track, "available") = "false" Then Return New Answer("[processed=4|]", "text/plain")
-            Return New Answer("[processed=2|pwd=" & Catalogue.Attr(track, "id") & "|]", "text/plain")
-        End If
-        Return Streaming.Comm(req)
+    Friend Function Prepared(ByVal msg As String) As Answer
+        Dim parts As String() = (msg.Substring(6) & "||||").Split("|"c)
+        Dim user As XElement = Account(parts(0), parts(1))
+        Dim track As XElement = RequestedTrack(parts)
+        If user Is Nothing OrElse Catalogue.Attr(user, "premium") <> "true" Then Return New Answer("[processed=3|]", "text/plain")
+        If track Is Nothing OrElse Catalogue.Attr(track, "available") = "false" Then Return New Answer("[processed=4|]", "text/plain")
+        Return New Answer("[processed=2|pwd=" & Catalogue.Attr(track, "id") & "|]", "text/plain")
     End Function
 End Module

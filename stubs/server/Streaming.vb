@@ -34,7 +34,8 @@ Friend Module Streaming
     ''' Billing and stream requests. poll=credit: "[credit=&lt;credit&gt;|session=0]"; poll=ports:
     ''' "[portsfailed=0]"; msg=[vlc]-&lt;episode&gt;: "[success=&lt;comm id&gt;]" while there is credit;
     ''' msg=[checkId~&lt;id&gt;]: "[processed=1|pwd=&lt;p&gt;|port=&lt;n&gt;]", the stream being ready.
-    ''' Download requests (msg=[dwn]-...) are taken alike and polled through Downloads.Prepared.
+    ''' Download requests (msg=[dwn]-...) are taken alike and polled through Downloads.Prepared,
+    ''' Spotify requests (msg=[ogg]-..., no credit needed) through Spotify.Prepared.
     ''' </summary>
     Friend Function Comm(ByVal req As Request) As Answer
         Dim msg As String = req.Param("msg")
@@ -46,10 +47,11 @@ Friend Module Streaming
             Dim id As Integer = Integer.Parse(msg.Substring(9, msg.IndexOf("]") - 9))
             If Not _requests.ContainsKey(id) Then Return New Answer("[no comm id]", "text/plain")
             If _requests(id).StartsWith("[dwn]-") Then Return Downloads.Prepared(_requests(id))
+            If _requests(id).StartsWith("[ogg]-") Then Return Spotify.Prepared(_requests(id))
             Dim pwd As String = (_requests(id) & req.Param("device")).GetHashCode().ToString("x8")
             Return New Answer("[processed=1|pwd=" & pwd & "|port=" & (6801 + id Mod 9) & "]", "text/plain")
-        ElseIf msg.StartsWith("[vlc]-") Or msg.StartsWith("[dwn]-") Then
-            If Catalogue.Credit <= 0 Then Return New Answer("[insufficient_credit]", "text/plain")
+        ElseIf msg.StartsWith("[vlc]-") Or msg.StartsWith("[dwn]-") Or msg.StartsWith("[ogg]-") Then
+            If Catalogue.Credit <= 0 And Not msg.StartsWith("[ogg]-") Then Return New Answer("[insufficient_credit]", "text/plain")
             SyncLock _requests
                 Dim id As Integer = _requests.Count + 1
                 _requests(id) = msg
