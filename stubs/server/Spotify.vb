@@ -78,7 +78,7 @@ Friend Module Spotify
                 End If
             Case "artist_albums_named"
                 heading = "Albums"
-                items = Data.Elements("album").Where(Function(a) Catalogue.Attr(Catalogue.Find("artist", Catalogue.Attr(a, "artist")), "name").Equals(value, StringComparison.OrdinalIgnoreCase))
+                items = Data.Elements("album").Where(Function(a) Catalogue.Attr(ArtistOf(a), "name").Equals(value, StringComparison.OrdinalIgnoreCase))
             Case "toplist_track"
                 heading = "Top Tracks"
                 items = tracks.OrderByDescending(Function(i) Plays(i))
@@ -90,7 +90,7 @@ Friend Module Spotify
                 items = Data.Elements("album").OrderByDescending(Function(i) Plays(i))
             Case "search"
                 heading = "Search results"
-                items = tracks.Where(Function(t) (Catalogue.Attr(t, "title") & "|" & Catalogue.Attr(t.Parent, "name") & "|" & Catalogue.Attr(Catalogue.Find("artist", Catalogue.Attr(t.Parent, "artist")), "name")).IndexOf(value, StringComparison.OrdinalIgnoreCase) > -1)
+                items = tracks.Where(Function(t) (Catalogue.Attr(t, "title") & "|" & Catalogue.Attr(t.Parent, "name") & "|" & Catalogue.Attr(ArtistOf(t.Parent), "name")).IndexOf(value, StringComparison.OrdinalIgnoreCase) > -1)
         End Select
 
         Dim lines As New List(Of String)
@@ -105,13 +105,23 @@ Friend Module Spotify
         Return New Answer(Content.Page(logo, lines))
     End Function
 
+    ''' <summary>The artist of an album.</summary>
+    Private Function ArtistOf(ByVal album As XElement) As XElement
+        Return Catalogue.Find("artist", Catalogue.Attr(album, "artist"))
+    End Function
+
+    ''' <summary>The albums of the artist with that id.</summary>
+    Private Function AlbumsOf(ByVal artistId As String) As IEnumerable(Of XElement)
+        Return Data.Elements("album").Where(Function(a) Catalogue.Attr(a, "artist") = artistId)
+    End Function
+
     ''' <summary>A track's plays; an album's or artist's are those of its tracks.</summary>
     Private Function Plays(ByVal item As XElement) As Long
         Select Case item.Name.LocalName
             Case "track"
                 Return CLng(Val(Catalogue.Attr(item, "plays")))
             Case "artist"
-                Return Data.Elements("album").Where(Function(a) Catalogue.Attr(a, "artist") = Catalogue.Attr(item, "id")).Sum(Function(i) Plays(i))
+                Return AlbumsOf(Catalogue.Attr(item, "id")).Sum(Function(i) Plays(i))
         End Select
         Return item.Elements("track").Sum(Function(i) Plays(i))
     End Function
@@ -134,19 +144,19 @@ Friend Module Spotify
         Select Case item.Name.LocalName
             Case "track"
                 album = item.Parent
-                artist = Catalogue.Find("artist", Catalogue.Attr(album, "artist"))
+                artist = ArtistOf(album)
                 title = Catalogue.Attr(item, "title")
                 tag = "[ogg]-" & id & "_" & position
                 text = Catalogue.Attr(artist, "name") & " - " & Catalogue.Attr(album, "name")
             Case "album"
                 album = item
-                artist = Catalogue.Find("artist", Catalogue.Attr(album, "artist"))
+                artist = ArtistOf(album)
                 tag = "[ogg]-album_" & id
                 text = Catalogue.Attr(artist, "name")
             Case "artist"
                 artist = item
                 tag = "[ogg]-artist_" & id
-                text = String.Join(", ", Data.Elements("album").Where(Function(a) Catalogue.Attr(a, "artist") = id).Select(Function(a) Catalogue.Attr(a, "name")))
+                text = String.Join(", ", AlbumsOf(id).Select(Function(a) Catalogue.Attr(a, "name")))
             Case Else
                 tag = "[ogg]-playlist_all_" & id
                 text = item.Elements("item").Count() & " tracks"
@@ -193,7 +203,7 @@ Friend Module Spotify
             entries += 1
             Dim id As String = If(context = "album_tracks_", Catalogue.Attr(track, "id"), CStr(place))
             pls.Append("File" & entries & "=http://203.0.113.10/php/stream.php?device=" & req.Param("device") & "&msg=" & msg(0) & "|" & msg(1) & "|" & context & Catalogue.Attr(list, "id") & "|" & id & "|" & vbLf)
-            pls.Append("Title" & entries & "=" & Catalogue.Attr(Catalogue.Find("artist", Catalogue.Attr(track.Parent, "artist")), "name") & " - " & Catalogue.Attr(track, "title") & vbLf)
+            pls.Append("Title" & entries & "=" & Catalogue.Attr(ArtistOf(track.Parent), "name") & " - " & Catalogue.Attr(track, "title") & vbLf)
             pls.Append("Length" & entries & "=-1" & vbLf)
         Next
         pls.Append("NumberOfEntries=" & entries & vbLf & "Version=2" & vbLf)
