@@ -5,10 +5,6 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 dotnet build -nologo -v q myPlayerPPC/src/myPlayerPPC.vbproj
-dotnet build -nologo -v q stubs/server/StubServer.vbproj
-dotnet build -nologo -v q stubs/player/Player.vbproj
-dotnet build -nologo -v q stubs/browser/Browser.vbproj
-export PATH="$PWD/stubs/browser:$PATH"
 player="$PWD/stubs/player/bin/Debug/net48/CorePlayer.exe"
 source stubs/server/serve.sh start
 export MONO_IOMAP=all

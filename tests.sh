@@ -5,10 +5,6 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 dotnet build -nologo -v q myPlayerPPC/tests/myPlayerPPC.Tests.vbproj
-dotnet build -nologo -v q stubs/server/StubServer.vbproj
-dotnet build -nologo -v q stubs/player/Player.vbproj
-dotnet build -nologo -v q stubs/browser/Browser.vbproj
-export PATH="$PWD/stubs/browser:$PATH"
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 tests="$PWD/myPlayerPPC/tests/bin/Debug/net48/myPlayerPPC.Tests.dll"
 source stubs/server/serve.sh tests

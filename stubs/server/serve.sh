@@ -1,7 +1,12 @@
-# Stand-in server, start helper: sourced from the repo root as "source stubs/server/serve.sh NAME"
-# by start.sh and tests.sh once the server is built. Starts stubs/server on a free port of
-# 127.0.0.1 (port in run/NAME-server.port, log in run/NAME-server.log), exports http_proxy so
-# every HTTP request goes to it, and stops it when the sourcing script exits.
+# Stand-ins, start helper: sourced from the repo root as "source stubs/server/serve.sh NAME" by
+# start.sh and tests.sh. Builds the stand-in server, player and browser, puts the browser's
+# xdg-open first on PATH, starts stubs/server on a free port of 127.0.0.1 (port in
+# run/NAME-server.port, log in run/NAME-server.log), exports http_proxy so every HTTP request
+# goes to it, and stops it when the sourcing script exits.
+dotnet build -nologo -v q stubs/server/StubServer.vbproj
+dotnet build -nologo -v q stubs/player/Player.vbproj
+dotnet build -nologo -v q stubs/browser/Browser.vbproj
+export PATH="$PWD/stubs/browser:$PATH"
 mkdir -p run
 stub_server_port_file="run/$1-server.port"
 : > "$stub_server_port_file"
