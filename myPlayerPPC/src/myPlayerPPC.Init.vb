@@ -184,25 +184,21 @@ Partial Public Class myPlayerPPC
 
                     Select Case _options.fontSize.ToLower
                         Case "smallest"
-                            fontSize = 6
                             _menuFontSmall.Checked = False
                             _menuFontNormal.Checked = False
                             _menuFontLarge.Checked = False
                             _menuFontSmallest.Checked = True
                         Case "small"
-                            fontSize = 7
                             _menuFontSmallest.Checked = False
                             _menuFontNormal.Checked = False
                             _menuFontLarge.Checked = False
                             _menuFontSmall.Checked = True
                         Case "normal"
-                            fontSize = 8
                             _menuFontSmallest.Checked = False
                             _menuFontSmall.Checked = False
                             _menuFontLarge.Checked = False
                             _menuFontNormal.Checked = True
                         Case "large"
-                            fontSize = 14
                             _menuFontSmallest.Checked = False
                             _menuFontSmall.Checked = False
                             _menuFontNormal.Checked = False

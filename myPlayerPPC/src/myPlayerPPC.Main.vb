@@ -254,7 +254,19 @@ Partial Public Class myPlayerPPC
     ''' taken by the menu and title bars.
     ''' </summary>
     Friend visibleHeight As Integer = 268
-    Friend fontSize As Integer = 8
+    ''' <summary>
+    ''' The point size of the font size option: smallest 6, small 7, large 14, else normal 8.
+    ''' </summary>
+    Friend ReadOnly Property fontSize() As Integer
+        Get
+            Select Case _options.fontSize.ToLower
+                Case "smallest" : Return 6
+                Case "small" : Return 7
+                Case "large" : Return 14
+                Case Else : Return 8
+            End Select
+        End Get
+    End Property
     Friend landscape As Boolean = False
     Friend widescreen As Boolean = False
 

@@ -355,7 +355,6 @@ Partial Public Class myPlayerPPC
         _menuFontSmall.Checked = False : _menuFontNormal.Checked = False : _menuFontLarge.Checked = False
         _menuFontSmallest.Checked = True
         _options.fontSize = "smallest"
-        fontSize = 6
         refreshPage()
     End Sub
 
@@ -363,7 +362,6 @@ Partial Public Class myPlayerPPC
         _menuFontSmallest.Checked = False : _menuFontNormal.Checked = False : _menuFontLarge.Checked = False
         _menuFontSmall.Checked = True
         _options.fontSize = "small"
-        fontSize = 7
         refreshPage()
     End Sub
 
@@ -371,7 +369,6 @@ Partial Public Class myPlayerPPC
         _menuFontSmallest.Checked = False : _menuFontSmall.Checked = False : _menuFontLarge.Checked = False
         _menuFontNormal.Checked = True
         _options.fontSize = "normal"
-        fontSize = 8
         refreshPage()
     End Sub
 
@@ -379,7 +376,6 @@ Partial Public Class myPlayerPPC
         _menuFontSmallest.Checked = False : _menuFontSmall.Checked = False : _menuFontNormal.Checked = False
         _menuFontLarge.Checked = True
         _options.fontSize = "large"
-        fontSize = 14
         refreshPage()
     End Sub
 

@@ -350,28 +350,24 @@ Partial Public Class myPlayerPPC
                                 Select Case CType(c, ComboBox).SelectedIndex
                                     Case 0
                                         _options.fontSize = "smallest"
-                                        fontSize = 6
                                         _menuFontSmall.Checked = False
                                         _menuFontNormal.Checked = False
                                         _menuFontLarge.Checked = False
                                         _menuFontSmallest.Checked = True
                                     Case 1
                                         _options.fontSize = "small"
-                                        fontSize = 7
                                         _menuFontSmallest.Checked = False
                                         _menuFontNormal.Checked = False
                                         _menuFontLarge.Checked = False
                                         _menuFontSmall.Checked = True
                                     Case 2
                                         _options.fontSize = "normal"
-                                        fontSize = 8
                                         _menuFontSmallest.Checked = False
                                         _menuFontSmall.Checked = False
                                         _menuFontLarge.Checked = False
                                         _menuFontNormal.Checked = True
                                     Case 3
                                         _options.fontSize = "large"
-                                        fontSize = 14
                                         _menuFontSmallest.Checked = False
                                         _menuFontSmall.Checked = False
                                         _menuFontNormal.Checked = False
