@@ -5,7 +5,6 @@
 ''' again up to retries times. It ends with its EpisodeThread (terminate or stopall).
 ''' </summary>
 Friend Class DownloadThread
-    Friend Event UpdateDownload(ByVal sender As Object, ByVal episode As String, ByVal bytescomplete As Long, ByVal totalbytes As Long)
     Friend Event DownloadThreadExited(ByVal sender As Object, ByVal mythread As DownloadThread)
 
     Private _parent As myPlayerPPC
@@ -19,13 +18,6 @@ Friend Class DownloadThread
     Private Function stopping() As Boolean
         Return _episodes.terminate Or _episodes.stopall
     End Function
-
-    Private Sub report(ByVal ep As EpisodeThread.Episode, ByVal bytescomplete As Long)
-        Try
-            RaiseEvent UpdateDownload(Me, ep.id, bytescomplete, ep.size)
-        Catch ex As Exception
-        End Try
-    End Sub
 
     Friend Sub execThread()
         Do While Not stopping()
@@ -50,7 +42,7 @@ Friend Class DownloadThread
                 Dim bytes As Long = _episodes.bytesOnDisk(ep)
                 If ep.status = "download" Then ep.status = ""
                 If stopping() Then Exit Do
-                report(ep, bytes)
+                _episodes.reportDownload(ep, bytes)
                 If bytes = ep.size Then _episodes.downloadComplete()
             End If
         Loop
@@ -81,11 +73,8 @@ Friend Class DownloadThread
         End If
 
         Dim fileName As String = _episodes.episodeFile(ep)
-        Dim offset As Long = 0
-        If File.Exists(fileName) Then
-            offset = New FileInfo(fileName).Length
-            If ep.resumeBytes >= 0 And ep.resumeBytes < offset Then offset = ep.resumeBytes
-        End If
+        Dim offset As Long = _episodes.bytesOnDisk(ep)
+        If ep.resumeBytes >= 0 And ep.resumeBytes < offset Then offset = ep.resumeBytes
         ' Any later transfer of this episode continues from the end of the file.
         ep.resumeBytes = -1
         If ep.size > 0 And offset >= ep.size Then Exit Sub
@@ -125,7 +114,7 @@ Friend Class DownloadThread
                 ' Progress is shown every 64 KB.
                 If offset - reported >= 65536 Then
                     reported = offset
-                    report(ep, offset)
+                    _episodes.reportDownload(ep, offset)
                 End If
             Loop
         Finally

@@ -206,7 +206,6 @@ Friend Class EpisodeThread
     Friend Sub execThread()
         dThread = New DownloadThread
         dThread.initThread(_parent, Me)
-        AddHandler dThread.UpdateDownload, AddressOf _parent.updateDownloadEvent
         AddHandler dThread.DownloadThreadExited, AddressOf _parent.downloadThreadExitedEvent
         Dim worker As New Thread(New ThreadStart(AddressOf dThread.execThread))
         worker.IsBackground = True
