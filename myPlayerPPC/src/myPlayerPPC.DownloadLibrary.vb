@@ -81,8 +81,8 @@ Partial Public Class myPlayerPPC
             ' Leading backslashes are removed before listing, while the existence check above used
             ' the untrimmed path.
             Dim path As String = _options.downloadPath.TrimStart("\"c)
-            ' Paths with "\" as the code below expects them (Mono lists them with "/"), in name order.
-            Dim files As String() = Array.ConvertAll(Directory.GetFiles(path), Function(f As String) f.Replace("/", "\"))
+            Dim files As String() = getFolderFiles(path)
+            ' In name order.
             Array.Sort(files)
             Dim itemList As New ArrayList
             Dim sortList As New ArrayList

@@ -548,8 +548,7 @@ Partial Public Class myPlayerPPC
                 ' Leading backslashes are trimmed only for the directory listing. Media paths
                 ' below are still built from the untrimmed downloadPath.
                 Dim searchLocation As String = _options.downloadPath.TrimStart("\"c)
-                ' Paths with "\" as the code below expects them (Mono lists them with "/").
-                Dim files As String() = Array.ConvertAll(Directory.GetFiles(searchLocation), Function(f As String) f.Replace("/", "\"))
+                Dim files As String() = getFolderFiles(searchLocation)
 
                 Dim episodesToDownload As New ArrayList
                 Dim episodeTitles As New ArrayList

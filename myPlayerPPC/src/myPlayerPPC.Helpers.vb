@@ -64,6 +64,14 @@ Partial Public Class myPlayerPPC
 
     End Function
 
+    ''' <summary>
+    ''' The files of a folder, their paths with "\" as the library code expects them (Mono lists
+    ''' them with "/").
+    ''' </summary>
+    Private Function getFolderFiles(ByVal folder As String) As String()
+        Return Array.ConvertAll(Directory.GetFiles(folder), Function(f As String) f.Replace("/", "\"))
+    End Function
+
     Private Function formatBytes(ByVal bytes As String) As String
 
         If bytes.Length > 3 Then

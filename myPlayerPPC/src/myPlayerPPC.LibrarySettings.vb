@@ -290,8 +290,7 @@ Partial Public Class myPlayerPPC
                 Dim _fileSize As Long = 0
                 Dim _totalSize As Long = 0
                 Dim _currentSize As Long = 0
-                ' Paths with "\" as the code below expects them (Mono lists them with "/").
-                Dim _files() As String = Array.ConvertAll(System.IO.Directory.GetFiles(_options.downloadPath), Function(f As String) f.Replace("/", "\"))
+                Dim _files() As String = getFolderFiles(_options.downloadPath)
                 Dim _fileInfo As System.IO.FileInfo
                 For i As Integer = 0 To _files.Length - 1
                     ' And binds tighter than Or, so the "\b0" test applies only to .xml files.

@@ -606,8 +606,7 @@ Partial Public Class myPlayerPPC
                                 If Directory.Exists(_options.downloadPath) Then
                                     ' Only files directly in the old folder are considered, not
                                     ' subfolders.
-                                    ' Paths with "\" as the code below expects them (Mono lists them with "/").
-                                    Dim arr As String() = Array.ConvertAll(Directory.GetFiles(_options.downloadPath), Function(f As String) f.Replace("/", "\"))
+                                    Dim arr As String() = getFolderFiles(_options.downloadPath)
                                     Dim noFiles As Integer = 0
 
                                     For idx As Integer = 0 To arr.Length - 1
