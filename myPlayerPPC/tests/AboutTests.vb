@@ -10,7 +10,7 @@ Public Class AboutTests
     ''' <summary>Why the tests of what opens through the shell (the stand-in browser) are skipped.</summary>
     Private Const NoShell As String = "Mono 6.8 here never runs xdg-open for Process.Start of a URL or file (ShellExecute gives up after finding it)"
 
-    Private ReadOnly _release As XElement = XElement.Load(StartTests.Catalogue).Element("release")
+    Private ReadOnly _release As XElement = Catalogue.Element("release")
 
     ''' <summary>A plain working folder: the notice unread, automatic updates on.</summary>
     Public Sub New()
@@ -23,16 +23,16 @@ Public Class AboutTests
         Try
             Click(form, "About")
             Dim about As Control = Field(form, "_infoPanel")
-            Assert.Contains(Controls(about).OfType(Of TextBox), Function(t) t.Text = _release.Element("notification").Value)
+            Assert.Contains(All(about).OfType(Of TextBox), Function(t) t.Text = _release.Element("notification").Value)
 
             ' "Do not show this message again" keeps the page's address in notesread.ini.
-            Dim check As CheckBox = Controls(about).OfType(Of CheckBox).Single()
+            Dim check As CheckBox = All(about).OfType(Of CheckBox).Single()
             Assert.Equal("check_notification", check.Name)
             OnClick(check)
             Assert.Contains("notification.aspx?id=" & _release.@version & "|", File.ReadAllText("notesread.ini"))
 
-            Controls(about).OfType(Of Button).Single(Function(b) b.Text = "Download myPlayer " & _release.@version).PerformClick()
-            Assert.Equal(CLng(XElement.Load(StartTests.Catalogue).Element("site").@cabsize), New FileInfo("myPlayer.cab").Length)
+            All(about).OfType(Of Button).Single(Function(b) b.Text = "Download myPlayer " & _release.@version).PerformClick()
+            Assert.Equal(CLng(Catalogue.Element("site").@cabsize), New FileInfo("myPlayer.cab").Length)
         Finally
             form.Close()
             form.Dispose()
@@ -45,7 +45,7 @@ Public Class AboutTests
         Dim form As myPlayerPPC.myPlayerPPC = Started()
         Try
             Click(form, "About")
-            Controls(Field(form, "_infoPanel")).OfType(Of Button).Single().PerformClick()
+            All(Field(form, "_infoPanel")).OfType(Of Button).Single().PerformClick()
             Assert.Equal({"myPlayer.cab"}, Browsed())
             Assert.True(form.IsDisposed)
         Finally
@@ -64,7 +64,7 @@ Public Class AboutTests
         Try
             Assert.Equal("", Field(form, "_notificationURL"))
             Click(form, "About")
-            Dim check As CheckBox = Controls(Field(form, "_infoPanel")).OfType(Of CheckBox).Single()
+            Dim check As CheckBox = All(Field(form, "_infoPanel")).OfType(Of CheckBox).Single()
             Assert.Equal("check_update", check.Name)
             Assert.True(check.Checked)
             OnClick(check)
@@ -87,8 +87,8 @@ Public Class AboutTests
             SetField(form, "_latestVersion", "2.300")
             Click(form, "About")
             Dim about As Control = Field(form, "_infoPanel")
-            Assert.Empty(Controls(about).OfType(Of Button))
-            Assert.Equal("http://www.landarix.example/myPlayer", Controls(about).OfType(Of TextBox).Single(Function(t) t.Tag IsNot Nothing).Tag)
+            Assert.Empty(All(about).OfType(Of Button))
+            Assert.Equal("http://www.landarix.example/myPlayer", All(about).OfType(Of TextBox).Single(Function(t) t.Tag IsNot Nothing).Tag)
         Finally
             form.Close()
             form.Dispose()
@@ -120,23 +120,23 @@ Public Class AboutTests
             ' About the start showed, the next, on the advert, opens the upgrade panel.
             Assert.Contains(Items(form.Menu), Function(m) m.Text = "Upgrade")
             Tap(form, 1, 1)
-            Dim advert As TextBox = Controls(Field(form, "_mypanel")).OfType(Of TextBox).First(Function(t) CStr(t.Tag).StartsWith("[advert]-"))
+            Dim advert As TextBox = All(Field(form, "_mypanel")).OfType(Of TextBox).First(Function(t) CStr(t.Tag).StartsWith("[advert]-"))
             Tap(form, advert.Left + 2, advert.Top + 2 - CInt(Field(form, "_slidingY")))
             Dim upgrade As Panel = Field(form, "_optionsPanel")
             Assert.Equal("Upgrade", upgrade.Name)
-            Dim key As TextBox = Controls(upgrade).OfType(Of TextBox).Single(Function(t) t.Name = "upgrade_key")
+            Dim key As TextBox = All(upgrade).OfType(Of TextBox).Single(Function(t) t.Name = "upgrade_key")
 
             key.Text = ""
             Click(form, "Save")
             Assert.Equal("", Field(form, "_regKeyStatus"))
-            Assert.DoesNotContain(Controls(form), Function(c) c.Text = "Invalid Registration Key")
+            Assert.DoesNotContain(All(form), Function(c) c.Text = "Invalid Registration Key")
 
             key.Text = "ABCD 1234 EFGH"
-            OnClick(Controls(upgrade).OfType(Of PictureBox).Single())
+            OnClick(All(upgrade).OfType(Of PictureBox).Single())
             Assert.Equal("ABCD 1234 EFGH", key.Text)
             Click(form, "Save")
             Assert.Equal("unknown_regkey", Field(form, "_regKeyStatus"))
-            Assert.Equal("Invalid Registration Key", Controls(Field(form, "_infoPanel")).Single(Function(c) c.Name = "title_label").Text)
+            Assert.Equal("Invalid Registration Key", All(Field(form, "_infoPanel")).Single(Function(c) c.Name = "title_label").Text)
             Assert.Equal("Lite", Field(form, "_applicationType"))
             Assert.Equal("myPlayer Lite", form.Text)
         Finally
@@ -150,7 +150,7 @@ Public Class AboutTests
         Dim form As myPlayerPPC.myPlayerPPC = Started()
         Try
             Click(form, "Upgrade")
-            Controls(Field(form, "_optionsPanel")).OfType(Of TextBox).Single(Function(t) t.Tag IsNot Nothing).Focus()
+            All(Field(form, "_optionsPanel")).OfType(Of TextBox).Single(Function(t) t.Tag IsNot Nothing).Focus()
             Assert.Equal({"http://www.upgrades.example/myPlayer/upgrade.aspx"}, Browsed())
         Finally
             form.Close()
@@ -170,7 +170,7 @@ Public Class AboutTests
             form.logExecution()
             Assert.Equal("unknown_regkey", Field(form, "_regKeyStatus"))
             Assert.Equal("Lite", Field(form, "_applicationType"))
-            Assert.Equal(XElement.Load(StartTests.Catalogue).Element("site").@country, Field(form, "_IPCountry"))
+            Assert.Equal(Catalogue.Element("site").@country, Field(form, "_IPCountry"))
             Assert.Equal("http://www.player-site.example/myPlayer/notification.aspx?id=" & _release.@version, Field(form, "_notificationURL"))
             options.registrationKey = ""
             form.logExecution()
@@ -222,18 +222,9 @@ Public Class AboutTests
         GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, New Object() {EventArgs.Empty})
     End Sub
 
-    ''' <summary>Every control inside this one, at any depth.</summary>
-    Private Shared Function Controls(ByVal parent As Control) As IEnumerable(Of Control)
-        Return parent.Controls.Cast(Of Control).SelectMany(Function(c) {c}.Concat(Controls(c)))
-    End Function
-
     ''' <summary>What the stand-in browser was asked to open, waiting a little for it to start.</summary>
     Private Shared Function Browsed() As String()
-        Dim deadline As DateTime = DateTime.Now.AddSeconds(10)
-        Do Until File.Exists("browser.log") Or DateTime.Now > deadline
-            Thread.Sleep(50)
-        Loop
-        If Not File.Exists("browser.log") Then Return New String() {}
+        If Not WaitFor(Function() File.Exists("browser.log"), 10) Then Return New String() {}
         Return File.ReadAllLines("browser.log")
     End Function
 End Class

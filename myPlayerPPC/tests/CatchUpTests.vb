@@ -230,7 +230,7 @@ Public Class CatchUpTests
 
     ''' <summary>Each row's title and text boxes, which carry its thumbnail's tag, show its episode.</summary>
     Private Shared Sub AssertRowsShowTheirEpisode(ByVal form As myPlayerPPC.myPlayerPPC)
-        Dim all As List(Of XElement) = XElement.Load(StartTests.Catalogue).Descendants("episode").ToList()
+        Dim all As List(Of XElement) = Catalogue.Descendants("episode").ToList()
         For Each thumb As PictureBox In RowThumbs(form)
             Dim episode As XElement = all.First(Function(e) thumb.Tag.ToString().Contains(e.@id))
             Dim texts As List(Of String) = Panel(form).Controls.OfType(Of TextBox).Where(Function(t) Object.Equals(t.Tag, thumb.Tag)).Select(Function(t) t.Text).ToList()
@@ -241,7 +241,7 @@ Public Class CatchUpTests
 
     ''' <summary>The catalogue episodes of a service ("iplayer" when a programme names none), in a category when given.</summary>
     Private Shared Function Episodes(ByVal service As String, ByVal category As String) As List(Of XElement)
-        Return XElement.Load(StartTests.Catalogue).Element("programmes").Elements("programme").Where(Function(p) If(p.@service, "iplayer") = service AndAlso
+        Return Catalogue.Element("programmes").Elements("programme").Where(Function(p) If(p.@service, "iplayer") = service AndAlso
             (category Is Nothing OrElse p.@category = category)).SelectMany(Function(p) p.Elements("episode")).ToList()
     End Function
 

@@ -178,15 +178,9 @@ Public Class DownloadTests
         _answer.Start()
     End Sub
 
-    Private Shared ReadOnly Player As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(StartTests.Catalogue), "..", "player", "bin", "Debug", "net48", "CorePlayer.exe"))
-
-    Private Function Catalogue() As XElement
-        Return XElement.Load(StartTests.Catalogue)
-    End Function
-
     ''' <summary>The info panel of a catalogue episode, as InfoThread hands it to the form, once retrieved.</summary>
     Private Function OpenInfo(ByVal id As String) As Hashtable
-        Dim episode As XElement = Catalogue().Descendants("episode").Single(Function(e) e.@id = id)
+        Dim episode As XElement = Catalogue.Descendants("episode").Single(Function(e) e.@id = id)
         If Field("_infoPanel") IsNot Nothing Then Call_("closeInfo", Nothing, EventArgs.Empty)
         SetField("_baseURL", "http://203.0.113.10/content.aspx?channel=iplayer&category=default")
         Call_("processInfo", episode.Parent.@title, episode.@subtitle, episode.@duration, episode.@availability, episode.@description, "episode/" & id, "")
@@ -220,11 +214,6 @@ Public Class DownloadTests
         Return CType(episodes, myPlayerPPC.EpisodeThread).getStatus(id)
     End Function
 
-    Private Shared Sub SetCredit(ByVal amount As Long)
-        Using r As Net.WebResponse = Net.WebRequest.Create("http://stub.control/credit?amount=" & amount).GetResponse()
-        End Using
-    End Sub
-
     Private Sub MenuClick(ByVal ParamArray path As String())
         Dim items As Menu.MenuItemCollection = _form.Menu.MenuItems
         Dim item As MenuItem = Nothing
@@ -241,24 +230,19 @@ Public Class DownloadTests
     End Sub
 
     Private Sub WaitFor(ByVal condition As Func(Of Boolean), Optional ByVal seconds As Integer = 20)
-        Dim deadline As DateTime = DateTime.Now.AddSeconds(seconds)
-        Do Until condition()
-            If DateTime.Now > deadline Then Assert.Fail("timed out")
-            Application.DoEvents()
-            Thread.Sleep(10)
-        Loop
+        Assert.True(TestPlace.WaitFor(condition, seconds), "timed out")
     End Sub
 
     Private Function Field(ByVal name As String) As Object
-        Return StartTests.Field(_form, name)
+        Return TestPlace.Field(_form, name)
     End Function
 
     Private Sub SetField(ByVal name As String, ByVal value As Object)
-        _form.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(_form, value)
+        TestPlace.SetField(_form, name, value)
     End Sub
 
     Private Sub Call_(ByVal method As String, ByVal ParamArray args As Object())
-        _form.GetType().GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(_form, args)
+        Run(_form, method, args)
         Application.DoEvents()
     End Sub
 End Class

@@ -6,7 +6,6 @@
 Public Class LiveTests
     Inherits TestPlace
 
-    Private Shared ReadOnly Catalogue As XElement = XElement.Load(StartTests.Catalogue)
 
     ''' <summary>
     ''' channels.txt: a built-in channel with its info, then two channels without info (in another
@@ -51,7 +50,6 @@ Public Class LiveTests
     ''' </summary>
     <Fact>
     Public Sub FullIndexPlaysAFeedAndAddsItToTheFavourites()
-        Dim player As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(StartTests.Catalogue), "..", "player", "bin", "Debug", "net48", "CorePlayer.exe"))
         Dim country As XElement = Catalogue.Element("tvindex").Elements("country").Skip(1).First()
         Dim feed As XElement = country.Elements("feed").Last()
         Dim form As myPlayerPPC.myPlayerPPC = Open()

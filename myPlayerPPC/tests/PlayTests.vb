@@ -5,8 +5,6 @@
 Public Class PlayTests
     Inherits TestPlace
 
-    Private Shared ReadOnly Root As String = Path.Combine(Path.GetDirectoryName(GetType(PlayTests).Assembly.Location), "..", "..", "..", "..", "..")
-    Private Shared ReadOnly Player As String = Path.GetFullPath(Path.Combine(Root, "stubs", "player", "bin", "Debug", "net48", "CorePlayer.exe"))
 
     ''' <summary>The form, shown and past its first page (Digital TV, the default view).</summary>
     Private Shared Function OpenForm() As myPlayerPPC.myPlayerPPC
@@ -54,23 +52,10 @@ Public Class PlayTests
 
     ''' <summary>Every text on the open info panel (title, message, buttons).</summary>
     Private Shared Function InfoTexts(ByVal form As myPlayerPPC.myPlayerPPC) As List(Of String)
-        Dim texts As New List(Of String)
         Dim info As Panel = Field(form, "_infoPanel")
-        Dim pending As New Stack(Of Control)
-        If info IsNot Nothing Then pending.Push(info)
-        Do While pending.Count > 0
-            Dim c As Control = pending.Pop()
-            texts.Add(c.Text)
-            For Each child As Control In c.Controls
-                pending.Push(child)
-            Next
-        Loop
-        Return texts
+        If info Is Nothing Then Return New List(Of String)
+        Return (New Control() {info}).Concat(All(info)).Select(Function(c) c.Text).ToList()
     End Function
-
-    Private Shared Sub SetCredit(ByVal amount As Long)
-        WebRequest.Create("http://stub.control/credit?amount=" & amount).GetResponse().Close()
-    End Sub
 
     <Fact>
     Public Sub LiveTVRowPlaysItsStreamWithTheTVPlayerArguments()
@@ -197,7 +182,7 @@ Public Class PlayTests
             Dim options As myPlayerPPC.optionSettings = Field(form, "_options")
             options.downloadPath = Path.GetFullPath("Downloads")
             Directory.CreateDirectory(options.downloadPath)
-            Dim livetv As XElement = XElement.Load(StartTests.Catalogue).Element("livetv")
+            Dim livetv As XElement = Catalogue.Element("livetv")
             Dim expected As Long = CLng(livetv.@segments) * CLng(livetv.@segmentsize)
             Dim mps As New FileInfo(Path.Combine(options.downloadPath, "bbc2.mps"))
 

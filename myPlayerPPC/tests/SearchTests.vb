@@ -160,10 +160,6 @@ Public Class SearchTests
     Private Shared Sub WaitForPage(ByVal form As myPlayerPPC.myPlayerPPC)
         Dim panel As Panel = Field(form, "_mypanel")
         Dim splash As PictureBox = Field(form, "_splashScreen")
-        Dim deadline As DateTime = DateTime.Now.AddSeconds(30)
-        Do
-            Application.DoEvents()
-            Thread.Sleep(10)
-        Loop Until (panel.Enabled And Not splash.Visible And Not CType(Field(form, "_loadingPanel"), Panel).Visible) Or DateTime.Now > deadline
+        WaitFor(Function() panel.Enabled And Not splash.Visible And Not CType(Field(form, "_loadingPanel"), Panel).Visible)
     End Sub
 End Class

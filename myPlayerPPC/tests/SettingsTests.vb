@@ -49,12 +49,7 @@ Public Class SettingsTests
     End Function
 
     Private Shared Function withText(ByVal parent As Control, ByVal text As String) As Control
-        For Each c As Control In parent.Controls
-            If c.Text = text Then Return c
-            Dim inner As Control = withText(c, text)
-            If inner IsNot Nothing Then Return inner
-        Next
-        Return Nothing
+        Return All(parent).FirstOrDefault(Function(c) c.Text = text)
     End Function
 
     Private Shared Function names(ByVal list As Object) As String

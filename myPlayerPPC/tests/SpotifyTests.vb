@@ -6,14 +6,6 @@
 Public Class SpotifyTests
     Inherits TestPlace
 
-    Private Shared ReadOnly Player As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(SpotifyTests).Assembly.Location), "..", "..", "..", "..", "..", "stubs", "player", "bin", "Debug", "net48", "CorePlayer.exe"))
-
-    ''' <summary>Every control on c and below it.</summary>
-    Private Shared Function All(ByVal c As Control) As IEnumerable(Of Control)
-        If c Is Nothing Then Return New Control() {}
-        Return c.Controls.OfType(Of Control).SelectMany(Function(child) (New Control() {child}).Concat(All(child)))
-    End Function
-
     ''' <summary>The page's thumbnail tagged tag, Nothing while there is none.</summary>
     Private Shared Function Row(ByVal form As myPlayerPPC.myPlayerPPC, ByVal tag As String) As PictureBox
         Return CType(Field(form, "_mypanel"), Panel).Controls.OfType(Of PictureBox).FirstOrDefault(Function(p) p.Width > 40 AndAlso tag.Equals(p.Tag))

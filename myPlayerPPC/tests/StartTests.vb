@@ -13,7 +13,7 @@ Public Class StartTests
             Dim panel As Panel = Field(form, "_mypanel")
             Dim titles As List(Of String) = panel.Controls.OfType(Of TextBox).Select(Function(t) t.Text).ToList()
             Dim tags As List(Of String) = panel.Controls.OfType(Of PictureBox).Where(Function(p) p.Tag IsNot Nothing).Select(Function(p) p.Tag.ToString()).ToList()
-            Dim channels As List(Of XElement) = XElement.Load(Catalogue).Element("channels").Elements("channel").Where(Function(c) c.@dtv = "true").ToList()
+            Dim channels As List(Of XElement) = Catalogue.Element("channels").Elements("channel").Where(Function(c) c.@dtv = "true").ToList()
             Assert.NotEmpty(channels)
             For Each channel As XElement In channels
                 Assert.Contains(channel.@name, titles)
@@ -52,11 +52,4 @@ Public Class StartTests
         Assert.Equal(New Object() {"", "episode/b00t0001", "episode/b00t0011"}, episodelist.ToArray())
         Assert.Equal(New Object() {"<h3>Harbour Lights</h3><p>Series 1 - Episode 1</p>", "<h3>Country Cooks</h3><p>Autumn Harvest</p>"}, proginfo.ToArray())
     End Sub
-
-    ''' <summary>The stand-in server's catalogue, stubs/server/catalogue.xml.</summary>
-    Friend Shared ReadOnly Property Catalogue As String
-        Get
-            Return Path.Combine(Path.GetDirectoryName(GetType(StartTests).Assembly.Location), "..", "..", "..", "..", "..", "stubs", "server", "catalogue.xml")
-        End Get
-    End Property
 End Class

@@ -8,6 +8,15 @@
 Public MustInherit Class TestPlace
     Implements IDisposable
 
+    ''' <summary>The checkout's root, five folders above the tests' assembly.</summary>
+    Private Shared ReadOnly Root As String = Path.Combine(Path.GetDirectoryName(GetType(TestPlace).Assembly.Location), "..", "..", "..", "..", "..")
+
+    ''' <summary>The stand-in server's catalogue, stubs/server/catalogue.xml.</summary>
+    Friend Shared ReadOnly Catalogue As XElement = XElement.Load(Path.Combine(Root, "stubs", "server", "catalogue.xml"))
+
+    ''' <summary>The stand-in player (stubs/player).</summary>
+    Friend Shared ReadOnly Player As String = Path.GetFullPath(Path.Combine(Root, "stubs", "player", "bin", "Debug", "net48", "CorePlayer.exe"))
+
     Private ReadOnly _oldDir As String = Environment.CurrentDirectory
     Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "playertests-" & Guid.NewGuid().ToString("N"))
 
@@ -16,7 +25,7 @@ Public MustInherit Class TestPlace
         Environment.CurrentDirectory = _dir
         If plain Then Return
         File.WriteAllText("options.ini", "autoupdate=False" & vbCrLf & "note_digitaltv=True" & vbCrLf)
-        File.WriteAllText("notesread.ini", "http://www.player-site.example/myPlayer/notification.aspx?id=" & XElement.Load(StartTests.Catalogue).Element("release").@version & "|")
+        File.WriteAllText("notesread.ini", "http://www.player-site.example/myPlayer/notification.aspx?id=" & Catalogue.Element("release").@version & "|")
     End Sub
 
     Public Overridable Sub Dispose() Implements IDisposable.Dispose
@@ -85,6 +94,17 @@ Public MustInherit Class TestPlace
         Dim loading As Panel = Field(form, "_loadingPanel")
         WaitFor(Function() Not loading.Visible, 10)
     End Sub
+
+    ''' <summary>Sets the billing stand-in's credit (host stub.control, for tests only).</summary>
+    Friend Shared Sub SetCredit(ByVal amount As Long)
+        WebRequest.Create("http://stub.control/credit?amount=" & amount).GetResponse().Close()
+    End Sub
+
+    ''' <summary>Every control on c and below it, none for Nothing.</summary>
+    Friend Shared Function All(ByVal c As Control) As IEnumerable(Of Control)
+        If c Is Nothing Then Return New Control() {}
+        Return c.Controls.OfType(Of Control).SelectMany(Function(child) (New Control() {child}).Concat(All(child)))
+    End Function
 
     ''' <summary>A private field of target, read by reflection.</summary>
     Friend Shared Function Field(ByVal target As Object, ByVal name As String) As Object
