@@ -215,13 +215,7 @@ Public Class DownloadTests
     End Function
 
     Private Sub MenuClick(ByVal ParamArray path As String())
-        Dim items As Menu.MenuItemCollection = _form.Menu.MenuItems
-        Dim item As MenuItem = Nothing
-        For Each text As String In path
-            item = items.Cast(Of MenuItem).Single(Function(m) m.Text = text)
-            items = item.MenuItems
-        Next
-        item.PerformClick()
+        MenuAt(_form, path).PerformClick()
         Application.DoEvents()
     End Sub
 

@@ -25,22 +25,8 @@ Public Class SettingsTests
         Return f
     End Function
 
-    Private Shared Function item(ByVal f As Form, ByVal ParamArray path() As String) As MenuItem
-        Dim items As Menu.MenuItemCollection = f.Menu.MenuItems
-        Dim found As MenuItem = Nothing
-        For Each text As String In path
-            found = Nothing
-            For Each m As MenuItem In items
-                If m.Text = text Then found = m
-            Next
-            Assert.True(found IsNot Nothing, "no menu " & text)
-            items = found.MenuItems
-        Next
-        Return found
-    End Function
-
     Private Shared Sub click(ByVal f As Form, ByVal ParamArray path() As String)
-        item(f, path).PerformClick()
+        MenuAt(f, path).PerformClick()
         Application.DoEvents()
     End Sub
 
@@ -131,14 +117,14 @@ Public Class SettingsTests
     Public Sub FontSizeMenuMovesTheCheckAndTheTextSize()
         Dim f = start()
         click(f, "Menu", "Font Size", "Small")
-        Assert.True(item(f, "Menu", "Font Size", "Small").Checked)
-        Assert.False(item(f, "Menu", "Font Size", "Normal").Checked)
+        Assert.True(MenuAt(f, "Menu", "Font Size", "Small").Checked)
+        Assert.False(MenuAt(f, "Menu", "Font Size", "Normal").Checked)
         Assert.Equal(7, f.fontSize)
         click(f, "Menu", "Options")
         Assert.Equal(7.0F, ctl(Of ComboBox)(f, "FontSize").Font.Size)
         click(f, "Save")
         Assert.Contains("fontsize=small" & vbCrLf, ini())
-        Assert.True(item(start(), "Menu", "Font Size", "Small").Checked)
+        Assert.True(MenuAt(start(), "Menu", "Font Size", "Small").Checked)
     End Sub
 
     <Fact>
@@ -149,7 +135,7 @@ Public Class SettingsTests
         click(f, "View", "Set as Default")
         Assert.Contains("defaultview=live_radio" & vbCrLf, ini())
         Dim g = start()
-        Assert.True(item(g, "View", "Radio Streams", "Favourites").Checked)
+        Assert.True(MenuAt(g, "View", "Radio Streams", "Favourites").Checked)
         Assert.Equal(g.urlLiveRadio & "&reg=", Field(g, "_baseURL"))
     End Sub
 

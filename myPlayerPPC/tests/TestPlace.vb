@@ -84,13 +84,7 @@ Public MustInherit Class TestPlace
 
     ''' <summary>Clicks the menu item at path (e.g. "View", "TV Streams", "Favourites") and waits for the page it loads.</summary>
     Friend Shared Sub ClickMenu(ByVal form As myPlayerPPC.myPlayerPPC, ByVal ParamArray path As String())
-        Dim items As Menu.MenuItemCollection = form.Menu.MenuItems
-        Dim found As MenuItem = Nothing
-        For Each text As String In path
-            found = items.Cast(Of MenuItem).First(Function(m) m.Text = text)
-            items = found.MenuItems
-        Next
-        found.PerformClick()
+        MenuAt(form, path).PerformClick()
         Dim loading As Panel = Field(form, "_loadingPanel")
         WaitFor(Function() Not loading.Visible, 10)
     End Sub
@@ -104,6 +98,18 @@ Public MustInherit Class TestPlace
     Friend Shared Function All(ByVal c As Control) As IEnumerable(Of Control)
         If c Is Nothing Then Return New Control() {}
         Return c.Controls.OfType(Of Control).SelectMany(Function(child) (New Control() {child}).Concat(All(child)))
+    End Function
+
+    ''' <summary>The form's menu item at path, the one item with each text on its level.</summary>
+    Friend Shared Function MenuAt(ByVal form As Form, ByVal ParamArray path As String()) As MenuItem
+        Dim items As Menu.MenuItemCollection = form.Menu.MenuItems
+        Dim found As MenuItem = Nothing
+        For Each text As String In path
+            found = items.Cast(Of MenuItem).SingleOrDefault(Function(m) m.Text = text)
+            Assert.True(found IsNot Nothing, "no menu " & text)
+            items = found.MenuItems
+        Next
+        Return found
     End Function
 
     ''' <summary>A private field of target, read by reflection.</summary>
