@@ -340,8 +340,10 @@ Friend Class BufferThread
                             listfirst = myurl
                             If (myhtml.IndexOf("playlist.m3u8") > -1) Then
                                 listfirst = listfirst.Substring(0, listfirst.IndexOf("playlist.m3u8"))
-                            Else
+                            ElseIf (listfirst.IndexOf("device=mobile") > -1) Then
                                 listfirst = listfirst.Substring(0, listfirst.IndexOf("device=mobile"))
+                            ElseIf (listfirst.IndexOf("device=ipad") > -1) Then
+                                listfirst = listfirst.Substring(0, listfirst.IndexOf("device=ipad"))
                             End If
 
                             If (_debugMode And Not _debugPublic) Then
@@ -440,15 +442,16 @@ Friend Class BufferThread
                                             End If
 
                                             Dim blog As Byte() = New [Byte](1000000) {}
+                                            Dim segment As New MemoryStream()
                                             Dim ibLen As Integer = blog.Length
                                             Dim ibCurPos As Integer = 0
                                             Do While ibLen > 0
-                                                Dim ibRead As Integer = myStream.Read(blog, ibCurPos, ibLen)
+                                                Dim ibRead As Integer = myStream.Read(blog, 0, ibLen)
                                                 If (ibRead = 0) Then
                                                     Exit Do
                                                 End If
                                                 ibCurPos += ibRead
-                                                ibLen -= ibRead
+                                                segment.Write(blog, 0, ibRead)
                                                 If (terminate = True) Then
                                                     GoTo exitFor
                                                 End If
@@ -458,19 +461,30 @@ Friend Class BufferThread
                                                 writeBufferLog("[" + DateTime.Now.ToString + "] " + ibCurPos.ToString + " bytes written")
                                             End If
                                             output = New FileStream(_downloadPath + "\" + _channel.ToLower + ".mps", FileMode.Append, FileAccess.Write)
-                                            output.Write(blog, 0, ibCurPos)
+                                            output.Write(segment.ToArray(), 0, ibCurPos)
                                             myStream.Close()
                                             myResponse.Close()
                                             output.Close()
                                             retries = 0
 
                                         Else
+                                            myResponse.Close()
+                                            If (retries >= 20) Then Exit For
                                             retries += 1
                                             Thread.Sleep(1000)
                                             i -= 1
                                         End If
 
                                     Catch ex As Exception
+                                        If (myStream IsNot Nothing) Then
+                                            myStream.Close()
+                                        End If
+                                        If (myResponse IsNot Nothing) Then
+                                            myResponse.Close()
+                                        End If
+                                        If (output IsNot Nothing) Then
+                                            output.Close()
+                                        End If
                                         If (retries < 20) Then
                                             retries += 1
                                             Thread.Sleep(1000)
