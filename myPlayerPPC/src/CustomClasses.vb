@@ -168,6 +168,7 @@ Class BufferThread
                     streamReader.Close()
 
                     response.Close()
+                    Try
                     If (resp.IndexOf(".sdp") > -1) Then
                         wifiRtspStream = resp.Substring(0, resp.IndexOf(".sdp"))
                         wifiRtspStream = wifiRtspStream.Substring(wifiRtspStream.LastIndexOf("rtsp://"))
@@ -180,6 +181,11 @@ Class BufferThread
                         gprsRtspStream = resp.Substring(resp.LastIndexOf(gprsRtspStream))
                         gprsRtspStream = gprsRtspStream.Substring(0, gprsRtspStream.IndexOf(""""))
                     End If
+                    Catch ex As Exception
+                        If _debugMode Then writeBufferLog("[" & System.DateTime.Now.ToString & "] ERROR: " & ex.ToString())
+                        wifiRtspStream = ""
+                        gprsRtspStream = ""
+                    End Try
 
                     'assign stream based on quality
                     If (_quality = "wifi" And Not wifiRtspStream = "") Then
@@ -198,15 +204,19 @@ Class BufferThread
                         request.Headers.Add("Cookie: iphone-bbuserid=" & _tvcuser & "; iphone-bbpassword=" & _tvcpwd & "; PHPSESSID=" & _tvcsession & "; SERVERID=" & _tvcserver & ";")
                         Dim origResponse As System.Net.HttpWebResponse
                         Dim origstreamReader As System.IO.StreamReader
+                        resp = ""
                         origResponse = DirectCast(request.GetResponse(), HttpWebResponse)
-
+                        Try
                         origstreamReader = New System.IO.StreamReader(origResponse.GetResponseStream())
                         resp = origstreamReader.ReadToEnd()
 
                         origstreamReader.Close()
+                        Finally
                         origResponse.Close()
+                        End Try
                     End If
                 Catch ex As Exception
+                    If _debugMode Then writeBufferLog("[" & System.DateTime.Now.ToString & "] ERROR: " & ex.ToString())
                 End Try
 
                 If rtspStream = "" Then
@@ -238,6 +248,7 @@ Class BufferThread
                             origstreamReader.Close()
                             origResponse.Close()
                         Catch ex As Exception
+                            If _debugMode Then writeBufferLog("[" & System.DateTime.Now.ToString & "] ERROR: " & ex.ToString())
                         End Try
 
                         If resp.IndexOf("media_") > -1 Then
@@ -288,31 +299,40 @@ Class BufferThread
                                             responseStream = response.GetResponseStream()
                                             If _debugMode Then writeBufferLog("[" & System.DateTime.Now.ToString & "] " & myArray(i).ToString())
                                             Dim buff(1000000) As Byte
+                                            Dim segment As New System.IO.MemoryStream()
                                             bytestoread = buff.Length
                                             totalbytesread = 0
                                             While bytestoread > 0
-                                                bytesread = responseStream.Read(buff, totalbytesread, bytestoread)
+                                                bytesread = responseStream.Read(buff, 0, bytestoread)
                                                 If bytesread = 0 Then Exit While
                                                 totalbytesread += bytesread
-                                                bytestoread -= bytesread
+                                                segment.Write(buff, 0, bytesread)
                                                 If (terminate = True) Then
                                                     GoTo ENDOFCYCLE
                                                 End If
                                             End While
                                             If _debugMode Then writeBufferLog("[" & System.DateTime.Now.ToString & "] " & totalbytesread & " bytes written")
                                             objWriter = New System.IO.FileStream(_downloadPath & "\" & _channel.ToLower() & ".mps", System.IO.FileMode.Append, System.IO.FileAccess.Write)
-                                            objWriter.Write(buff, 0, totalbytesread)
+                                            objWriter.Write(segment.ToArray(), 0, totalbytesread)
                                             responseStream.Close()
                                             response.Close()
                                             objWriter.Close()
                                             failCount = 0
                                         Else
+                                            response.Close()
+                                            If failCount < 20 Then
                                             failCount += 1
                                             System.Threading.Thread.Sleep(1000)
                                             i -= 1
+                                            Else
+                                                Exit For
+                                            End If
                                         End If
 
                                     Catch ex As Exception
+                                        If responseStream IsNot Nothing Then responseStream.Close()
+                                        If response IsNot Nothing Then response.Close()
+                                        If objWriter IsNot Nothing Then objWriter.Close()
                                         If failCount < 20 Then
                                             failCount += 1
                                             System.Threading.Thread.Sleep(1000)
