@@ -143,6 +143,8 @@ endOfAttempt:
 
     Private Sub requestTVPlaylist(ByVal channel As String)
         Dim myPlaylist As String = "" 'This is the link to the play list that is passed back to the calling application
+        Dim sr As StreamReader = Nothing
+        Dim response As HttpWebResponse = Nothing
         Try
             Dim fileName As String = "mypls.pls"
             Dim playlist As String = ""
@@ -150,8 +152,8 @@ endOfAttempt:
 
             Dim myurl As String = _parent.urlLiveHDTV & "&category=" & channel
             Dim request As HttpWebRequest = WebRequest.Create(myurl)
-            Dim response As HttpWebResponse = request.GetResponse
-            Dim sr As StreamReader = New StreamReader(response.GetResponseStream)
+            response = request.GetResponse
+            sr = New StreamReader(response.GetResponseStream)
             Dim html As String = sr.ReadToEnd
             sr.Close()
             response.Close()
@@ -170,7 +172,7 @@ endOfAttempt:
 
                 Dim i As Integer = minIndex
                 For i = minIndex To minIndex + 199
-                    playlist += "File" & i + 1 & "=http://203.0.113.10/php/stream.php?file=" & channel
+                    playlist += "File" & i - minIndex + 1 & "=http://203.0.113.10/php/stream.php?file=" & channel
                     If i > 0 Then
                         playlist += "(" & i & ")"
                     End If
@@ -179,8 +181,8 @@ endOfAttempt:
                     playlist += "&player=" & player
 
                     playlist += vbCrLf
-                    playlist += "Title" & i + 1 & "=" & channel & " (live)" & vbCrLf
-                    playlist += "Length" & i + 1 & "=0" & vbCrLf
+                    playlist += "Title" & i - minIndex + 1 & "=" & channel & " (live)" & vbCrLf
+                    playlist += "Length" & i - minIndex + 1 & "=0" & vbCrLf
                 Next
             End If
 
@@ -222,6 +224,13 @@ endOfAttempt:
                 dataErrorMsg = vbCrLf & vbCrLf & ex.ToString
             End If
             RaiseEvent InfoMessage(Me, "Unable to write play list to the device. An error occurred." & dataErrorMsg, "Play List Error")
+        Finally
+            If Not sr Is Nothing Then
+                sr.Close()
+            End If
+            If Not response Is Nothing Then
+                response.Close()
+            End If
         End Try
 
         RaiseEvent ProcessStream(Me, myPlaylist)
@@ -654,6 +663,7 @@ endOfAttempt:
                             Loop
 
                             'Prefer the first href that is not an http:// link
+                            href = ""
                             Dim n As Integer = 0
                             For n = 0 To hrefs.Count - 1
                                 If hrefs(n).ToString.StartsWith("http://") = False Then
@@ -727,6 +737,7 @@ endOfAttempt:
                 End If
             End If
         Catch ex As Exception
+            RaiseEvent ErrorMessage(Me, ex.ToString)
         Finally
             If Not reader Is Nothing Then
                 reader.Close()
@@ -1014,7 +1025,7 @@ endOfAttempt:
                             If episode.IndexOf("?") > -1 Then
                                 episode = episode.Substring(0, episode.IndexOf("?"))
                             Else
-                                episode = episode.Substring(0, episode.IndexOf(".") + 4)
+                                episode = episode.Substring(0, episode.IndexOf(".", episode.IndexOf("/", 7) + 1) + 4)
                             End If
                             episode = episode.Replace("http://", "mms://")
                         End If
@@ -1022,10 +1033,12 @@ endOfAttempt:
                         episode = getHTML(episode).ToLower
                     ElseIf episode.IndexOf(".sdp") > -1 Then
                         episode = parseSDP(episode)
+                        streamlink = episode
                     ElseIf episode.StartsWith("http://") And (_baseURL.IndexOf(_parent.urlLiveTV) > -1 Or _baseURL.StartsWith(_parent.urlSBS)) Then
                         streamlink = episode
                     Else
                         Dim streamid As String = _parent.getBBCStreamId(episode)
+                        streamlink = streamid
                     End If
                 End If
 
