@@ -485,24 +485,27 @@ Partial Public Class myPlayerPPC : Inherits System.Windows.Forms.Form
                             'Open stream from response
                             respStream = RP.GetResponseStream()
 
+                            fs = New FileStream(_applicationName & ".cab", FileMode.Create, FileAccess.Write)
+
                             Dim b2 As Byte() = New Byte(2000000) {} 'buffer (2MB)
                             Dim nB As Integer
-                            Dim b3 As Integer = b2.Length() 'bytes left to download
+                            Dim b3 As Integer = b2.Length() 'bytes to read per pass
                             Dim rB As Integer = 0 'bytes downloaded
+                            Dim total As Long = RP.ContentLength
 
                             'Track bytes read, give it the stream, amount of bytes to read, the stream, the offset.
                             While b3 > 0 'continue until finished
                                 'Read into stream
-                                Dim readFromStream As Integer = respStream.Read(b2, rB, b3)
+                                Dim readFromStream As Integer = respStream.Read(b2, 0, b3)
 
                                 'exit out if we finished downloading
                                 If readFromStream = 0 Then : Exit While : End If
 
+                                fs.Write(b2, 0, readFromStream)
                                 rB += readFromStream
-                                b3 -= readFromStream
 
                                 'update text & progress bar
-                                b.Text = "Downloading ... " & Math.Ceiling(rB / b2.Length * 100) & "%"
+                                If total > 0 Then : b.Text = "Downloading ... " & Math.Ceiling(rB / total * 100) & "%" : End If
                                 b.Invalidate()
                                 Application.DoEvents()
                             End While
@@ -511,8 +514,6 @@ Partial Public Class myPlayerPPC : Inherits System.Windows.Forms.Form
                             b.Invalidate()
                             Application.DoEvents()
 
-                            fs = New FileStream(_applicationName & ".cab", FileMode.OpenOrCreate, FileAccess.Write)
-                            fs.Write(b2, 0, rB)
 
                             respStream.Close()
                             RP.Close()
