@@ -446,6 +446,7 @@ Partial Public Class myPlayerPPC
                         End If
                 End Select
             End If
+            myTextBoxList.Dispose()
             ' Focus moves to the invisible box after every click, whether or not anything changed.
             If _invisibleTextBox IsNot Nothing Then _invisibleTextBox.Focus()
             ' Cleared only here; an exception thrown earlier in this handler would leave the flag
