@@ -590,9 +590,9 @@ Partial Public Class myPlayerPPC
                     cmdline.Location = New Point(getScaledWidth(10), 112 * scaleY)
                     cmdline.Size = New Size(getScaledWidth(220), 80 * scaleY)
                     cmdline.Multiline = True
-                    ' The notice is visible only when File.Exists returns False for cx, and it is
-                    ' checked once, when the panel is built.
-                    cmdline.Visible = IO.File.Exists(cx) = False
+                    ' The notice is visible only when File.Exists returns False for the stored
+                    ' path, and it is checked once, when the panel is built.
+                    cmdline.Visible = IO.File.Exists(_options.cmdline) = False
                     optionsPanel.Controls.Add(cmdline)
 
                 Else
@@ -769,7 +769,7 @@ Partial Public Class myPlayerPPC
                     ' leaves the box empty.
                     Select Case _options.thumbQuality
                         Case "86_48"
-                            cmdline.Text = " Episode thumbnails:  Low quality (default)"
+                            cmdline.Text = " Episode thumbnails:   Low quality (default)"
 
                         Case "120_68"
                             cmdline.Text = "Episode thumbnails: Standard quality"
@@ -778,7 +778,7 @@ Partial Public Class myPlayerPPC
                             cmdline.Text = " Episode thumbnails:  High quality"
 
                         Case "512_288"
-                            cmdline.Text = "Episode thumbnails: High quality"
+                            cmdline.Text = " Episode thumbnails:  High quality"
 
                     End Select
                     cmdline.TextAlign = HorizontalAlignment.Center
@@ -845,6 +845,7 @@ Partial Public Class myPlayerPPC
                         AddHandler newScrollButton.Click, AddressOf showIconUpdate
                         optionsPanel.Controls.Add(newScrollButton)
                     End If
+                    key.Close()
                 End If
             Catch ex As Exception
             End Try
