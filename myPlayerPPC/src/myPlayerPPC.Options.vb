@@ -391,8 +391,8 @@ Partial Public Class myPlayerPPC
                     controlsPanel.Controls.Add(picturebox)
 
                     cmdlineTextBox = New TextBox
-                    ' The warning is shown only when no file exists at currentCmdline, the same
-                    ' value that filled the path box.
+                    ' The warning is shown only when no file exists at the stored path, the
+                    ' unlabelled form of the value that filled the path box.
                     cmdlineTextBox.Name = "label_badpath"
                     cmdlineTextBox.BorderStyle = BorderStyle.None
                     cmdlineTextBox.HideSelection = True
@@ -403,7 +403,7 @@ Partial Public Class myPlayerPPC
                     cmdlineTextBox.Location = New Point(getScaledWidth(10), 112 * scaleY)
                     cmdlineTextBox.Size = New Size(getScaledWidth(220), 80 * scaleY)
                     cmdlineTextBox.Multiline = True
-                    cmdlineTextBox.Visible = Not System.IO.File.Exists(currentCmdline)
+                    cmdlineTextBox.Visible = Not System.IO.File.Exists(_options.cmdline)
                     controlsPanel.Controls.Add(cmdlineTextBox)
                 Else
                     Dim labelFontSize As Integer = fontSize + 4
@@ -510,6 +510,7 @@ Partial Public Class myPlayerPPC
                     AddHandler iconButton.Click, New EventHandler(AddressOf showIconUpdate)
                     controlsPanel.Controls.Add(iconButton)
                 End If
+                If regkey IsNot Nothing Then regkey.Close()
             Catch ex As Exception
             End Try
 
