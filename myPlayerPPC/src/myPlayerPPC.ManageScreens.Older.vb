@@ -275,8 +275,8 @@ Partial Public Class myPlayerPPC
         ' Adds menu items under parent from _dynamicMenu entries whose text matches parent.Text.
         ' "Parent|a,b" adds a and b directly under parent. "Parent_Sub|x,y" adds x and y under an
         ' existing child named Sub. Entries are handled in list order, so a sub entry only finds
-        ' its child if an earlier entry or other code created it. Any exception is swallowed and
-        ' skips all remaining entries.
+        ' its child if an earlier entry or other code created it. Any exception is reported through
+        ' showError and skips all remaining entries.
         Try
             Dim cl As String = parent.Text
             If _dynamicMenu.Count > 0 Then
@@ -298,7 +298,7 @@ Partial Public Class myPlayerPPC
                     ElseIf itm.StartsWith(cl & "_") Then
                         ' For example, "Music_Rock|Indie,Metal" becomes "Rock|Indie,Metal", giving
                         ' tCat "Rock" and the items Indie and Metal. An entry with no "|" makes
-                        ' Substring(0, -1) throw, which ends processing through the empty Catch.
+                        ' Substring(0, -1) throw, which ends processing through the Catch.
                         itm = itm.Replace(cl & "_", "")
                         Dim tCat As String = itm.Substring(0, itm.IndexOf("|"))
                         itm = itm.Substring(itm.IndexOf("|") + 1)
@@ -321,7 +321,7 @@ Partial Public Class myPlayerPPC
                 Next
             End If
         Catch ex As Exception
-
+            showError(ex.ToString)
         End Try
 
     End Sub
