@@ -421,8 +421,8 @@ Partial Public Class myPlayerPPC
                             ' its previous item and no Click handler is attached.
                             addDynamicMenu(subMenu)
                             If subMenu.MenuItems.Count = 0 Then
-                                _menuFourOnDemand = subMenu
                                 subMenu.Checked = _menuFourOnDemand.Checked
+                                _menuFourOnDemand = subMenu
                                 AddHandler subMenu.Click, AddressOf MenuCatchUp_Click
                             End If
 
@@ -431,8 +431,8 @@ Partial Public Class myPlayerPPC
                             videoMenu.MenuItems.Add(subMenu)
                             addDynamicMenu(subMenu)
                             If subMenu.MenuItems.Count = 0 Then
-                                _menuFiveOnDemand = subMenu
                                 subMenu.Checked = _menuFiveOnDemand.Checked
+                                _menuFiveOnDemand = subMenu
                                 AddHandler subMenu.Click, AddressOf MenuCatchUp_Click
                             End If
 
@@ -441,8 +441,8 @@ Partial Public Class myPlayerPPC
                             videoMenu.MenuItems.Add(subMenu)
                             addDynamicMenu(subMenu)
                             If subMenu.MenuItems.Count = 0 Then
-                                _menuMSNVideo = subMenu
                                 subMenu.Checked = _menuMSNVideo.Checked
+                                _menuMSNVideo = subMenu
                                 AddHandler subMenu.Click, AddressOf MenuCatchUp_Click
                             End If
                         End If
@@ -454,8 +454,8 @@ Partial Public Class myPlayerPPC
                         videoMenu.MenuItems.Add(subMenu)
                         addDynamicMenu(subMenu)
                         If subMenu.MenuItems.Count = 0 Then
-                            _menuSBS = subMenu
                             subMenu.Checked = _menuSBS.Checked
+                            _menuSBS = subMenu
                             AddHandler subMenu.Click, AddressOf MenuCatchUp_Click
                         End If
 
