@@ -540,7 +540,9 @@ Partial Public Class myPlayerPPC
             If Not source.Tag Is Nothing AndAlso (File.Exists(source.Text) And source.Text.EndsWith(".png")) Then
                 Try
                     ' If the bitmap fails to load, the previous image stays.
+                    Dim oldImage As Image = DirectCast(source.Tag, PictureBox).Image
                     DirectCast(source.Tag, PictureBox).Image = New Bitmap(source.Text)
+                    If oldImage IsNot Nothing Then oldImage.Dispose()
                 Catch ex As Exception
 
                 End Try
@@ -554,15 +556,17 @@ Partial Public Class myPlayerPPC
                 If Not .Tag Is Nothing Then
                     Try
                         Dim path As String = programPath
-                        If Not Me.Name.IndexOf("PPC") > -1 Then path = "C:\Projects\myPlayer\Images"
+                        If Not Me.Name.IndexOf("PPC") > -1 Then path = "C:\Projects\myPlayer\Images\"
                         ' Path, application name and "_icon.png" are joined with no separator
                         ' added, so the folder string must end with one.
                         If File.Exists(path & _
                             _applicationName & _
                             "_icon.png") Then
+                            Dim oldImage As Image = DirectCast(.Tag, PictureBox).Image
                             DirectCast(.Tag, PictureBox).Image = New Bitmap(path & _
                                 _applicationName & _
                                 "_icon.png")
+                            If oldImage IsNot Nothing Then oldImage.Dispose()
                             ' Setting the text raises TextChanged, and updateIconImage then
                             ' loads the same file again.
                             For Each _control As Control In _streamPanel.Controls
