@@ -180,6 +180,7 @@ Partial Public Class myPlayerPPC
             combo_access.Size = New Size(getScaledWidth(211), 16 * scaleY)
             combo_access.Font = New Font("Tahoma", fontSize, FontStyle.Regular)
             combo_access.Items.Add("Stream access is auto assigned")
+            combo_access.Items.Add("Stream via the myPlayer media server *")
             ' The stored access setting is compared with "myplayer" only. Any other value,
             ' including "private", gives index 0.
             Dim cbo_access As String = streamSettings(combo_type.SelectedIndex).ToString()
