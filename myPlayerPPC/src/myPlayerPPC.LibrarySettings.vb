@@ -316,10 +316,7 @@ Partial Public Class myPlayerPPC
                     For i As Integer = 0 To _files.Length - 1
                         If _files(i).EndsWith(".xml") And _files(i).IndexOf("\b0") > -1 Then
                             If System.IO.File.Exists(_files(i)) Then
-                                ' Keeps the path from "b0" on, dropping the backslash:
-                                ' "...\b0x.xml" becomes "b0x".
-                                _imsiCachePath = _files(i).Substring(_files(i).IndexOf("\b0") + 1)
-                                _imsiCachePath = _imsiCachePath.Replace(".xml", "")
+                                Try
                                 Dim _streamxml As New StreamReader(_files(i))
                                 Dim _xmlData As String = _streamxml.ReadToEnd
                                 _streamxml.Close()
@@ -344,8 +341,8 @@ Partial Public Class myPlayerPPC
                                     ' This overwrites _xmlData, so it must come after the title
                                     ' and subtitle are read.
                                     _xmlData = _xmlData.Substring(_xmlData.IndexOf("<filesize>") + 10)
-                                    ' A non-numeric size throws here, and the swallowing Catch
-                                    ' then skips updating the whole panel.
+                                    ' A non-numeric size throws here, and this metadata file
+                                    ' is then skipped.
                                     _dataSize = Long.Parse(_xmlData.Substring(0, _xmlData.IndexOf("</")))
 
                                 End If
@@ -353,11 +350,17 @@ Partial Public Class myPlayerPPC
                                 ' episode name without " - ".
                                 If _imsiName = _dataValue And _imsiSubtitle = _dataValue2 Then
                                     _fileSize = _dataSize
+                                    ' Keeps the path from "b0" on, dropping the backslash:
+                                    ' "...\b0x.xml" becomes "b0x".
+                                    _imsiCachePath = _files(i).Substring(_files(i).IndexOf("\b0") + 1)
+                                    _imsiCachePath = _imsiCachePath.Replace(".xml", "")
                                     ' Unlike _imsiCachePath, this keeps the ".xml" extension.
                                     _listBox.Tag = _files(i).Substring(_files(i).IndexOf("\b0") + 1)
 
                                     Exit For
                                 End If
+                                Catch xmlEx As Exception
+                                End Try
 
                             End If
                         End If
