@@ -27,7 +27,10 @@ Partial Public Class myPlayerPPC
                 ' A file that exists but cannot be read as a bitmap is ignored here, so the
                 ' previous preview stays on screen.
                 Try
-                    CType(uText.Tag, PictureBox).Image = New Bitmap(uText.Text)
+                    Dim newImage As Image = New Bitmap(uText.Text)
+                    Dim oldImage As Image = CType(uText.Tag, PictureBox).Image
+                    CType(uText.Tag, PictureBox).Image = newImage
+                    If oldImage IsNot Nothing Then oldImage.Dispose()
                 Catch ex As Exception
 
                 End Try
@@ -51,14 +54,17 @@ Partial Public Class myPlayerPPC
                     ' A form Name without "PPC" switches to a fixed folder prefix instead of
                     ' programPath.
                     If Me.Name.IndexOf("PPC") = -1 Then
-                        imagePathPrefix = "C:\Projects\myPlayer\Images"
+                        imagePathPrefix = "C:\Projects\myPlayer\Images\"
                     End If
                     ' Example: with _applicationName "myPlayer" the default file name is
                     ' "myPlayer_icon.png", appended straight to the prefix.
                     Dim defaultIcon As String = _applicationName & "_icon.png" 'standard icon path
 
                     If File.Exists(imagePathPrefix & defaultIcon) Then
-                        CType(oButton.Tag, PictureBox).Image = New Bitmap(imagePathPrefix & defaultIcon)
+                        Dim newImage As Image = New Bitmap(imagePathPrefix & defaultIcon)
+                        Dim oldImage As Image = CType(oButton.Tag, PictureBox).Image
+                        CType(oButton.Tag, PictureBox).Image = newImage
+                        If oldImage IsNot Nothing Then oldImage.Dispose()
                         ' Setting Text on the path box raises TextChanged, so updateIconImage
                         ' loads the same file a second time into the preview.
                         For Each streamControl As Control In _streamPanel.Controls
@@ -569,8 +575,8 @@ Partial Public Class myPlayerPPC
 
                             If File.Exists(downloadList(i)) Then
 
-                                thumbName = downloadList(i).Substring(downloadList(i).IndexOf("\b0") + 1)
-                                thumbName = thumbName.Replace(".xml", "")
+                                Dim xThumbName As String = downloadList(i).Substring(downloadList(i).IndexOf("\b0") + 1)
+                                xThumbName = xThumbName.Replace(".xml", "")
 
                                 Dim configStream As StreamReader = New StreamReader(downloadList(i))
                                 Dim configString As String = configStream.ReadToEnd
@@ -610,6 +616,7 @@ Partial Public Class myPlayerPPC
                                 ' onward, in the list's Tag.
                                 If showTitle = titleText And showSubtitle = subTitleText Then
                                     fileSize = xFileSize
+                                    thumbName = xThumbName
                                     oList.Tag = downloadList(i).Substring(downloadList(i).IndexOf("\b0") + 1)
                                     Exit For
 
