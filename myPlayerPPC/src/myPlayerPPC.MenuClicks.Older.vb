@@ -511,6 +511,7 @@ Partial Public Class myPlayerPPC
 
             For i As Integer = 0 To removeItems.Count - 1
                 mypanel.Controls.Remove(CType(removeItems(i), Control))
+                CType(removeItems(i), Control).Dispose()
             Next
 
             ' Paging flags and the footer reference are cleared last, after the controls are gone;
