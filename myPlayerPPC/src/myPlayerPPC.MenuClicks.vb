@@ -453,6 +453,7 @@ Partial Public Class myPlayerPPC
 
             For liCounter = 0 To controlsArray.Count - 1
                 mypanel.Controls.Remove(controlsArray(liCounter))
+                CType(controlsArray(liCounter), Control).Dispose()
             Next
 
             ' Clear menu flags
