@@ -550,6 +550,7 @@ Partial Public Class myPlayerPPC
             ' Modal. Any exception above, including one from the save, is silently swallowed by
             ' the empty Catch, so no message appears.
             confirmbox.ShowDialog()
+            confirmbox.Dispose()
 
         Catch ex As Exception
 
