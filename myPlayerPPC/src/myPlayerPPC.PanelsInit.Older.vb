@@ -75,10 +75,14 @@ Partial Public Class myPlayerPPC
                 Dim req As HttpWebRequest
                 req = WebRequest.Create("http://updates.vendor.example/myPlayer/" & _applicationName & ".xml")
                 Dim res As HttpWebResponse = req.GetResponse()
-                reader = New StreamReader(res.GetResponseStream())
-                Dim xmlData As String = reader.ReadToEnd()
-                reader.Close()
-                res.Close()
+                Dim xmlData As String = Nothing
+                Try
+                    reader = New StreamReader(res.GetResponseStream())
+                    xmlData = reader.ReadToEnd()
+                Finally
+                    If Not reader Is Nothing Then reader.Close()
+                    res.Close()
+                End Try
 
                 ' The +9 skips the nine characters of "<version>"; for example
                 ' "<version>1.2</version>" becomes "1.2</version>" and then "1.2" when cut at the
@@ -101,10 +105,14 @@ Partial Public Class myPlayerPPC
                 Dim req As HttpWebRequest
                 req = WebRequest.Create("http://203.0.113.10/content.aspx?viewmenu=" & _applicationName)
                 Dim res As HttpWebResponse = req.GetResponse()
-                reader = New StreamReader(res.GetResponseStream())
-                Dim xmlData As String = reader.ReadToEnd()
-                reader.Close()
-                res.Close()
+                Dim xmlData As String = Nothing
+                Try
+                    reader = New StreamReader(res.GetResponseStream())
+                    xmlData = reader.ReadToEnd()
+                Finally
+                    If Not reader Is Nothing Then reader.Close()
+                    res.Close()
+                End Try
 
                 ' Each pass drops everything up to and including the next "[" and keeps the text
                 ' up to the next "]"; for example "[a][b]" adds "a" and then "b"; a "[" without a
@@ -441,7 +449,7 @@ Partial Public Class myPlayerPPC
 
                                     ' The remainder at this point is "info|visible", so CR and LF
                                     ' are removed before the "visible" ending is checked.
-                                    If line(ctr).Replace(Chr(13), "").Replace(Chr(10), "").EndsWith("visible") AndAlso Not c.stream.StartsWith("mms://itvbrdbnd-itv") Then
+                                    If line(ctr).Replace(Chr(13), "").Replace(Chr(10), "").EndsWith("|visible") AndAlso Not c.stream.StartsWith("mms://itvbrdbnd-itv") Then
 
                                         _customLiveTVChannels.Add(c)
 
@@ -549,9 +557,9 @@ Partial Public Class myPlayerPPC
                                     c.info = line(ctr).Substring(0, line(ctr).IndexOf("|"))
 
                                     ' A station enters the custom list only when the line has all
-                                    ' five fields and its remainder ends with "visible" after CR
+                                    ' five fields and its remainder ends with a "visible" field after CR
                                     ' and LF are removed.
-                                    If line(ctr).Replace(Chr(13), "").Replace(Chr(10), "").EndsWith("visible") Then
+                                    If line(ctr).Replace(Chr(13), "").Replace(Chr(10), "").EndsWith("|visible") Then
 
                                         _customLiveRadioStations.Add(c)
 
