@@ -80,6 +80,7 @@ Partial Public Class myPlayerPPC
 			Invoke(New initPanelsDelegate(AddressOf initPanels))
 		Else
 			Try
+				RemoveHandler _gifanimator.ErrorMessage, AddressOf errorMessageEvent
 				AddHandler _gifanimator.ErrorMessage, AddressOf errorMessageEvent
 				Dim rm As New ResourceManager(Me.Name + ".Images", System.Reflection.Assembly.Load(_assemblyName))
 
@@ -203,7 +204,7 @@ Partial Public Class myPlayerPPC
 									channelList(i) = channelList(i).Substring(channelList(i).IndexOf("|") + 1)
 									If channelList(i).IndexOf("|") > -1 Then
 										foundchan.info = channelList(i).Substring(0, channelList(i).IndexOf("|"))
-										If channelList(i).Replace(vbCr, "").Replace(vbLf, "").EndsWith("visible") AndAlso Not foundchan.stream.StartsWith("mms://itvbrdbnd-itv") Then
+										If channelList(i).Replace(vbCr, "").Replace(vbLf, "").EndsWith("|visible") AndAlso Not foundchan.stream.StartsWith("mms://itvbrdbnd-itv") Then
 											_customLiveTVChannels.Add(foundchan)
 										End If
 									End If
@@ -276,7 +277,7 @@ Partial Public Class myPlayerPPC
 									If i = 0 And _customLiveRadioStations.Count = 0 Then
 										initialRadioStations.Add(foundchan)
 									End If
-									If channelList(i).Replace(vbCr, "").Replace(vbLf, "").EndsWith("visible") Then
+									If channelList(i).Replace(vbCr, "").Replace(vbLf, "").EndsWith("|visible") Then
 										_customLiveRadioStations.Add(foundchan)
 									End If
 								End If
