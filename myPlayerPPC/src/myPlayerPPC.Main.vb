@@ -320,18 +320,20 @@ Partial Public Class myPlayerPPC
     Friend Function getBBCStreamId(ByVal episode As String) As String
 
         Dim guid As String = ""
+        Dim objResponse As Net.HttpWebResponse = Nothing
+        Dim objStreamReader As IO.StreamReader = Nothing
         Try
             Dim objRequest As Net.HttpWebRequest = Net.WebRequest.Create("http://203.0.113.10/content.aspx?episodeId=" + episode)
-            Dim objResponse As Net.HttpWebResponse = objRequest.GetResponse()
-            Dim objStreamReader As New IO.StreamReader(objResponse.GetResponseStream())
+            objResponse = objRequest.GetResponse()
+            objStreamReader = New IO.StreamReader(objResponse.GetResponseStream())
             Dim html As String = objStreamReader.ReadToEnd
             objStreamReader.Close()
             objResponse.Close()
             ' "[ep=" is 4 characters, so "x[ep=abc123]y" gives "abc123". This server marker takes
             ' priority, and the page scrape below runs only when it is absent.
             If html.IndexOf("[ep=") > -1 Then
-                guid = html.Substring(html.IndexOf("[ep=") + 4)
-                guid = guid.Substring(0, guid.IndexOf("]"))
+                Dim epValue As String = html.Substring(html.IndexOf("[ep=") + 4)
+                If epValue.IndexOf("]") > -1 Then guid = epValue.Substring(0, epValue.IndexOf("]"))
             End If
             ' The auth response can override the start and end delimiters used to scrape the
             ' episode page. Each value ends at "|". The response is consumed in order, so BIPver
@@ -370,11 +372,18 @@ Partial Public Class myPlayerPPC
                 objStreamReader.Close()
                 objResponse.Close()
                 If tmp.IndexOf(strDelimiterStart) > -1 Then
-                    guid = tmp.Substring(tmp.IndexOf(strDelimiterStart) + strDelimiterStart.Length)
-                    guid = guid.Substring(0, guid.IndexOf(strDelimiterEnd))
+                    Dim verTail As String = tmp.Substring(tmp.IndexOf(strDelimiterStart) + strDelimiterStart.Length)
+                    If verTail.IndexOf(strDelimiterEnd) > -1 Then guid = verTail.Substring(0, verTail.IndexOf(strDelimiterEnd))
                 End If
             End If
         Catch ex As Exception
+        Finally
+            If objStreamReader IsNot Nothing Then
+                objStreamReader.Close()
+            End If
+            If objResponse IsNot Nothing Then
+                objResponse.Close()
+            End If
         End Try
         Return guid
 
@@ -398,10 +407,11 @@ Partial Public Class myPlayerPPC
                 html = objstreamreader.ReadToEnd
                 If html.IndexOf("[downloadURL=") > -1 Then
                     ' "[downloadURL=" is 13 characters, and the URL runs to the next "]".
-                    url = html.Substring(html.IndexOf("[downloadURL=") + 13)
-                    url = url.Substring(0, url.IndexOf("]"))
+                    Dim urlTail As String = html.Substring(html.IndexOf("[downloadURL=") + 13)
+                    If urlTail.IndexOf("]") > -1 Then url = urlTail.Substring(0, urlTail.IndexOf("]"))
                 End If
             Catch ex As Exception
+                showError(ex.ToString)
             End Try
         Finally
             ' The reader is closed here whether or not the inner block failed.
