@@ -110,17 +110,20 @@ Partial Public Class myPlayerPPC
 
             'Get the response. 
             Dim response As System.Net.HttpWebResponse = request.GetResponse()
-            Dim sr As New StreamReader(response.GetResponseStream())
-            ' Matches the header name exactly and appends each value with no separator. For
-            ' example, a cookie "a=1" gives "[cookies=a=1]", a line break, and then the body.
-            For i As Integer = 0 To response.Headers.Count - 1
-                If response.Headers.Keys(i).ToString = "Set-Cookie" Then
-                    cookies &= response.Headers(i).ToString
-                End If
-            Next
-            myHTML = sr.ReadToEnd
-            sr.Close()
-            response.Close()
+            Try
+                Dim sr As New StreamReader(response.GetResponseStream())
+                ' Matches the header name exactly and appends each value with no separator. For
+                ' example, a cookie "a=1" gives "[cookies=a=1]", a line break, and then the body.
+                For i As Integer = 0 To response.Headers.Count - 1
+                    If response.Headers.Keys(i).ToString = "Set-Cookie" Then
+                        cookies &= response.Headers(i).ToString
+                    End If
+                Next
+                myHTML = sr.ReadToEnd
+                sr.Close()
+            Finally
+                response.Close()
+            End Try
             If cookies <> "" Then myHTML = "[cookies=" + cookies + "]" + vbCrLf + myHTML
 
         Catch ex As Exception
@@ -566,11 +569,18 @@ Partial Public Class myPlayerPPC
                 Dim songid As String = episode.Replace("[ogg]-", "")
                 If songid.IndexOf("_") > -1 Then songid = songid.Substring(0, songid.IndexOf("_"))
                 episode = "http://203.0.113.10/content.aspx?channel=spotify&device=" + encryptDeviceGuid() + "&unplayable=" + songid
-                Dim request As System.Net.HttpWebRequest = System.Net.HttpWebRequest.Create(episode)
-                Dim response As System.Net.HttpWebResponse = request.GetResponse()
-                Dim sr As New StreamReader(response.GetResponseStream())
-                sr.Close()
-                response.Close()
+                Try
+                    Dim request As System.Net.HttpWebRequest = System.Net.HttpWebRequest.Create(episode)
+                    Dim response As System.Net.HttpWebResponse = request.GetResponse()
+                    Try
+                        Dim sr As New StreamReader(response.GetResponseStream())
+                        sr.Close()
+                    Finally
+                        response.Close()
+                    End Try
+                Catch ex As Exception
+
+                End Try
                 Exit Sub
             ElseIf myLink.Name = "play_album" Then
                 Dim myindex As Integer = -1
