@@ -917,7 +917,7 @@ Partial Public Class myPlayerPPC
                         If result.StartsWith("Northern") Then result = "N Ireland"
                         If result.StartsWith("Religion") Then result = "Religion"
                         btn.Text = result.Replace("& ", "")
-                        btn.Text = result.Replace("[amp]", "&")
+                        btn.Text = btn.Text.Replace("[amp]", "&")
                         btn.Name = "category_" + removeNonAlphaStrict(btn.Text)
                         btn.Size = New Size(getScaledWidth(90), navPlayIcons * scaleY)
                         btn.Font = New Font("Tahoma", fontSize, FontStyle.Bold)
@@ -952,7 +952,7 @@ Partial Public Class myPlayerPPC
                         If result.StartsWith("Northern") Then result = "N Ireland"
                         If result.StartsWith("Religion") Then result = "Religion"
                         lnk.Text = result.Replace("& ", "")
-                        lnk.Text = result.Replace("[amp]", "&")
+                        lnk.Text = lnk.Text.Replace("[amp]", "&")
                         lnk.Name = "category_" + removeNonAlphaStrict(lnk.Text)
                         lnk.Size = New Size(getScaledWidth(90), navPlayIcons * scaleY)
                         lnk.Font = New Font("Tahoma", fontSize, FontStyle.Bold)
@@ -1040,10 +1040,9 @@ Partial Public Class myPlayerPPC
                         End If
 
                         progImg = ""
-                        ' proginfo must have an entry at programmeCount, and imagelist one at
-                        ' imageCount. Indexing past either end throws, which sends the whole page
-                        ' to the error screen.
-                        result = CType(proginfo.Item(programmeCount), String)
+                        ' imagelist must have an entry at imageCount. Indexing past its end
+                        ' throws, which sends the whole page to the error screen.
+                        If programmeCount < proginfo.Count Then result = CType(proginfo.Item(programmeCount), String) Else result = ""
                         noStream = False
                         If result.IndexOf("[nostream]") > -1 Then
                             noStream = True
