@@ -808,7 +808,7 @@ Partial Public Class myPlayerPPC
                         If txt.StartsWith("Northern") Then txt = "N Ireland"
                         If txt.StartsWith("Religion") Then txt = "Religion"
                         b.Text = txt.Replace("& ", "")
-                        b.Text = txt.Replace("[amp]", "&")
+                        b.Text = b.Text.Replace("[amp]", "&")
                         b.Name = "category_" & removeNonAlphaStrict(b.Text)
                         b.Size = New Size(getScaledWidth(90), lblHeight * scaleY)
                         b.Font = New Font("Tahoma", fontSize, FontStyle.Bold)
@@ -839,7 +839,7 @@ Partial Public Class myPlayerPPC
                         If txt.StartsWith("Northern") Then txt = "N Ireland"
                         If txt.StartsWith("Religion") Then txt = "Religion"
                         p.Text = txt.Replace("& ", "")
-                        p.Text = txt.Replace("[amp]", "&")
+                        p.Text = p.Text.Replace("[amp]", "&")
                         p.Name = "category_" & removeNonAlphaStrict(p.Text)
                         p.Size = New Size(getScaledWidth(90), lblHeight * scaleY)
                         p.Font = New Font("Tahoma", fontSize, FontStyle.Bold)
