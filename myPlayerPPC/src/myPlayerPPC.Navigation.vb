@@ -30,7 +30,7 @@ Partial Public Class myPlayerPPC
                 If itm.Parent IsNot Nothing AndAlso TypeOf (itm.Parent) Is MenuItem Then
                     parenti = CType(itm.Parent, MenuItem)
                     dynamicURL = parenti.Text & "_" & dynamicURL
-                    If parenti.Parent IsNot Nothing Then
+                    If parenti.Parent IsNot Nothing AndAlso TypeOf (parenti.Parent) Is MenuItem Then
                         parentii = CType(parenti.Parent, MenuItem)
                         dynamicURL = parentii.Text & "_" & dynamicURL
                     End If
@@ -203,11 +203,11 @@ Partial Public Class myPlayerPPC
                     If _searchValue.ToLower.Replace("the", "").Replace(" ", "") = "premierleague" Then
                         _baseURL = urlPremLeague
                     ElseIf _baseURL.StartsWith(urlSpotify) Or searchSpotify Then
-                        _baseURL = urlSpotify & "&search=" & _searchValue & "&max=" & _options.maxSpotifyResults & "&user=" & _options.spotifyUser & "&pwd=" & encryptParam(_options.spotifyPwd)
+                        _baseURL = urlSpotify & "&search=" & Uri.EscapeDataString(_searchValue) & "&max=" & _options.maxSpotifyResults & "&user=" & _options.spotifyUser & "&pwd=" & encryptParam(_options.spotifyPwd)
                     ElseIf _baseURL.IndexOf("channel=iplayer&category=radio") > -1 Then
-                        _baseURL = "http://203.0.113.10/content.aspx?channel=iplayer&category=search_radio:" & _searchValue
+                        _baseURL = "http://203.0.113.10/content.aspx?channel=iplayer&category=search_radio:" & Uri.EscapeDataString(_searchValue)
                     Else
-                        _baseURL = "http://203.0.113.10/content.aspx?channel=iplayer&category=search_" & _searchValue
+                        _baseURL = "http://203.0.113.10/content.aspx?channel=iplayer&category=search_" & Uri.EscapeDataString(_searchValue)
                     End If
                 Else
                     _baseURL = getNavigationURL(sender)
@@ -352,7 +352,7 @@ Partial Public Class myPlayerPPC
             End If
 
         Catch ex As Exception
-            ' Do nothing
+            showError(ex.ToString)
         End Try
 
     End Sub
@@ -385,6 +385,8 @@ Partial Public Class myPlayerPPC
         If klist IsNot Nothing Then
             Dim sizeInt As Integer = screenWidth
             If screenHeight > screenWidth Then sizeInt = screenHeight
+            If bufferGraphics IsNot Nothing Then bufferGraphics.Dispose()
+            If bufferBitmap IsNot Nothing Then bufferBitmap.Dispose()
             bufferBitmap = New Bitmap(sizeInt, sizeInt)
             bufferGraphics = Graphics.FromImage(bufferBitmap)
             klist.clearItems()
@@ -465,19 +467,19 @@ Partial Public Class myPlayerPPC
                 FnManager = New Resources.ResourceManager(Me.Name & ".Images", System.Reflection.Assembly.Load(_assemblyName))
                 'Get the image using the resource manager
                 If _applicationName = "mySpot" Then
-                    img = New Bitmap(CType(FnManager.GetObject("play_anim"), Image))
+                    img = copyResourceImage(FnManager, "play_anim")
                     _gifanimator.startAnimation(_loadingPanel, msg, img, 92, 100, 200, width, height)
                 Else
-                    img = New Bitmap(CType(FnManager.GetObject("animation_blur"), Image))
+                    img = copyResourceImage(FnManager, "animation_blur")
                     _gifanimator.startAnimation(_loadingPanel, msg, img, 90, 100, 200, width, height)
                 End If
             Else
                 FnManager = New Resources.ResourceManager(Me.Name & ".Images", System.Reflection.Assembly.Load(_assemblyName))
                 'Get the image using the resource manager
                 If _applicationName = "mySpot" Then
-                    img = New Bitmap(CType(FnManager.GetObject("play_anim_small"), Image))
+                    img = copyResourceImage(FnManager, "play_anim_small")
                 Else
-                    img = New Bitmap(CType(FnManager.GetObject("animation_small_blur"), Image))
+                    img = copyResourceImage(FnManager, "animation_small_blur")
                 End If
                 _gifanimator.startAnimation(_loadingPanel, msg, img, 46, 100, 200, width, height)
             End If
@@ -486,6 +488,15 @@ Partial Public Class myPlayerPPC
             showError(ex.ToString)
         End Try
     End Sub
+
+    Private Function copyResourceImage(ByVal FnManager As System.Resources.ResourceManager, ByVal name As String) As Image
+        Dim res As Image = CType(FnManager.GetObject(name), Image)
+        Try
+            Return New Bitmap(res)
+        Finally
+            If res IsNot Nothing Then res.Dispose()
+        End Try
+    End Function
 
     Private Sub hideFocus(ByVal sender As Object, ByVal e As System.EventArgs)
 

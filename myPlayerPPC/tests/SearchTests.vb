@@ -63,7 +63,7 @@ Public Class SearchTests
 
     ''' <summary>
     ''' navigateLink's other search URLs: from a radio page the query goes into
-    ''' category=search_radio: (unescaped, with the version and platform); "the Premier League"
+    ''' category=search_radio: (escaped, with the version and platform); "the Premier League"
     ''' leads to that service's page instead.
     ''' </summary>
     <Fact>
@@ -75,7 +75,7 @@ Public Class SearchTests
             SetField(form, "_searchValue", "Harbour Lights")
             SetField(form, "_baseURL", "http://203.0.113.10/content.aspx?channel=iplayer&category=radio&reg=&ver=2.300&platform=WinMobile")
             Navigate(form, button)
-            Assert.Equal(ResultsPage & "radio:Harbour Lights&ver=2.300&platform=WinMobile", Field(form, "_baseURL"))
+            Assert.Equal(ResultsPage & "radio:Harbour%20Lights&ver=2.300&platform=WinMobile", Field(form, "_baseURL"))
 
             SetField(form, "_searchValue", "The Premier League")
             Navigate(form, button)
