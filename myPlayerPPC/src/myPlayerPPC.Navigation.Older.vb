@@ -16,7 +16,7 @@ Partial Public Class myPlayerPPC
                 If TypeOf selectedMenu.Parent Is MenuItem Then
                     Dim level2MenuText As MenuItem = selectedMenu.Parent
                     selectedMenuText = level2MenuText.Text + "_" + selectedMenuText
-                    If Not level2MenuText.Parent Is Nothing Then
+                    If TypeOf level2MenuText.Parent Is MenuItem Then
                         Dim level1MenuText As MenuItem = level2MenuText.Parent
                         selectedMenuText = level1MenuText.Text + "_" + selectedMenuText
                     End If
@@ -169,13 +169,13 @@ returnResult:
                         If _searchValue.ToLower().Replace("the", "").Replace(" ", "") = "premierleague" Then
                             _baseURL = urlPremLeague
                         ElseIf _baseURL.StartsWith(urlSpotify) Or isSpotifyMusicMenu Then
-                            _baseURL = urlSpotify & "&search=" & _searchValue & "&max=" & _options.maxSpotifyResults & "&user=" & _options.spotifyUser & "&pwd=" & encryptParam(_options.spotifyPwd)
+                            _baseURL = urlSpotify & "&search=" & Uri.EscapeDataString(_searchValue) & "&max=" & _options.maxSpotifyResults & "&user=" & _options.spotifyUser & "&pwd=" & encryptParam(_options.spotifyPwd)
                         ElseIf _baseURL.IndexOf("channel=iplayer&category=radio") > -1 Then
-                            _baseURL = "http://203.0.113.10/content.aspx?channel=iplayer&category=search_radio:" & _searchValue
+                            _baseURL = "http://203.0.113.10/content.aspx?channel=iplayer&category=search_radio:" & Uri.EscapeDataString(_searchValue)
                         Else
                             ' Otherwise assume it's iPlayer
                             ' Stage 6 - Change to myPlayer URL
-                            _baseURL = "http://203.0.113.10/content.aspx?channel=iplayer&category=search_" & _searchValue
+                            _baseURL = "http://203.0.113.10/content.aspx?channel=iplayer&category=search_" & Uri.EscapeDataString(_searchValue)
                         End If
                     Else
                         _baseURL = CStr(getNavigationURL(sender))
@@ -309,6 +309,7 @@ returnResult:
                 End If
             End If
         Catch ex As Exception
+            showError(ex.ToString())
         End Try
     End Sub
 
@@ -340,6 +341,8 @@ returnResult:
 
             length = screenWidth
             If screenHeight > screenWidth Then length = screenHeight
+            If Not bufferGraphics Is Nothing Then bufferGraphics.Dispose()
+            If Not bufferBitmap Is Nothing Then bufferBitmap.Dispose()
             bufferBitmap = New Bitmap(length, length)
             bufferGraphics = Graphics.FromImage(bufferBitmap)
             klist.clearItems()
