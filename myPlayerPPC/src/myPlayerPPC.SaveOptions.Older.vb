@@ -63,7 +63,7 @@ Partial Public Class myPlayerPPC
                         ' infoValue "42" becomes "_42", and closeInfo strips the underscore and
                         ' loads screen 42 once the note is dismissed.
                         _infoPanel.Tag = "_" & infoValue
-                        _options.note_iPlayerDownloadLocal = True
+                        If streamSetting = "myplayer" Then _options.note_iPlayerDownloadServer = True Else _options.note_iPlayerDownloadLocal = True
                         ' The options are written at once so the flag change survives a restart
                         ' even if the user never opens the options screen.
                         saveOptionsToFile()
@@ -193,6 +193,7 @@ Partial Public Class myPlayerPPC
                                     showInfo("Please select an image in the png format (Portable Network Graphics). Ideally the image should also be 90 x 90 pixels." & vbCrLf & vbCrLf & imageFile.Text, "Invalid Image")
                                 End If
                             Catch ex As Exception
+                                showError(ex.ToString)
                             End Try
                         End If
                     Next
@@ -436,6 +437,12 @@ Partial Public Class myPlayerPPC
         Dim streamFile As StreamWriter = Nothing
         Try
             ' Passing False overwrites the file, so it only ever holds the values from this save.
+            ' The ports are converted first, so non-numeric text throws before the file is overwritten.
+            For Each ctl As Control In _optionsPanel.Controls
+                If TypeOf ctl Is TextBox AndAlso (ctl.Name = "serverPort" Or ctl.Name = "telnetPort") Then
+                    Dim portValue As Integer = CType(ctl.Text, Integer)
+                End If
+            Next
             streamFile = New StreamWriter(programPath & "stream.ini", False)
             For Each ctl As Control In _optionsPanel.Controls
 
