@@ -75,7 +75,7 @@ Partial Public Class myPlayerPPC
       ElseIf CType(sender, Button).Text = "Clear All" Then
         ' Runs backwards so that RemoveAt never shifts an index the loop has yet to visit.
         For i As Integer = listBox.Items.Count - 1 To 0 Step -1
-          _searchHistory.Remove(listBox.Items(i).ToString())
+          _searchHistory.Remove(listBox.Items(i).ToString() + CStr(IIf(_applicationName = "mySpot", "[sp]", "")))
           listBox.Items.RemoveAt(i)
         Next
       End If
@@ -317,6 +317,14 @@ Partial Public Class myPlayerPPC
           _optionsPanel.Tag = chanName
         End If
       ElseIf chanName <> "" And chanStream <> "" Then
+        For Each comp As Control In _prevPanel.Controls
+          If TypeOf comp Is ListBox Then
+            Dim idx As Integer = CType(comp, ListBox).Items.IndexOf(editChan.name)
+            If idx > -1 Then
+              CType(comp, ListBox).Items(idx) = chanName
+            End If
+          End If
+        Next
         editChan.name = chanName
         editChan.stream = chanStream
         editChan.image = chanImage
@@ -393,12 +401,8 @@ Partial Public Class myPlayerPPC
           End If
           renderString += vbNewLine
         Next
-        ' A failure to open the file is swallowed, so sw stays Nothing and nothing is written,
-        ' with no error shown.
-        Try
-          sw = New IO.StreamWriter(programPath + "channels.txt", False)
-        Catch
-        End Try
+        ' A failure to open the file is passed on to the outer handler, which shows the error.
+        sw = New IO.StreamWriter(programPath + "channels.txt", False)
       Else
         For i As Integer = 0 To _additionalLiveRadioStations.Count - 1
           renderString += (CType(_additionalLiveRadioStations(i), addChannel).name + "|" + CType(_additionalLiveRadioStations(i), addChannel).stream + "|" + CType(_additionalLiveRadioStations(i), addChannel).image + "|" + CType(_additionalLiveRadioStations(i), addChannel).info)
@@ -409,10 +413,7 @@ Partial Public Class myPlayerPPC
           End If
           renderString += vbNewLine
         Next
-        Try
-          sw = New IO.StreamWriter(programPath + "stations.txt", False)
-        Catch
-        End Try
+        sw = New IO.StreamWriter(programPath + "stations.txt", False)
       End If
       If sw IsNot Nothing Then
         sw.Write(renderString)
