@@ -71,7 +71,11 @@ Partial Public Class myPlayerPPC
                             ' dismissed, closeInfo strips the prefix and fetches the episode info
                             ' for this note.
                             _infoPanel.Tag = "_" & note
-                            _options.note_iPlayerDownloadLocal = True
+                            If defaultStream = "myplayer" Then
+                                _options.note_iPlayerDownloadServer = True
+                            Else
+                                _options.note_iPlayerDownloadLocal = True
+                            End If
                             ' The flag is written to file at once, so the notice stays dismissed
                             ' after a restart.
                             saveOptionsToFile()
@@ -209,7 +213,8 @@ Partial Public Class myPlayerPPC
 
 
                             Catch ex As Exception
-                                ' do nothing - icon not available
+                                ' icon not available
+                                showError(ex.ToString)
                             End Try
 
 
@@ -469,7 +474,13 @@ Partial Public Class myPlayerPPC
 
             ' stream.ini is rewritten from scratch on every save. Only controls present on the
             ' panel are written, in control order, so a key whose control is absent disappears
-            ' from the file.
+            ' from the file. The ports are converted first, so non-numeric text throws before
+            ' the file is overwritten.
+            For Each c As Control In _optionsPanel.Controls
+                If TypeOf c Is TextBox AndAlso (c.Name = "serverPort" Or c.Name = "telnetPort") Then
+                    Dim port As Integer = CType(c.Text, Integer)
+                End If
+            Next
             write = New StreamWriter(programPath & "stream.ini", False)
 
             For Each c As Control In _optionsPanel.Controls
