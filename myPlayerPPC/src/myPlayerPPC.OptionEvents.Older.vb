@@ -489,22 +489,21 @@ Partial Public Class myPlayerPPC
                             wr = CType(Net.WebRequest.Create("http://www.vendor.example/myPlayer/" + _applicationName + ".cab"), Net.HttpWebRequest)
                             wresp = CType(wr.GetResponse(), Net.HttpWebResponse)
                             strm = wresp.GetResponseStream()
-                            Dim Buffer As Byte() = New Byte(2000000) {}  ' download to max 2MB 
-                            Dim byteReceivedTotal As Integer = Buffer.Length, byteReceivedCounter As Integer = 0, read As Integer
-                            While byteReceivedTotal > 0
-                                read = strm.Read(Buffer, byteReceivedCounter, byteReceivedTotal)
+                            fstream = New FileStream(_applicationName & ".cab", FileMode.Create, FileAccess.Write)
+                            Dim Buffer As Byte() = New Byte(2000000) {}  ' read up to 2MB at a time
+                            Dim bytesPerRead As Integer = Buffer.Length, byteReceivedCounter As Integer = 0, read As Integer
+                            While bytesPerRead > 0
+                                read = strm.Read(Buffer, 0, bytesPerRead)
                                 If read = 0 Then Exit While
+                                fstream.Write(Buffer, 0, read)
                                 byteReceivedCounter = byteReceivedCounter + read
-                                byteReceivedTotal = byteReceivedTotal - read
-                                bt.Text = "Downloading ... " & CStr(Math.Ceiling(CDbl(byteReceivedCounter) / CDbl(Buffer.Length) * 100)) & "%"
+                                If wresp.ContentLength > 0 Then bt.Text = "Downloading ... " & CStr(Math.Ceiling(CDbl(byteReceivedCounter) / CDbl(wresp.ContentLength) * 100)) & "%"
                                 bt.Invalidate()
                                 Application.DoEvents()
                             End While
                             bt.Text = "Downloading ... 100%"
                             bt.Invalidate()
                             Application.DoEvents()
-                            fstream = New FileStream(_applicationName & ".cab", FileMode.Create, FileAccess.Write)
-                            fstream.Write(Buffer, 0, byteReceivedCounter)
                             strm.Close()
                             wresp.Close()
                             fstream.Close()
