@@ -140,20 +140,22 @@ Partial Public Class myPlayerPPC
     ''' </summary>
     Friend Function getBBCStreamId(ByVal episode As String) As String
         Dim streamValue As String = ""
+        Dim readResponse As Net.HttpWebResponse = Nothing
+        Dim reader As IO.StreamReader = Nothing
 
         Try
             ' The content server reply is expected to hold the id as "[ep=value]". The text
             ' between the four-character tag and the next "]" is taken.
             Dim readRequest As Net.HttpWebRequest = Net.WebRequest.Create("http://203.0.113.10/content.aspx?episodeId=" & episode)
-            Dim readResponse As Net.HttpWebResponse = readRequest.GetResponse
-            Dim reader As IO.StreamReader = New IO.StreamReader(readResponse.GetResponseStream())
+            readResponse = readRequest.GetResponse
+            reader = New IO.StreamReader(readResponse.GetResponseStream())
             Dim html As String = reader.ReadToEnd
             reader.Close()
             readResponse.Close()
 
             If html.IndexOf("[ep=") > -1 Then
-                streamValue = html.Substring(html.IndexOf("[ep=") + 4)
-                streamValue = streamValue.Substring(0, streamValue.IndexOf("]"))
+                Dim epValue As String = html.Substring(html.IndexOf("[ep=") + 4)
+                If epValue.IndexOf("]") > -1 Then streamValue = epValue.Substring(0, epValue.IndexOf("]"))
             End If
 
             ' The fallback runs only when the first reply held no id, which costs two more network
@@ -201,12 +203,13 @@ Partial Public Class myPlayerPPC
                 ' The end marker is searched only in the text after the start marker, so an
                 ' earlier match elsewhere on the page cannot cut the result short.
                 If html2.IndexOf(verValue) > -1 Then
-                    streamValue = html2.Substring(html2.IndexOf(verValue) + verValue.Length)
-                    streamValue = streamValue.Substring(0, streamValue.IndexOf(verEndValue))
+                    Dim verTail As String = html2.Substring(html2.IndexOf(verValue) + verValue.Length)
+                    If verTail.IndexOf(verEndValue) > -1 Then streamValue = verTail.Substring(0, verTail.IndexOf(verEndValue))
                 End If
             End If
         Catch ex As Exception
-
+            If reader IsNot Nothing Then reader.Close()
+            If readResponse IsNot Nothing Then readResponse.Close()
         End Try
 
         ' All network and parse errors are swallowed above, so this method never throws to its
@@ -237,8 +240,8 @@ Partial Public Class myPlayerPPC
                 ' 13 is the length of "[downloadURL=", so the substring starts just after the tag
                 ' and runs to the next "]".
                 If html.IndexOf("[downloadURL=") > -1 Then
-                    streamValue = html.Substring(html.IndexOf("[downloadURL=") + 13)
-                    streamValue = streamValue.Substring(0, streamValue.IndexOf("]"))
+                    Dim urlTail As String = html.Substring(html.IndexOf("[downloadURL=") + 13)
+                    If urlTail.IndexOf("]") > -1 Then streamValue = urlTail.Substring(0, urlTail.IndexOf("]"))
                 End If
             Catch ex As Exception
 
