@@ -101,9 +101,11 @@ Partial Public Class myPlayerPPC
 
             ElseIf CType(sender, Button).Text = "Clear All" Then
                 Dim i As Integer
+                Dim key As String = ""
+                If _applicationName = "mySpot" Then key = "[sp]"
                 ' Removal runs from the end, so RemoveAt never shifts items not yet visited.
                 For i = list_id.Items.Count - 1 To 0 Step -1
-                    _searchHistory.Remove(list_id.Items(i).ToString)
+                    _searchHistory.Remove(list_id.Items(i).ToString & key)
                     list_id.Items.RemoveAt(i)
                 Next
             End If
@@ -369,7 +371,13 @@ Partial Public Class myPlayerPPC
             Else
                 If channelName <> "" And stream <> "" Then
                     ' This changes the shared object in place, so the full list and the visible
-                    ' list both see the edit without being touched.
+                    ' list both see the edit without being touched. The lists of the panel returned
+                    ' to show the new name.
+                    For Each ctl In _prevPanel.Controls
+                        If TypeOf (ctl) Is ListBox AndAlso CType(ctl, ListBox).Items.IndexOf(channel.name) > -1 Then
+                            CType(ctl, ListBox).Items(CType(ctl, ListBox).Items.IndexOf(channel.name)) = channelName
+                        End If
+                    Next
                     channel.name = channelName
                     channel.stream = stream
                     channel.image = image
@@ -461,12 +469,9 @@ Partial Public Class myPlayerPPC
                 Next
 
                 'save changes
-                Try
-                    ' False overwrites the file. If it cannot be opened, writer stays Nothing and
-                    ' nothing is written, but the dialog still closes.
-                    writer = New StreamWriter(programPath & "channels.txt", False)
-                Catch ex As Exception
-                End Try
+                ' False overwrites the file. If it cannot be opened, the error is shown and the
+                ' dialog still closes.
+                writer = New StreamWriter(programPath & "channels.txt", False)
 
             Else
 
@@ -481,10 +486,7 @@ Partial Public Class myPlayerPPC
                 Next
 
                 'save changes
-                Try
-                    writer = New StreamWriter(programPath & "stations.txt", False)
-                Catch ex As Exception
-                End Try
+                writer = New StreamWriter(programPath & "stations.txt", False)
             End If
 
             If Not writer Is Nothing Then

@@ -182,10 +182,12 @@ Public Class SettingsTests
         Dim shown = ctl(Of ListBox)(f, "ChannelsLoaded")
         shown.SelectedIndex = shown.Items.IndexOf("Test FM")
         click(f, "Edit")
+        textBoxes(f)(0).Text = "Test FM 2"
         textBoxes(f)(3).Text = "Edited"
         click(f, "Save")
+        Assert.Contains("Test FM 2", ctl(Of ListBox)(f, "ChannelsLoaded").Items.Cast(Of String)())
         click(f, "Done")
-        Assert.Contains("Test FM|http://radio.example/test.mp3|feed|Edited|visible", File.ReadAllLines("stations.txt"))
+        Assert.Contains("Test FM 2|http://radio.example/test.mp3|feed|Edited|visible", File.ReadAllLines("stations.txt"))
         Assert.Contains("Captial Radio|http://mediaweb.musicradio.com/show.asx?StreamID=1|capitalradio|Capital Radio|visible", File.ReadAllLines("stations.txt"))
     End Sub
 
