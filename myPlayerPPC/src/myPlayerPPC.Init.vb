@@ -344,6 +344,7 @@ Partial Public Class myPlayerPPC
             dlgConfirm.YesButton.Text = "OK" : dlgConfirm.YesButton.Location = New Point(dlgConfirm.YesButton.Location.X + 38, dlgConfirm.YesButton.Location.Y)
             dlgConfirm.NoButton.Visible = False
             dlgConfirm.ShowDialog()
+            dlgConfirm.Dispose()
 
         Catch ex As Exception
         End Try

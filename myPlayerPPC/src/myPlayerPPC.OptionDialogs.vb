@@ -473,6 +473,7 @@ Partial Public Class myPlayerPPC
                     End If
             End Select
         End If
+        cs.Dispose()
         'this kludge takes the focus off the VGA textbox to reduce the repeats
         If _invisibleTextBox IsNot Nothing Then
             ' Moving focus to the hidden textbox keeps the VGA field from firing another click as
