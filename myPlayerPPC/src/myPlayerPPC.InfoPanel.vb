@@ -266,7 +266,7 @@ Partial Public Class myPlayerPPC
                         track_artist.Location = New Point(getScaledWidth(4), 172 * scaleY)
                         track_artist.Size = New Size(framePanel.Width - getScaledWidth(8), 14 * scaleY)
                         track_artist.Font = New Font("Tahoma", fontSize, FontStyle.Underline)
-                        track_artist.Tag = urlSpotify & "&search=" & trackname & "&max=" & CStr(_options.maxSpotifyResults) & "&user=" & _options.spotifyUser & "&pwd=" & encryptParam(_options.spotifyPwd)
+                        track_artist.Tag = urlSpotify & "&search=" & Uri.EscapeDataString(trackname) & "&max=" & CStr(_options.maxSpotifyResults) & "&user=" & _options.spotifyUser & "&pwd=" & encryptParam(_options.spotifyPwd)
                         AddHandler track_artist.Click, AddressOf navigateFromInfoPanel
                         framePanel.Controls.Add(track_artist)
                         track_artist.BringToFront()
@@ -316,7 +316,7 @@ Partial Public Class myPlayerPPC
                         track_artist.Location = New Point(getScaledWidth(4), (116 + extraYSpace) * scaleY)
                         track_artist.Size = New Size(getScaledWidth(128), 14 * scaleY)
                         track_artist.Font = New Font("Tahoma", fontSize, FontStyle.Underline)
-                        track_artist.Tag = urlSpotify & "&artist_albums_named=" & trackname & "&max=" & CStr(_options.maxSpotifyResults) & "&user=" & _options.spotifyUser & "&pwd=" & encryptParam(_options.spotifyPwd)
+                        track_artist.Tag = urlSpotify & "&artist_albums_named=" & Uri.EscapeDataString(trackname) & "&max=" & CStr(_options.maxSpotifyResults) & "&user=" & _options.spotifyUser & "&pwd=" & encryptParam(_options.spotifyPwd)
                         AddHandler track_artist.Click, AddressOf navigateFromInfoPanel
                         framePanel.Controls.Add(track_artist)
                         track_artist.BringToFront()
