@@ -169,18 +169,18 @@ Class BufferThread
 
                     response.Close()
                     Try
-                    If (resp.IndexOf(".sdp") > -1) Then
-                        wifiRtspStream = resp.Substring(0, resp.IndexOf(".sdp"))
-                        wifiRtspStream = wifiRtspStream.Substring(wifiRtspStream.LastIndexOf("rtsp://"))
-                        wifiRtspStream = resp.Substring(resp.LastIndexOf(wifiRtspStream))
-                        wifiRtspStream = wifiRtspStream.Substring(0, wifiRtspStream.IndexOf(""""))
-                    End If
-                    If (resp.IndexOf("_low.sdp") > -1) Then
-                        gprsRtspStream = resp.Substring(0, resp.IndexOf("_low.sdp"))
-                        gprsRtspStream = gprsRtspStream.Substring(gprsRtspStream.LastIndexOf("rtsp://"))
-                        gprsRtspStream = resp.Substring(resp.LastIndexOf(gprsRtspStream))
-                        gprsRtspStream = gprsRtspStream.Substring(0, gprsRtspStream.IndexOf(""""))
-                    End If
+                        If (resp.IndexOf(".sdp") > -1) Then
+                            wifiRtspStream = resp.Substring(0, resp.IndexOf(".sdp"))
+                            wifiRtspStream = wifiRtspStream.Substring(wifiRtspStream.LastIndexOf("rtsp://"))
+                            wifiRtspStream = resp.Substring(resp.LastIndexOf(wifiRtspStream))
+                            wifiRtspStream = wifiRtspStream.Substring(0, wifiRtspStream.IndexOf(""""))
+                        End If
+                        If (resp.IndexOf("_low.sdp") > -1) Then
+                            gprsRtspStream = resp.Substring(0, resp.IndexOf("_low.sdp"))
+                            gprsRtspStream = gprsRtspStream.Substring(gprsRtspStream.LastIndexOf("rtsp://"))
+                            gprsRtspStream = resp.Substring(resp.LastIndexOf(gprsRtspStream))
+                            gprsRtspStream = gprsRtspStream.Substring(0, gprsRtspStream.IndexOf(""""))
+                        End If
                     Catch ex As Exception
                         If _debugMode Then writeBufferLog("[" & System.DateTime.Now.ToString & "] ERROR: " & ex.ToString())
                         wifiRtspStream = ""
@@ -207,12 +207,12 @@ Class BufferThread
                         resp = ""
                         origResponse = DirectCast(request.GetResponse(), HttpWebResponse)
                         Try
-                        origstreamReader = New System.IO.StreamReader(origResponse.GetResponseStream())
-                        resp = origstreamReader.ReadToEnd()
+                            origstreamReader = New System.IO.StreamReader(origResponse.GetResponseStream())
+                            resp = origstreamReader.ReadToEnd()
 
-                        origstreamReader.Close()
+                            origstreamReader.Close()
                         Finally
-                        origResponse.Close()
+                            origResponse.Close()
                         End Try
                     End If
                 Catch ex As Exception
@@ -321,9 +321,9 @@ Class BufferThread
                                         Else
                                             response.Close()
                                             If failCount < 20 Then
-                                            failCount += 1
-                                            System.Threading.Thread.Sleep(1000)
-                                            i -= 1
+                                                failCount += 1
+                                                System.Threading.Thread.Sleep(1000)
+                                                i -= 1
                                             Else
                                                 Exit For
                                             End If

@@ -317,48 +317,48 @@ Partial Public Class myPlayerPPC
                         If _files(i).EndsWith(".xml") And _files(i).IndexOf("\b0") > -1 Then
                             If System.IO.File.Exists(_files(i)) Then
                                 Try
-                                Dim _streamxml As New StreamReader(_files(i))
-                                Dim _xmlData As String = _streamxml.ReadToEnd
-                                _streamxml.Close()
-                                Dim _dataValue As String = ""
-                                Dim _dataValue2 As String = ""
-                                Dim _dataSize As Long = 0
+                                    Dim _streamxml As New StreamReader(_files(i))
+                                    Dim _xmlData As String = _streamxml.ReadToEnd
+                                    _streamxml.Close()
+                                    Dim _dataValue As String = ""
+                                    Dim _dataValue2 As String = ""
+                                    Dim _dataSize As Long = 0
 
-                                ' Tags are found by plain string search. The value runs to the
-                                ' next "</". 7 and 10 are the lengths of "<title>" and
-                                ' "<subtitle>"/"<filesize>".
-                                If _xmlData.IndexOf("<title>") > -1 Then
-                                    _dataValue = _xmlData.Substring(_xmlData.IndexOf("<title>") + 7)
-                                    _dataValue = _dataValue.Substring(0, _dataValue.IndexOf("</"))
-                                End If
+                                    ' Tags are found by plain string search. The value runs to the
+                                    ' next "</". 7 and 10 are the lengths of "<title>" and
+                                    ' "<subtitle>"/"<filesize>".
+                                    If _xmlData.IndexOf("<title>") > -1 Then
+                                        _dataValue = _xmlData.Substring(_xmlData.IndexOf("<title>") + 7)
+                                        _dataValue = _dataValue.Substring(0, _dataValue.IndexOf("</"))
+                                    End If
 
-                                If _xmlData.IndexOf("<subtitle>") > -1 Then
-                                    _dataValue2 = _xmlData.Substring(_xmlData.IndexOf("<subtitle>") + 10)
-                                    _dataValue2 = _dataValue2.Substring(0, _dataValue2.IndexOf("</"))
-                                End If
+                                    If _xmlData.IndexOf("<subtitle>") > -1 Then
+                                        _dataValue2 = _xmlData.Substring(_xmlData.IndexOf("<subtitle>") + 10)
+                                        _dataValue2 = _dataValue2.Substring(0, _dataValue2.IndexOf("</"))
+                                    End If
 
-                                If _xmlData.IndexOf("<filesize>") > -1 Then
-                                    ' This overwrites _xmlData, so it must come after the title
-                                    ' and subtitle are read.
-                                    _xmlData = _xmlData.Substring(_xmlData.IndexOf("<filesize>") + 10)
-                                    ' A non-numeric size throws here, and this metadata file
-                                    ' is then skipped.
-                                    _dataSize = Long.Parse(_xmlData.Substring(0, _xmlData.IndexOf("</")))
+                                    If _xmlData.IndexOf("<filesize>") > -1 Then
+                                        ' This overwrites _xmlData, so it must come after the title
+                                        ' and subtitle are read.
+                                        _xmlData = _xmlData.Substring(_xmlData.IndexOf("<filesize>") + 10)
+                                        ' A non-numeric size throws here, and this metadata file
+                                        ' is then skipped.
+                                        _dataSize = Long.Parse(_xmlData.Substring(0, _xmlData.IndexOf("</")))
 
-                                End If
-                                ' Both must match. A file with no subtitle tag matches only an
-                                ' episode name without " - ".
-                                If _imsiName = _dataValue And _imsiSubtitle = _dataValue2 Then
-                                    _fileSize = _dataSize
-                                    ' Keeps the path from "b0" on, dropping the backslash:
-                                    ' "...\b0x.xml" becomes "b0x".
-                                    _imsiCachePath = _files(i).Substring(_files(i).IndexOf("\b0") + 1)
-                                    _imsiCachePath = _imsiCachePath.Replace(".xml", "")
-                                    ' Unlike _imsiCachePath, this keeps the ".xml" extension.
-                                    _listBox.Tag = _files(i).Substring(_files(i).IndexOf("\b0") + 1)
+                                    End If
+                                    ' Both must match. A file with no subtitle tag matches only an
+                                    ' episode name without " - ".
+                                    If _imsiName = _dataValue And _imsiSubtitle = _dataValue2 Then
+                                        _fileSize = _dataSize
+                                        ' Keeps the path from "b0" on, dropping the backslash:
+                                        ' "...\b0x.xml" becomes "b0x".
+                                        _imsiCachePath = _files(i).Substring(_files(i).IndexOf("\b0") + 1)
+                                        _imsiCachePath = _imsiCachePath.Replace(".xml", "")
+                                        ' Unlike _imsiCachePath, this keeps the ".xml" extension.
+                                        _listBox.Tag = _files(i).Substring(_files(i).IndexOf("\b0") + 1)
 
-                                    Exit For
-                                End If
+                                        Exit For
+                                    End If
                                 Catch xmlEx As Exception
                                 End Try
 
