@@ -461,7 +461,7 @@ Friend Class BufferThread
                                                 writeBufferLog("[" + DateTime.Now.ToString + "] " + ibCurPos.ToString + " bytes written")
                                             End If
                                             output = New FileStream(_downloadPath + "\" + _channel.ToLower + ".mps", FileMode.Append, FileAccess.Write)
-                                            output.Write(segment.ToArray(), 0, ibCurPos)
+                                            segment.WriteTo(output)
                                             myStream.Close()
                                             myResponse.Close()
                                             output.Close()

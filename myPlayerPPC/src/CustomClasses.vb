@@ -313,7 +313,7 @@ Class BufferThread
                                             End While
                                             If _debugMode Then writeBufferLog("[" & System.DateTime.Now.ToString & "] " & totalbytesread & " bytes written")
                                             objWriter = New System.IO.FileStream(_downloadPath & "\" & _channel.ToLower() & ".mps", System.IO.FileMode.Append, System.IO.FileAccess.Write)
-                                            objWriter.Write(segment.ToArray(), 0, totalbytesread)
+                                            segment.WriteTo(objWriter)
                                             responseStream.Close()
                                             response.Close()
                                             objWriter.Close()
