@@ -90,19 +90,17 @@ Partial Public Class myPlayerPPC
     Private Sub removeItems(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Try
             Dim list_id As ListBox = CType(sender, Button).Tag
+            Dim key As String = ""
+            ' mySpot history entries carry a "[sp]" suffix that the ListBox does not show, so
+            ' it is added back to find them.
+            If _applicationName = "mySpot" Then key = "[sp]"
 
             If CType(sender, Button).Text = "Remove Item" And list_id.SelectedIndex > -1 Then
-                Dim key As String = ""
-                ' mySpot history entries carry a "[sp]" suffix that the ListBox does not show, so
-                ' it is added back to find them.
-                If _applicationName = "mySpot" Then key = "[sp]"
                 _searchHistory.Remove(list_id.Items(list_id.SelectedIndex).ToString & key)
                 list_id.Items.RemoveAt(list_id.SelectedIndex)
 
             ElseIf CType(sender, Button).Text = "Clear All" Then
                 Dim i As Integer
-                Dim key As String = ""
-                If _applicationName = "mySpot" Then key = "[sp]"
                 ' Removal runs from the end, so RemoveAt never shifts items not yet visited.
                 For i = list_id.Items.Count - 1 To 0 Step -1
                     _searchHistory.Remove(list_id.Items(i).ToString & key)
@@ -374,8 +372,9 @@ Partial Public Class myPlayerPPC
                     ' list both see the edit without being touched. The lists of the panel returned
                     ' to show the new name.
                     For Each ctl In _prevPanel.Controls
-                        If TypeOf (ctl) Is ListBox AndAlso CType(ctl, ListBox).Items.IndexOf(channel.name) > -1 Then
-                            CType(ctl, ListBox).Items(CType(ctl, ListBox).Items.IndexOf(channel.name)) = channelName
+                        If TypeOf (ctl) Is ListBox Then
+                            Dim index As Integer = CType(ctl, ListBox).Items.IndexOf(channel.name)
+                            If index > -1 Then CType(ctl, ListBox).Items(index) = channelName
                         End If
                     Next
                     channel.name = channelName
